@@ -374,7 +374,7 @@ Public Class ClsPlaylist
         If I = 0 Then Return -1
 
         Dim Result As Integer
-        If Integer.TryParse(Text.AsSpan(0, I), Result) = True Then
+        If Integer.TryParse(Text.Substring(0, I), Result) = True Then
             Return Result
         End If
         Return -1

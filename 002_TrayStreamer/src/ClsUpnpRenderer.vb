@@ -673,7 +673,7 @@ Public Class ClsUpnpRenderer
                 ' The control client has UseProxy switched off. This only shows whether the
                 ' system proxy would have caught the device url. GetProxy returns Nothing or
                 ' the url itself for a bypassed address.
-                Dim Proxy As Uri = HttpClient.DefaultProxy.GetProxy(DeviceUri)
+                Dim Proxy As Uri = WebRequest.DefaultWebProxy.GetProxy(DeviceUri)
                 If Proxy IsNot Nothing AndAlso Proxy <> DeviceUri Then Report.Append("   note: Windows would send this through proxy ").Append(Proxy.ToString()).Append(" - the stream device code bypasses it").Append(Nl)
             Catch
             End Try

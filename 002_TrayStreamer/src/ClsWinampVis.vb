@@ -586,7 +586,7 @@ Partial Public Class ClsWinampVis
 
     Private Sub FillSpectrum(Handle As Integer)
         Dim Flags As Integer = ManagedBass.DataFlags.FFT2048
-        If StreamChannels > 1 Then Flags = Flags Or ManagedBass.DataFlags.FFTIndependent
+        If StreamChannels > 1 Then Flags = Flags Or ManagedBass.DataFlags.FFTIndividual
 
         If ManagedBass.Bass.ChannelGetData(Handle, Fft, Flags) <= 0 Then
             Array.Clear(SpectrumBytes, 0, SpectrumBytes.Length)

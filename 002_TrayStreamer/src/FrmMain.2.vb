@@ -214,7 +214,7 @@ Partial Public Class FrmMain
                 MessageBoxButtons.OKCancel,
                 MessageBoxIcon.Warning,
                 MessageBoxDefaultButton.Button1
-            ) = Windows.Forms.DialogResult.OK
+            ) = System.Windows.Forms.DialogResult.OK
 
         Catch ex As Exception
             LangBox.Show("GoT Problems: " + Environment.NewLine + ex.Message, "BASS.net error", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)

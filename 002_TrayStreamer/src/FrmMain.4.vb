@@ -297,7 +297,7 @@ Partial Public Class FrmMain
     Private Sub NotifyIcon1_MouseClick(sender As Object, e As MouseEventArgs) Handles NotifyIcon1.MouseClick
 
         Select Case e.Button
-            Case Windows.Forms.MouseButtons.Left
+            Case System.Windows.Forms.MouseButtons.Left
                 If Visible Then
                     Hide()
                 Else

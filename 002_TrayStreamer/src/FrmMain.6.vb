@@ -1,6 +1,6 @@
 Option Explicit On
 
-Imports Tray_Streamer.TrayStreamerStationInfoPane
+Imports TrayStreamerStationInfoPane
 Imports System.Threading
 Imports System.Net.Sockets
 Imports ManagedBass

@@ -1175,7 +1175,7 @@ Public Class FrmSettings
     Private Sub BtnBackupBrowse_Click(sender As Object, e As EventArgs) Handles BtnBackupBrowse.Click
         Using Browser As New FolderBrowserDialog
             If TbBackupLocation.Text.Length > 0 AndAlso IO.Directory.Exists(TbBackupLocation.Text) Then Browser.SelectedPath = TbBackupLocation.Text
-            If Browser.ShowDialog(Me) <> Windows.Forms.DialogResult.OK Then Exit Sub
+            If Browser.ShowDialog(Me) <> System.Windows.Forms.DialogResult.OK Then Exit Sub
             TbBackupLocation.Text = Browser.SelectedPath
         End Using
     End Sub

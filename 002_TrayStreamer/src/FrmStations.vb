@@ -606,7 +606,7 @@ Public Class FrmStations
             ' The online search opens in a separate window. The local tree is still searched
             ' below.
             FrmStationSearch.Show()
-            FrmStationSearch.FindStationOnCDPC(WantedTerm)
+            FrmStationSearch.FindStationOnZENDEDOR(WantedTerm)
         End If
         tvStations.BeginUpdate()
         Try

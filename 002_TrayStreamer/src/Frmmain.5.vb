@@ -263,7 +263,7 @@ Partial Public Class FrmMain
         CastTrackPollInFlight = True
         Dim Device = CastDevice
         Try
-            Dim Info As ClsUpnpRenderer.RendererTrackInfo = Await Task.Run(Function() ClsUpnpRenderer.GetPositionInfo(Device.ControlUrl))
+            Dim Info As ClsUpnpRenderer.RendererTrackInfo = Await Task.Run(Function() Upnp.GetTrackInfo(Device))
             ' Device was captured before the await. A result from a renderer that is no longer the
             ' cast target is discarded.
             If Info Is Nothing OrElse CastDevice IsNot Device Then Exit Sub

@@ -497,7 +497,7 @@ Public Class NamedPipes
 
         Private Function CreateServerStream() As NamedPipeServerStream
             If RestrictToCurrentUser Then
-                Return NamedPipeServerStreamAcl.Create(PipeName, PipeDirection.InOut, _MaxClients,
+                Return New NamedPipeServerStream(PipeName, PipeDirection.InOut, _MaxClients,
                                                        PipeTransmissionMode.Byte, PipeOptions.None, 0,
                                                        0, BuildSecurity(), HandleInheritability.None, 0)
             Else

@@ -265,8 +265,8 @@ Public MustInherit Class RadioDirectoryBase
     Protected Shared Function SplitGenres(Tags As String) As List(Of String)
         Dim result As New List(Of String)
         If String.IsNullOrEmpty(Tags) Then Return result
-        For Each t In Tags.Split(","c, StringSplitOptions.None)
-            Dim name = t.Trim()
+        For Each Tag In Tags.Split(","c, StringSplitOptions.None)
+            Dim name = Tag.Trim()
             ' Deduplication is case-sensitive and keeps first-seen order: "rock, Rock,,rock"
             ' gives ["rock", "Rock"].
             If name.Length > 0 AndAlso Not result.Contains(name) Then result.Add(name)

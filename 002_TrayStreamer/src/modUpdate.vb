@@ -9,6 +9,7 @@ Imports System.Text
 Module modUpdate
 
     Public Program_id As Integer
+    Public ReadOnly GeneralClient As New Net.Http.HttpClient(New SocketsHttpHandler(), True)
 
     Public Const CompanyUrl As String = "https://www.updates.example/"
     Private Const trustedIssuer_zendedor As String = "Let's Encrypt"
@@ -125,7 +126,7 @@ Module modUpdate
             Exit Sub
         End If
 
-        If MessageBox.Show("Updating to " & program_version & If(program_beta, Environment.NewLine & "!!!This is a beta version, it can be funky!!!", ""), "ZENDEDOR Updater", MessageBoxButtons.OKCancel, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1) = Windows.Forms.DialogResult.Cancel Then
+        If MessageBox.Show("Updating to " & program_version & If(program_beta, Environment.NewLine & "!!!This is a beta version, it can be funky!!!", ""), "ZENDEDOR Updater", MessageBoxButtons.OKCancel, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1) = System.Windows.Forms.DialogResult.Cancel Then
             bUpdating = False
             Exit Sub
         End If
@@ -307,7 +308,6 @@ Module modUpdate
                     ServicePointManager.Expect100Continue = True
                     ServicePointManager.CheckCertificateRevocationList = True
                     ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
-                    ServicePointManager.ReusePort = True
                     ServicePointManager.DefaultConnectionLimit = 2
 
                     Dim httpRequest As HttpWebRequest = DirectCast(WebRequest.Create(Uri), HttpWebRequest)
@@ -446,7 +446,7 @@ Module modUpdate
 
                 Catch ioEx As IO.IOException
                     ans = "ERR: IO ERROR" & Environment.NewLine & ioEx.Message
-                Catch securityEx As Security.SecurityException
+                Catch securityEx As System.Security.SecurityException
                     ans = "ERR: SECURITY ERROR" & Environment.NewLine & securityEx.Message
                     Exit Do
                 Catch authEx As AuthenticationException
@@ -480,8 +480,8 @@ Module modUpdate
     Public Function ValidateRemoteCertificate(ByVal sender As Object, ByVal certificate As X509Certificate, ByVal chain As X509Chain, ByVal policyErrors As SslPolicyErrors) As Boolean
         ' Any chain status other than NoError rejects the server, including an unknown revocation
         ' state, since revocation checking is switched on.
-        For Each status As Security.Cryptography.X509Certificates.X509ChainStatus In chain.ChainStatus
-            If status.Status <> Security.Cryptography.X509Certificates.X509ChainStatusFlags.NoError Then
+        For Each status As X509ChainStatus In chain.ChainStatus
+            If status.Status <> X509ChainStatusFlags.NoError Then
                 Return False
             End If
         Next

@@ -440,6 +440,7 @@ Public Module ts_db
             CREATE TABLE IF NOT EXISTS tblFavoritesStations(FavId	INTEGER PRIMARY KEY AUTOINCREMENT UNIQUE,LastPlayTime	INTEGER DEFAULT 0, StationName VARCHAR(128), location VARCHAR(128), wUrl VARCHAR(255), sUrl VARCHAR(255), StationType INTEGER, StationDes TEXT, PlayTime INTEGER DEFAULT 0);
             CREATE TABLE IF NOT EXISTS tblShoutCast(ShoutId	INTEGER PRIMARY KEY AUTOINCREMENT UNIQUE,	InsertTime	INTEGER DEFAULT CURRENT_TIMESTAMP,	LastPlayTime	INTEGER DEFAULT 0, StationName VARCHAR(128), genre VARCHAR(128), wUrl VARCHAR(255), sUrl VARCHAR(255), StationType INTEGER, StationDes TEXT, PlayTime INTEGER DEFAULT 0);
 		    CREATE UNIQUE INDEX IF NOT EXISTS idx_lastplay_id ON tblLastPlayed (StationId);")
+                    If DbUserNew Then UserSettings.SetValue("LastDbVersion", 1)
                 Catch ex As Exception
                     LangBox.Show("There has been a problem with creating the user tables: " & Environment.NewLine & If(ex.Message <> "", ex.Message, ex.ToString), My.Application.Info.Title & ": Program startup", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
                     Return False
@@ -507,8 +508,6 @@ Public Module ts_db
 
     Private Function UpdateUserTables() As Boolean
 
-        ' The two steps are joined by ElseIf, so a database at version 1 only reaches version 2 in
-        ' this call. The step to version 3 runs on the next start.
         Dim currVersion As Object = UserSettings.GetValue("LastDbVersion")
 
         ' ------------------------------------------------------
@@ -530,7 +529,8 @@ Public Module ts_db
                 LangBox.Show("There has been a problem with updating the user tables to V2: " & Environment.NewLine & If(ex.Message <> "", ex.Message, ex.ToString), My.Application.Info.Title & ": Program startup", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
                 Return False
             End Try
-        ElseIf currVersion = 2 Then
+        End If
+        If currVersion = 2 Then
             ' Version 3 => add Logo_base64 to : tblFavoritesStations,tblShoutCast,tblRadiobrowser + tblShoutCast => SourceType (default = 1)
             Try
                 ' SourceType gets no default here, so existing tblShoutCast rows hold NULL in it.

@@ -130,7 +130,7 @@ public class SpectrumRenderer : IDisposable
         SmoothingMode PreviousSmoothing = Graphics.SmoothingMode;
         // Anti-aliasing is only worth its cost for the diagonal edges of Line and Filled. The
         // caller's mode is restored in the finally block.
-        Graphics.SmoothingMode = Style is SpectrumStyle.Line or SpectrumStyle.Filled ? SmoothingMode.AntiAlias : SmoothingMode.HighSpeed;
+        Graphics.SmoothingMode = Style is SpectrumStyle.Line or SpectrumStyle.Filled or SpectrumStyle.Wave or SpectrumStyle.Ellipse or SpectrumStyle.Bean ? SmoothingMode.AntiAlias : SmoothingMode.HighSpeed;
 
         try
         {
@@ -154,6 +154,10 @@ public class SpectrumRenderer : IDisposable
                     // Line and Filled always draw the mono bands, never left and right, and ignore
                     // Mirror for positioning.
                     DrawLine(Graphics, Area, Analyzer, BarWidth, Usable);
+                    break;
+
+                case SpectrumStyle.Wave:
+                    DrawWave(Graphics, Area, Analyzer, BarWidth, Usable, UseStereo);
                     break;
 
                 case SpectrumStyle.Dots:
@@ -359,6 +363,89 @@ public class SpectrumRenderer : IDisposable
         }
     }
 
+    /// <summary>
+    /// A smooth curve through the band tops. Mirror draws it above and below the centre line,
+    /// stereo draws the left channel above it and the right channel below it.
+    /// </summary>
+    void DrawWave(Graphics g, Rectangle area, SpectrumAnalyzer analyzer, float barWidth, float usable, bool stereo)
+    {
+        int Bands = analyzer.BandCount;
+
+        // A curve needs at least two points.
+        if (Bands < 2)
+        {
+            return;
+        }
+
+        float Center = area.Top + (area.Height / 2f);
+
+        if (stereo)
+        {
+            g.DrawCurve(_linePen!, WavePoints(area, analyzer.LeftBands, barWidth, Center, -usable), 0.5f);
+            g.DrawCurve(_linePen!, WavePoints(area, analyzer.RightBands, barWidth, Center, usable), 0.5f);
+        }
+        else if (Mirror)
+        {
+            g.DrawCurve(_linePen!, WavePoints(area, analyzer.Bands, barWidth, Center, -usable), 0.5f);
+            g.DrawCurve(_linePen!, WavePoints(area, analyzer.Bands, barWidth, Center, usable), 0.5f);
+        }
+        else
+        {
+            float Baseline = Inverted ? area.Top : area.Bottom;
+
+            g.DrawCurve(_linePen!, WavePoints(area, analyzer.Bands, barWidth, Baseline, Inverted ? usable : -usable), 0.5f);
+        }
+    }
+
+    /// <summary>
+    /// One point per band at the centre of its slot, moved from the baseline by the band value
+    /// times <paramref name="scale"/>; a negative scale goes up.
+    /// </summary>
+    static PointF[] WavePoints(Rectangle area, float[] values, float barWidth, float baseline, float scale)
+    {
+        PointF[] Points = new PointF[values.Length];
+
+        for (int Band = 0; Band < values.Length; Band++)
+        {
+            Points[Band] = new PointF(area.Left + (Band * barWidth) + (barWidth / 2f), baseline + (values[Band] * scale));
+        }
+
+        return Points;
+    }
+
+    /// <summary>
+    /// Fills one band's rectangle in the shape of the style: an ellipse, a bean (a bar with round
+    /// ends) or, for every other style, the rectangle itself.
+    /// </summary>
+    void FillShape(Graphics g, Brush brush, float x, float y, float width, float height)
+    {
+        switch (Style)
+        {
+            case SpectrumStyle.Ellipse:
+                g.FillEllipse(brush, x, y, width, height);
+                break;
+
+            case SpectrumStyle.Bean:
+                // The ends are half ellipses as wide as the band; a band lower than it is wide
+                // becomes a plain ellipse.
+                float Cap = Math.Min(width, height);
+
+                using (GraphicsPath Bean = new())
+                {
+                    Bean.AddArc(x, y, width, Cap, 180f, 180f);
+                    Bean.AddArc(x, y + height - Cap, width, Cap, 0f, 180f);
+                    Bean.CloseFigure();
+                    g.FillPath(brush, Bean);
+                }
+
+                break;
+
+            default:
+                g.FillRectangle(brush, x, y, width, height);
+                break;
+        }
+    }
+
     void FillBand(Graphics g, Rectangle area, float x, float width, float offset, float height, float usable)
     {
         // Enforces a 1-pixel minimum so any bar the caller decided to draw stays visible.
@@ -380,8 +467,8 @@ public class SpectrumRenderer : IDisposable
 
             // Offset is measured outward from the centre, so the upper copy extends up from Center
             // - offset and the lower copy down from Center + offset.
-            g.FillRectangle(_gradientMirrorUpper, x, Center - offset - height, width, height);
-            g.FillRectangle(_gradientMirrorLower, x, Center + offset, width, height);
+            FillShape(g, _gradientMirrorUpper, x, Center - offset - height, width, height);
+            FillShape(g, _gradientMirrorLower, x, Center + offset, width, height);
         }
         else
         {
@@ -393,7 +480,7 @@ public class SpectrumRenderer : IDisposable
             // Inverted bars hang from the top edge; otherwise they rise from the bottom edge.
             float Settle = Inverted ? area.Top + offset : area.Bottom - offset - height;
 
-            g.FillRectangle(_gradient, x, Settle, width, height);
+            FillShape(g, _gradient, x, Settle, width, height);
         }
     }
 
@@ -437,7 +524,7 @@ public class SpectrumRenderer : IDisposable
         float Center = area.Top + (area.Height / 2f);
         float Y = Upper ? Center - offset - height : Center + offset;
 
-        g.FillRectangle(Gradient, x, Y, width, height);
+        FillShape(g, Gradient, x, Y, width, height);
     }
 
     void FillPeakStereo(Graphics g, Rectangle area, float x, float width, float peak, bool Upper)
@@ -580,5 +667,20 @@ public enum SpectrumStyle
     /// <summary>
     /// Discrete dots at the band height.
     /// </summary>
-    Dots
+    Dots,
+
+    /// <summary>
+    /// Smooth wave through the band tops.
+    /// </summary>
+    Wave,
+
+    /// <summary>
+    /// Each band drawn as an ellipse of its height.
+    /// </summary>
+    Ellipse,
+
+    /// <summary>
+    /// Each band drawn as a bar with rounded ends.
+    /// </summary>
+    Bean
 }

@@ -5,7 +5,7 @@ using System.Collections.Generic;
 
 namespace ManagedBass
 {
-    public enum Errors { OK = 0, Memory = 1, FileOpen = 2, Driver = 3, Handle = 5, Init = 8, Start = 9, Already = 14, Device = 23, Unknown = -1 }
+    public enum Errors { OK = 0, Memory = 1, FileOpen = 2, Driver = 3, Handle = 5, Init = 8, Start = 9, Already = 14, Parameter = 20, Device = 23, Create = 33, NotAvailable = 37, Timeout = 40, FileFormat = 41, Codec = 44, Unknown = -1 }
 
     [Flags]
     public enum DeviceInitFlags { Default = 0 }
@@ -95,6 +95,11 @@ namespace ManagedBass
         public static bool Free()
         {
             if (!InitDevices.Remove(CurrentDevice)) { LastError = Errors.Init; return false; }
+            // Freeing the device frees the streams made on it.
+            Channel[] Streams;
+            lock (Open) { Streams = new List<Channel>(Open.Values).ToArray(); Open.Clear(); }
+            foreach (Channel C in Streams) C.Free();
+            if (InitDevices.Count == 0) CurrentDevice = -1;
             LastError = Errors.OK;
             return true;
         }

@@ -11,6 +11,20 @@ namespace ManagedBass
         public abstract PlaybackState State { get; }
         /// <summary>Fills Buffer with sample or FFT data as BASS_ChannelGetData does; returns the count of bytes, or -1.</summary>
         public abstract int GetData(float[] Buffer, int Length);
+
+        /// <summary>The channel's incoming audio bytes, as they arrive (encoders listen here).</summary>
+        public event Action<byte[], int> Audio;
+        /// <summary>Raised once when the channel is freed.</summary>
+        public event Action Freed;
+
+        protected void RaiseAudio(byte[] Buffer, int Length) => Audio?.Invoke(Buffer, Length);
+
+        public virtual void Free()
+        {
+            Freed?.Invoke();
+            Freed = null;
+            Audio = null;
+        }
     }
 
     public static partial class Bass

@@ -12,7 +12,7 @@ Namespace My
             ' native library only in the program folder.
             Environment.SetEnvironmentVariable("No_SQLiteXmlConfigFile", "1")
             Environment.SetEnvironmentVariable("PreLoadSQLite_NoSearchForDirectory", "1")
-            Environment.SetEnvironmentVariable("PreLoadSQLite_BaseDirectory", Windows.Forms.Application.StartupPath)
+            Environment.SetEnvironmentVariable("PreLoadSQLite_BaseDirectory", System.Windows.Forms.Application.StartupPath)
 
             Try
                 ' A theme failure is ignored and startup carries on without it.
@@ -41,7 +41,7 @@ Namespace My
                                     & e.Exception.Message & Environment.NewLine & Environment.NewLine & "Close the program?" & Environment.NewLine & "Choose No to try to keep going, things may be unstable.", _
                                      "Unexpected error", MessageBoxButtons.YesNo, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
 
-                e.ExitApplication = MsgBoxRes = Windows.Forms.DialogResult.Yes
+                e.ExitApplication = MsgBoxRes = System.Windows.Forms.DialogResult.Yes
 
             Catch ex As Exception
                 ' If the dialog itself fails, close rather than keep running without asking.

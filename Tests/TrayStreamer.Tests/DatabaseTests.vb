@@ -1,0 +1,210 @@
+Imports System.Runtime.InteropServices
+Imports Tray_Streamer
+
+''' <summary>
+''' The databases through ts_db, modTS and the forms, in a program folder of their own. Under Mono
+''' Application.StartupPath is the folder of the first command-line argument, so each test points
+''' that argument at a temporary folder and starts with no database loaded.
+''' </summary>
+Public Class DatabaseTests
+    Implements IDisposable
+
+    <DllImport("__Internal", CharSet:=CharSet.Ansi)>
+    Private Shared Function mono_runtime_set_main_args(Argc As Integer, Argv As String()) As Integer
+    End Function
+
+    Private ReadOnly Folder As String
+    Private ReadOnly OldArgs As String()
+
+    Public Sub New()
+        ' The log file stays where the runner keeps it.
+        modTS.Logging.WriteLine("DatabaseTests")
+        OldArgs = Environment.GetCommandLineArgs()
+        Folder = Path.Combine(Path.GetTempPath(), "ts_db_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Folder)
+        Dim Args As String() = CType(OldArgs.Clone(), String())
+        Args(0) = Path.Combine(Folder, "TrayStreamer.exe")
+        mono_runtime_set_main_args(Args.Length, Args)
+        Assert.Equal(Folder, Application.StartupPath)
+        Restart()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Restart()
+        mono_runtime_set_main_args(OldArgs.Length, OldArgs)
+        Try
+            Directory.Delete(Folder, True)
+        Catch
+        End Try
+    End Sub
+
+    ''' <summary>What a new start of the program holds: no database or settings loaded.</summary>
+    Private Shared Sub Restart()
+        modTS.dbdata = Nothing
+        modTS.dbuser = Nothing
+        modTS.ProgSettings = Nothing
+        modTS.UserSettings = Nothing
+        modTS.DbDataNew = False
+        modTS.DbUserNew = False
+    End Sub
+
+    Private ReadOnly Property DataFile As String
+        Get
+            Return Path.Combine(Folder, "ts_data.db")
+        End Get
+    End Property
+
+    Private ReadOnly Property UserFile As String
+        Get
+            Return Path.Combine(Folder, "ts_user_" & Environment.UserName & ".db")
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Runs Work while every message box it opens is answered with Reply. Returns their texts.
+    ''' </summary>
+    Private Shared Function Answering(Reply As DialogResult, Work As Action) As List(Of String)
+        Dim Texts As New List(Of String)
+        Using Tick As New Timer With {.Interval = 50}
+            AddHandler Tick.Tick,
+                Sub()
+                    For Each Box As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                        Dim TextField = Box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+                        If TextField Is Nothing OrElse Not Box.Visible Then Continue For
+                        Texts.Add(CStr(TextField.GetValue(Box)))
+                        Box.DialogResult = Reply
+                    Next
+                End Sub
+            Tick.Start()
+            Work()
+        End Using
+        Return Texts
+    End Function
+
+    Private Shared Function TableNames(Db As Sqlite_in) As String()
+        Using dt = Db.GetData("SELECT name FROM sqlite_master WHERE type='table' AND name NOT LIKE 'sqlite%' ORDER BY name")
+            Return dt.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("name"))).ToArray()
+        End Using
+    End Function
+
+    ''' <summary>Reads every user-database column the program's code reads or writes.</summary>
+    Private Shared Sub AssertUserColumns()
+        modTS.dbuser.GetData("SELECT Id, FavId, StationId, ShoutId, RadiobId, InsertTime, AutoRestart FROM tblFavoritesLink")
+        modTS.dbuser.GetData("SELECT FavId, LastPlayTime, StationName, location, wUrl, sUrl, StationType, StationDes, PlayTime, stationuuid, Logo_Base64 FROM tblFavoritesStations")
+        modTS.dbuser.GetData("SELECT ShoutId, InsertTime, LastPlayTime, StationName, genre, wUrl, sUrl, StationType, StationDes, PlayTime, stationuuid, Logo_Base64, SourceType FROM tblShoutCast")
+        modTS.dbuser.GetData("SELECT Id, InsertTime, LastPlayTime, StationName, genre, wUrl, sUrl, StationType, StationDes, PlayTime, stationuuid, location, StationState, Logo_Base64 FROM tblRadioBrowser")
+        modTS.dbuser.GetData("SELECT StationId, InsertTime, LastPlayTime FROM tblLastPlayed")
+    End Sub
+
+    <Fact>
+    Public Sub StartOnANewMachineCreatesBothDatabases()
+        Assert.True(ts_db.CheckDbOnStartup())
+
+        Assert.True(File.Exists(DataFile) AndAlso File.Exists(UserFile))
+        Assert.True(modTS.DbDataNew AndAlso modTS.DbUserNew)
+        Assert.Equal({"tblGroupStation", "tblGroups", "tblSettings", "tblStations"}, TableNames(modTS.dbdata))
+        Assert.Equal({"tblFavoritesLink", "tblFavoritesStations", "tblLastPlayed", "tblRadioBrowser", "tblSettings", "tblShoutCast"}, TableNames(modTS.dbuser))
+        AssertUserColumns()
+        Assert.Equal(6, modTS.ProgSettings.GetInteger("LastDbVersion"))
+        Assert.Equal(3, modTS.UserSettings.GetInteger("LastDbVersion"))
+    End Sub
+
+    <Fact>
+    Public Sub StartRefusesANewerProgramDatabase()
+        Dim Newer As New ClsMySettings(DataFile)
+        Newer.SetValue("LastDbVersion", 7)
+        Assert.True(Newer.Save())
+
+        Dim Started As Boolean = True
+        Dim Texts = Answering(DialogResult.OK, Sub() Started = ts_db.CheckDbOnStartup())
+
+        Assert.False(Started)
+        Assert.Contains(Texts, Function(t) t.Contains("program database is higher then supported"))
+        Assert.Equal({"tblSettings"}, TableNames(modTS.dbdata))
+    End Sub
+
+    <Fact>
+    Public Sub StartUpgradesAVersion3ProgramDatabase()
+        ' The layout of version 3: favourites and last played still live in the program database.
+        Dim Old As New Sqlite_in(DataFile, False)
+        Old.Execute("CREATE TABLE tblGroups(GroupId INTEGER PRIMARY KEY, GroupName VARCHAR(128), GroupLastUpdate INTEGER, GroupDesc VARCHAR(255));
+            CREATE TABLE tblStations(StationId INTEGER PRIMARY KEY, StationName VARCHAR(128), location VARCHAR(128), wUrl VARCHAR(255), sUrl VARCHAR(255), StationType INTEGER, StationDes TEXT, StationState INTEGER, StationLastUpdate INTEGER, PlayTime INTEGER DEFAULT 0);
+            CREATE TABLE tblGroupStation(GroupId INTEGER, StationId INTEGER);
+            CREATE TABLE tblFavorites(favId INTEGER PRIMARY KEY AUTOINCREMENT, StationId INTEGER, StationName VARCHAR(128), location VARCHAR(128), wUrl VARCHAR(255), sUrl VARCHAR(255), StationType INTEGER, StationDes TEXT, InsertTime INTEGER, LastPlayTime INTEGER, PlayTime INTEGER DEFAULT 0, ShoutId INTEGER DEFAULT 0);
+            CREATE TABLE tblLastPlayed(StationId INTEGER PRIMARY KEY, InsertTime INTEGER DEFAULT CURRENT_TIMESTAMP, LastPlayTime INTEGER);
+            CREATE TABLE tblShoutCast(ShoutId INTEGER PRIMARY KEY AUTOINCREMENT, InsertTime INTEGER DEFAULT CURRENT_TIMESTAMP, LastPlayTime INTEGER DEFAULT 0, StationName VARCHAR(128), genre VARCHAR(128), wUrl VARCHAR(255), sUrl VARCHAR(255), StationType INTEGER, StationDes TEXT, PlayTime INTEGER DEFAULT 0);
+            INSERT INTO tblStations (StationId, StationName, sUrl, StationState, PlayTime) VALUES (12, 'Catalog', 'http://127.0.0.1/c', 1, 0);
+            INSERT INTO tblFavorites (StationId, StationName, location, wUrl, sUrl, StationType, StationDes, InsertTime, LastPlayTime, PlayTime) VALUES (12, 'Catalog', '', '', 'http://127.0.0.1/c', 1, '', 100, 0, 0);
+            INSERT INTO tblFavorites (StationId, StationName, location, wUrl, sUrl, StationType, StationDes, InsertTime, LastPlayTime, PlayTime) VALUES (0, 'Own', 'Here', '', 'http://127.0.0.1/own', 1, '', 100, 0, 9);
+            INSERT INTO tblLastPlayed VALUES (12, 100, 200);")
+        Dim OldSettings As New ClsMySettings(DataFile)
+        For Each Name In {"Infobar", "IbFilter", "IbShadow", "Popup", "Proxy", "RecordDir", "IbShCol", "IbTxtCol", "SongTicker", "Icon", "LastFavo", "PlayLast", "PreBuff", "StartLogin",
+                          "DeviceName", "StationsWnd", "StationsFntSize", "StationsIcoSize", "LastPlayedList", "LastShoutUpdate", "PreBuffOverride", "RecordCut", "RecordCueSheet", "StationState"}
+            OldSettings.SetValue(Name, "0")
+        Next
+        OldSettings.SetValue("LastPlayedList", 50)
+        OldSettings.SetValue("Volume", 33)
+        OldSettings.SetValue("LastDbVersion", 3)
+        Assert.True(OldSettings.Save())
+
+        Assert.True(ts_db.CheckDbOnStartup())
+
+        Assert.True(File.Exists(DataFile & "_v5"))
+        Assert.Equal(6, modTS.ProgSettings.GetInteger("LastDbVersion"))
+        Assert.Equal(3, modTS.UserSettings.GetInteger("LastDbVersion"))
+        Assert.Equal(33, modTS.UserSettings.GetInteger("Volume"))
+        Assert.Equal({"tblGroupStation", "tblGroups", "tblSettings", "tblStations"}, TableNames(modTS.dbdata))
+        AssertUserColumns()
+        Using Favorites = modTS.GetFavorites(modTS.dbuser)
+            Assert.Equal({"Catalog", "Own"}, Favorites.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("StationName"))).OrderBy(Function(n) n).ToArray())
+        End Using
+        Using Played = modTS.GetLastPlayed(50)
+            Assert.Equal("Catalog", CStr(Played.Rows(0)("StationName")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SettingsSurviveARestart()
+        Assert.True(ts_db.CheckDbOnStartup())
+        modTS.UserSettings.SetValue("Volume", 77)
+        modTS.ProgSettings.SetValue("Use", modTS.ProgSettings.GetValue(Of Long)("Use", 0L) + 1)
+        Assert.True(modTS.UserSettings.Save() AndAlso modTS.ProgSettings.Save())
+
+        Restart()
+        Assert.True(ts_db.CheckDbOnStartup())
+
+        Assert.False(modTS.DbDataNew OrElse modTS.DbUserNew)
+        Assert.Equal(77, modTS.UserSettings.GetInteger("Volume"))
+        Assert.Equal(2L, modTS.ProgSettings.GetLong("Use"))
+    End Sub
+
+    <Fact>
+    Public Sub InsertReturnsTheNewRowIdAndMinusOneOnFailure()
+        Assert.True(ts_db.CheckDbOnStartup())
+        Dim Rows As New Dictionary(Of Integer, List(Of String)) From {
+            {0, New List(Of String) From {"A", "http://127.0.0.1/a"}},
+            {1, New List(Of String) From {"B", "http://127.0.0.1/b"}}}
+
+        Assert.Equal(2, modTS.dbuser.Insert("tblFavoritesStations", "'StationName','sUrl'", Rows, Nothing))
+        Assert.Equal("B", modTS.dbuser.GetValue("tblFavoritesStations", "FavId", 2, "StationName"))
+        Assert.Equal(-1, modTS.dbuser.Insert("tblFavoritesStations", "'StationName','NoSuchColumn'", Rows, Nothing))
+    End Sub
+
+    <Fact>
+    Public Sub UpdateAndDeleteTouchOnlyTheRowsOfTheirWhere()
+        Assert.True(ts_db.CheckDbOnStartup())
+        For Each Id In {5, 6}
+            modTS.dbuser.Insert("tblFavoritesLink", "'StationId','InsertTime'", New Dictionary(Of Integer, List(Of String)) From {{0, New List(Of String) From {Id.ToString, "1"}}}, Nothing)
+        Next
+
+        modTS.dbuser.Update("tblFavoritesLink", New Dictionary(Of String, Object) From {{"AutoRestart", 1}}, "StationId=6", Nothing)
+        Assert.Equal(6L, modTS.dbuser.GetValue("SELECT StationId FROM tblFavoritesLink WHERE AutoRestart=1", Nothing))
+        Assert.Equal(1L, modTS.dbuser.GetValue("SELECT count(*) FROM tblFavoritesLink WHERE AutoRestart=0", Nothing))
+
+        Assert.True(modTS.dbuser.Delete("tblFavoritesLink", "StationId=5"))
+        Assert.False(modTS.dbuser.Delete("tblFavoritesLink", "StationId=5"))
+        Assert.False(modTS.dbuser.Delete("tblNoSuchTable", "StationId=5"))
+        Assert.Equal(1L, modTS.dbuser.GetValue("SELECT count(*) FROM tblFavoritesLink", Nothing))
+    End Sub
+
+End Class
