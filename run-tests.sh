@@ -6,7 +6,10 @@ export MONO_IOMAP=all
 dotnet build TrayStreamer.slnx -c Debug -nologo -v q || { echo "0 passed, 1 failed"; exit 1; }
 RUNNER="$(find "${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472" -name xunit.console.exe | head -1)"
 OUT="$(mktemp)"
-xvfb-run -a mono "$RUNNER" \
+# The tests run in a network namespace with only loopback, so the multicast (SSDP) of the cast
+# tests stays on this machine (needs root and iproute2).
+bash stubs/UpnpRenderer/netns.sh tsnet && TS_NETNS=tsnet || TS_NETNS=
+${TS_NETNS:+ip netns exec "$TS_NETNS"} xvfb-run -a mono "$RUNNER" \
   Tests/TrayStreamer.Tests/bin/Debug/net48/TrayStreamer.Tests.dll \
   Tests/ManagedBass.Visuals.Tests/bin/Debug/net48/ManagedBass.Visuals.Tests.dll \
   -parallel none -noshadow 2>&1 | tee "$OUT"

@@ -306,8 +306,9 @@ Partial Public Class FrmMain
             End If
 
             ' UseShellExecute must be True to open a document or folder with its associated
-            ' program; on .NET it defaults to False.
-            Dim psi = New ProcessStartInfo(FilePath) With {.UseShellExecute = True}
+            ' program; on .NET it defaults to False. Mono's shell open never reaches the desktop
+            ' opener, so on Unix xdg-open is started itself.
+            Dim psi = If(Environment.OSVersion.Platform = PlatformID.Unix, New ProcessStartInfo("xdg-open", """" & FilePath & """"), New ProcessStartInfo(FilePath) With {.UseShellExecute = True})
             Process.Start(psi)
 
         Catch ex As Exception
@@ -318,7 +319,7 @@ Partial Public Class FrmMain
 
     Private Sub MnuHelpLogfiles_Click(sender As Object, e As EventArgs) Handles mnuHelpLogfiles.Click
         Try
-            Dim psi = New ProcessStartInfo(Application.StartupPath) With {.UseShellExecute = True}
+            Dim psi = If(Environment.OSVersion.Platform = PlatformID.Unix, New ProcessStartInfo("xdg-open", """" & Application.StartupPath & """"), New ProcessStartInfo(Application.StartupPath) With {.UseShellExecute = True})
             Process.Start(psi)
         Catch ex As Exception
             Logging.WriteLine("ERR::MNUHELPLOGFILES: " & ex.Message)

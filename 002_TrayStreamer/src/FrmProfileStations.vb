@@ -152,7 +152,7 @@ Public Class FrmProfileStations
                         ' Rows with id 0 are skipped, so no node ever has a tag of 0.
                         If Id <> 0 Then
                             Dim nd As New TreeNode(modTS.SafeStr(dv.Item(i)!StationName)) With {
-                            .Tag = Id * (-1)
+                            .Tag = If(modTS.ColumnInt(dv.Item(i).Row, "StationId") > 0, modTS.ColumnInt(dv.Item(i).Row, "StationId"), Id * (-1))
                         }
                             UseTreeview.Nodes.Add(nd)
                             modTS.SetNodeIcon(nd,
@@ -250,9 +250,9 @@ Public Class FrmProfileStations
             If Me.LastTreeView Is Nothing OrElse Me.LastTreeView.SelectedNode Is Nothing Then Exit Sub
             If Not IsNumeric(Me.LastTreeView.SelectedNode.Tag) Then Exit Sub
             Dim id As Integer = CInt(Me.LastTreeView.SelectedNode.Tag)
-            ' Only positive ids are checked against the local station list. Zero and negative tags
-            ' go straight to the player.
-            If id > 0 AndAlso Not modTS.IsInStations(id) Then
+            ' Only positive ids are checked against the local station list. Negative tags go
+            ' straight to the player from the user's own tree only.
+            If (id > 0 AndAlso Not modTS.IsInStations(id)) OrElse (id < 0 AndAlso Me.LastTreeView Is Me.TvStationsProfile) Then
                 LangBox.Show("This station is not in your own list yet, add it to your favorites first.", "Play station",
                     MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1)
                 Exit Sub

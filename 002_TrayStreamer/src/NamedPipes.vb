@@ -496,7 +496,7 @@ Public Class NamedPipes
         End Sub
 
         Private Function CreateServerStream() As NamedPipeServerStream
-            If RestrictToCurrentUser Then
+            If RestrictToCurrentUser AndAlso Environment.OSVersion.Platform = PlatformID.Win32NT Then
                 Return New NamedPipeServerStream(PipeName, PipeDirection.InOut, _MaxClients,
                                                        PipeTransmissionMode.Byte, PipeOptions.None, 0,
                                                        0, BuildSecurity(), HandleInheritability.None, 0)

@@ -90,11 +90,7 @@ Public Class ShoutCastDirectory
     ''' <summary>Primary genres followed by their sub genres.</summary>
     Public Overrides Function GetGenres() As List(Of RadioGenre)
         Dim All As New List(Of RadioGenre)(GetPrimaryGenres())
-        If Not Response.IsOk Then
-            RadioGenres.Clear()
-            Return RadioGenres
-        End If
-        All.AddRange(GetSecondaryGenres())
+        If Response.IsOk Then All.AddRange(GetSecondaryGenres())
         RadioGenres.Clear()
         RadioGenres.AddRange(All)
         Return RadioGenres
@@ -108,24 +104,15 @@ Public Class ShoutCastDirectory
             Return RadioStations
         End If
 
-        If Not TryLoadFromCache(CacheId) Then
-            Try
-                If ParseStationsXML(BuildUrl(PathAndQuery)) Then
-                    SaveToCache(CacheId)
-                End If
-            Catch ex As Exception
-                Response.SetError("Error in function: GetStations", ex.Message, -1)
-            End Try
+        ' Only a list with stations is cached, so failed or empty searches are tried again.
+        If Not TryLoadFromCache(CacheId) AndAlso ParseStationsXML(PathAndQuery) Then
+            SaveToCache(CacheId)
         End If
 
         ' The cache holds the unfiltered list, so BitRate and MediaType apply to fresh and
         ' cached results alike.
         FilterLocal(BitRate, MediaType)
         Return RadioStations
-    End Function
-
-    Private Function BuildUrl(ByVal PathAndQuery As String) As String
-        Return ApiBase & PathAndQuery & If(PathAndQuery.Contains("?"), "&", "?") & "k=" & Uri.EscapeDataString(DevId)
     End Function
 
     ''' <summary>Drops stations below BitRate or of another known media type.</summary>
@@ -140,14 +127,11 @@ Public Class ShoutCastDirectory
     End Sub
 
     ''' <summary>Parse a legacy stationlist into RadioStations.</summary>
-    Private Function ParseStationsXML(ByVal XMLuri As String) As Boolean
+    Private Function ParseStationsXML(ByVal PathAndQuery As String) As Boolean
         Try
             RadioStations.Clear()
-            Dim Doc As XDocument
-            Using Reader As XmlReader = OpenXmlUrl(XMLuri, 15)
-                Doc = XDocument.Load(Reader)
-            End Using
-            If Not StatusOk(Doc) Then Return False
+            Dim Doc As XDocument = Fetch(PathAndQuery)
+            If Doc Is Nothing Then Return False
 
             Dim TuneIn As XElement = Doc.Descendants("tunein").FirstOrDefault()
             Dim TuneInBase As String = If(TuneIn Is Nothing, "", Attr(TuneIn, "base"))
@@ -210,11 +194,8 @@ Public Class ShoutCastDirectory
         End If
 
         Try
-            Dim Doc As XDocument
-            Using Reader As XmlReader = OpenXmlUrl(BuildUrl(PathAndQuery), 15)
-                Doc = XDocument.Load(Reader)
-            End Using
-            If Not StatusOk(Doc) Then Return RadioGenres
+            Dim Doc As XDocument = Fetch(PathAndQuery)
+            If Doc Is Nothing Then Return RadioGenres
 
             For Each Genre As XElement In Doc.Descendants("genre")
                 Dim Name As String = Attr(Genre, "name")
@@ -243,15 +224,20 @@ Public Class ShoutCastDirectory
     End Function
 
     ''' <summary>
-    ''' The service answers a refused key or a bad call with a response record holding
-    ''' statusCode and statusText. An error status is stored in Response and gives False.
+    ''' Loads the service's answer. A refused key or a bad call comes back as a response record
+    ''' holding statusCode and statusText: that status is stored in Response and gives Nothing.
     ''' </summary>
-    Private Function StatusOk(ByVal Doc As XDocument) As Boolean
-        If Doc.Root Is Nothing OrElse Doc.Root.Name.LocalName <> "response" Then Return True
+    Private Function Fetch(ByVal PathAndQuery As String) As XDocument
+        Dim Doc As XDocument
+        ' Every call carries the developer id.
+        Using Reader As XmlReader = OpenXmlUrl(ApiBase & PathAndQuery & "&k=" & Uri.EscapeDataString(DevId), 15)
+            Doc = XDocument.Load(Reader)
+        End Using
+        If Doc.Root Is Nothing OrElse Doc.Root.Name.LocalName <> "response" Then Return Doc
         Dim Code As Integer = SafeInt(Doc.Root.Element("statusCode")?.Value, 0)
-        If Code = 0 OrElse Code = 200 Then Return True
+        If Code = 0 OrElse Code = 200 Then Return Doc
         Response.SetError("ShoutCast: " & SafeStr(Doc.Root.Element("statusText")?.Value), "", Code)
-        Return False
+        Return Nothing
     End Function
 
     Private Shared Function Attr(ByVal Element As XElement, ByVal Name As String) As String

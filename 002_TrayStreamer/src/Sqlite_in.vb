@@ -11,18 +11,8 @@ Public Class Sqlite_in
 #Region "Local Variables"
 
     Private ReadOnly dbConnection As String
-    Private ReadOnly dbFile As String
+    Private ReadOnly dbPath As String
     Private ReadOnly bdebug As Boolean = False
-
-#End Region
-
-#Region "Public Properties"
-
-    Public ReadOnly Property FileName As String
-        Get
-            Return dbFile
-        End Get
-    End Property
 
 #End Region
 
@@ -41,7 +31,7 @@ Public Class Sqlite_in
         If Not IO.Path.IsPathRooted(Path) Then
             Path = IO.Path.Combine(Application.StartupPath, Path)
         End If
-        Me.dbFile = Path
+        dbPath = Path
         dbConnection = $"Data Source={Path};Version=3;"
         ' Reading the schema fails at once on a file that is not a database.
         Using MyConnection As New SQLiteConnection(dbConnection)
@@ -105,10 +95,10 @@ Public Class Sqlite_in
     ''' </summary>
     Public Sub Execute(Sql As String)
         Log(Sql)
-        Run(Trans:=Nothing, Work:=Function(cmd)
-                                      cmd.CommandText = Sql
-                                      Return cmd.ExecuteNonQuery()
-                                  End Function)
+        Run(Nothing, Function(cmd)
+                         cmd.CommandText = Sql
+                         Return cmd.ExecuteNonQuery()
+                     End Function)
     End Sub
 
     ''' <summary>
@@ -213,13 +203,11 @@ Public Class Sqlite_in
     Public Sub ClearAllTables()
         Log("ClearAllTables")
         Dim Tables As New List(Of String)
-        Using dt As DataTable = GetData("SELECT name FROM sqlite_master WHERE type='table' AND name NOT LIKE 'sqlite\_%' ESCAPE '\'")
+        ' sqlite_sequence holds the AUTOINCREMENT counters; the other internal tables are left alone.
+        Using dt As DataTable = GetData("SELECT name FROM sqlite_master WHERE type='table' AND (name NOT LIKE 'sqlite\_%' ESCAPE '\' OR name='sqlite_sequence')")
             For Each Row As DataRow In dt.Rows
                 Tables.Add(CStr(Row("name")))
             Next
-        End Using
-        Using dt As DataTable = GetData("SELECT name FROM sqlite_master WHERE type='table' AND name='sqlite_sequence'")
-            If dt.Rows.Count > 0 Then Tables.Add("sqlite_sequence")
         End Using
         Run(Nothing, Function(cmd)
                          For Each Table In Tables
@@ -266,8 +254,8 @@ Public Class Sqlite_in
     End Function
 
     ''' <summary>
-    ''' One statement "Verb [Table] (cols) VALUES (@p0,..),(..)" for all rows, as the callers keep
-    ''' their batches under SQLite's limit of 999 values. Returns last_insert_rowid().
+    ''' One statement "Verb [Table] (cols) VALUES (@p0,..),(..)" for all rows; the callers keep a
+    ''' batch under 1000 values. Returns last_insert_rowid().
     ''' </summary>
     Private Function WriteRows(Verb As String, Table As String, Fields As String, Rows As Dictionary(Of Integer, List(Of String)), Trans As SQLiteTransaction) As Long
         Dim Columns As List(Of String) = SplitFields(Fields)
@@ -333,7 +321,7 @@ Public Class Sqlite_in
     End Function
 
     Private Sub Log(Text As String)
-        If bdebug Then Logging.WriteLine("Sqlite_in(" & IO.Path.GetFileName(dbFile) & "): " & Text)
+        If bdebug Then Logging.WriteLine("Sqlite_in(" & IO.Path.GetFileName(dbPath) & "): " & Text)
     End Sub
 
 #End Region

@@ -60,7 +60,8 @@ public class AnalyzerRulesTests
     {
         using var Tone = new ToneStream();
         var Analyzer = new SpectrumAnalyzer(32, DataFlags.FFT2048);
-        Run(Analyzer, Tone.Handle);
+        // One frame from rest: the peak sits on the band and is not falling yet
+        Assert.True(Analyzer.Update(Tone.Handle));
         float Band = Analyzer.Bands[Band1k];
         float Peak = Analyzer.Peaks[Band1k];
         Assert.True(Band > 0.5f);

@@ -15,6 +15,8 @@ Public Class DatabaseTests
 
     Private ReadOnly Folder As String
     Private ReadOnly OldArgs As String()
+    Private ReadOnly OldDbs As Sqlite_in() = {modTS.dbdata, modTS.dbuser}
+    Private ReadOnly OldSettings As ClsMySettings() = {modTS.ProgSettings, modTS.UserSettings}
 
     Public Sub New()
         ' The log file stays where the runner keeps it.
@@ -25,12 +27,18 @@ Public Class DatabaseTests
         Dim Args As String() = CType(OldArgs.Clone(), String())
         Args(0) = Path.Combine(Folder, "TrayStreamer.exe")
         mono_runtime_set_main_args(Args.Length, Args)
-        Assert.Equal(Folder, Application.StartupPath)
+        If Application.StartupPath <> Folder Then
+            mono_runtime_set_main_args(OldArgs.Length, OldArgs)
+            Throw New InvalidOperationException("The program folder could not be moved to " & Folder)
+        End If
         Restart()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Restart()
+        modTS.dbdata = OldDbs(0)
+        modTS.dbuser = OldDbs(1)
+        modTS.ProgSettings = OldSettings(0)
+        modTS.UserSettings = OldSettings(1)
         mono_runtime_set_main_args(OldArgs.Length, OldArgs)
         Try
             Directory.Delete(Folder, True)
@@ -80,6 +88,33 @@ Public Class DatabaseTests
         End Using
         Return Texts
     End Function
+
+    ''' <summary>Calls a private member of a form, as its event or caller would.</summary>
+    Private Shared Function CallPrivate(Target As Object, Name As String, ParamArray Args As Object()) As Object
+        Return Target.GetType().GetMethod(Name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Target, Args)
+    End Function
+
+    Private Shared Function Row(ParamArray Values As String()) As Dictionary(Of Integer, List(Of String))
+        Return New Dictionary(Of Integer, List(Of String)) From {{0, Values.ToList()}}
+    End Function
+
+    Private Shared Function Count(Db As Sqlite_in, Table As String) As Long
+        Return CLng(Db.GetValue("SELECT count(*) FROM " & Table, Nothing))
+    End Function
+
+    ''' <summary>A station in group 3 (or in none), as the station list update writes them.</summary>
+    Private Shared Sub AddCatalogStation(Id As String, Name As String, Optional GroupId As String = "3")
+        If GroupId.Length > 0 Then
+            modTS.dbdata.Replace("tblGroups", "'GroupId','GroupName','GroupDesc','GroupLastUpdate'", Row(GroupId, "Jazz", "", "1"), Nothing)
+            modTS.dbdata.Insert("tblGroupStation", "'GroupId','StationId'", Row(GroupId, Id), Nothing)
+        End If
+        modTS.dbdata.Insert("tblStations", "'StationId','StationName','location','wUrl','sUrl','StationType','StationDes','StationState','StationLastUpdate'",
+                            Row(Id, Name, "", "", "http://127.0.0.1/" & Id, "1", "", "1", "1"), Nothing)
+    End Sub
+
+    Private Shared Sub AddFavoriteLink(StationId As String)
+        modTS.dbuser.Insert("tblFavoritesLink", "'StationId','InsertTime'", Row(StationId, "1"), Nothing)
+    End Sub
 
     Private Shared Function TableNames(Db As Sqlite_in) As String()
         Using dt = Db.GetData("SELECT name FROM sqlite_master WHERE type='table' AND name NOT LIKE 'sqlite%' ORDER BY name")
@@ -176,6 +211,82 @@ Public Class DatabaseTests
         Assert.False(modTS.DbDataNew OrElse modTS.DbUserNew)
         Assert.Equal(77, modTS.UserSettings.GetInteger("Volume"))
         Assert.Equal(2L, modTS.ProgSettings.GetLong("Use"))
+    End Sub
+
+    <Fact>
+    Public Sub AFavouriteAndAPlayedStationShowInTheTrayMenus()
+        Assert.True(ts_db.CheckDbOnStartup())
+        AddCatalogStation("12", "Catalog")
+
+        Using Stations As New FrmStations()
+            Stations.mnuStationsReload.PerformClick()
+            Stations.tvStations.SelectedNode = Stations.tvStations.Nodes(2).Nodes(0)
+            Stations.cmsFavoAdd.PerformClick()
+            Assert.Equal("Catalog", Stations.tvStations.Nodes(0).Nodes(0).Text)
+        End Using
+        Using Main As New FrmMain()
+            CallPrivate(Main, "UpdLastPlay", 12)
+            Main.LoadStationMenus()
+
+            Assert.Contains(Main.mnuStations.DropDownItems.Cast(Of ToolStripItem)(), Function(i) i.Text = "Catalog" AndAlso CInt(i.Tag) = 12)
+            Assert.Equal("Catalog", Main.mnuLastPlayed.DropDownItems(0).Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SettingsPanelShowsTheDatabaseInfo()
+        Assert.True(ts_db.CheckDbOnStartup())
+        AddCatalogStation("12", "Catalog")
+        AddFavoriteLink("12")
+
+        Using Settings As New FrmSettings()
+            CallPrivate(Settings, "GetDbInfo", False)
+            Dim Info As String = Settings.lblDbInfo.Text
+
+            Assert.Contains("Program DB structure: v6", Info)
+            Assert.Contains("User DB structure: v3", Info)
+            Assert.Contains("Groups: 1", Info)
+            Assert.Contains("Stations: 1", Info)
+            Assert.Contains("Favorites: 1", Info)
+            Assert.Contains("Played: 0", Info)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SettingsPanelClearEmptiesBothDatabases()
+        Assert.True(ts_db.CheckDbOnStartup())
+        AddCatalogStation("12", "Catalog")
+        AddFavoriteLink("12")
+
+        Using Settings As New FrmSettings()
+            Dim Texts = Answering(DialogResult.Yes, Sub() CallPrivate(Settings, "BtnDbClear_Click", Nothing, EventArgs.Empty))
+            Assert.Contains(Texts, Function(t) t.StartsWith("Database is now clear"))
+        End Using
+
+        Assert.Equal(0L, Count(modTS.dbdata, "tblStations") + Count(modTS.dbdata, "tblGroups") + Count(modTS.dbuser, "tblFavoritesLink"))
+        AssertUserColumns()
+    End Sub
+
+    <Fact>
+    Public Sub SettingsPanelCleanBacksUpAndRemovesBrokenRows()
+        Assert.True(ts_db.CheckDbOnStartup())
+        AddCatalogStation("12", "Catalog")
+        AddCatalogStation("77", "Orphan", "")
+        AddFavoriteLink("12")
+        AddFavoriteLink("12")
+        AddFavoriteLink("99")
+        modTS.dbuser.Execute("INSERT INTO tblLastPlayed (StationId, LastPlayTime) VALUES (12, 1), (98, 1), (-50, 1)")
+
+        Using Settings As New FrmSettings()
+            Dim Texts = Answering(DialogResult.OK, Sub() CallPrivate(Settings, "BtnDbClean_Click", Nothing, EventArgs.Empty))
+            Assert.Contains(Texts, Function(t) t.Contains("Removed favorites: 2") AndAlso t.Contains("Removed last played: 2") AndAlso t.Contains("Removed stations: 1"))
+        End Using
+
+        Assert.Single(Directory.GetFiles(Folder, "ts_data_*.db"))
+        Assert.Single(Directory.GetFiles(Folder, "ts_user_" & Environment.UserName & "_*.db"))
+        Assert.Equal("12", CStr(modTS.dbuser.GetValue("SELECT group_concat(StationId) FROM tblFavoritesLink", Nothing)))
+        Assert.Equal("12", CStr(modTS.dbuser.GetValue("SELECT group_concat(StationId) FROM tblLastPlayed", Nothing)))
+        Assert.Equal(1L, Count(modTS.dbdata, "tblStations"))
     End Sub
 
     <Fact>

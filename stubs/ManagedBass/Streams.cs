@@ -148,7 +148,6 @@ namespace ManagedBass
         readonly BytePipe Pipe = new BytePipe(64 * 1024);
         Thread Reader, Decoder;
         volatile bool Closed, NetEnded, DecodeEnded;
-        long AudioBytes;
         readonly ManualResetEventSlim FirstFrame = new ManualResetEventSlim(false);
 
         // Decoded interleaved samples: Written counts every sample ever stored, Position is the play clock.
@@ -173,7 +172,8 @@ namespace ManagedBass
             get
             {
                 double Seconds = Info.Frequency > 0 && Info.Channels > 0 ? (double)Interlocked.Read(ref Written) / Info.Frequency / Info.Channels : 0;
-                return Seconds > 0 ? Math.Round(Interlocked.Read(ref AudioBytes) * 8 / Seconds / 1000) : 0;
+                // Bytes the decoder took against the time they decoded to.
+                return Seconds > 0 ? Math.Round(Pipe.Position * 8 / Seconds / 1000) : 0;
             }
         }
 
@@ -336,7 +336,6 @@ namespace ManagedBass
                     int Want = MetaInt > 0 ? Math.Min(Buf.Length, AudioLeft) : Buf.Length;
                     int N = Net.Read(Buf, 0, Want);
                     if (N <= 0) break;
-                    Interlocked.Add(ref AudioBytes, N);
                     if (Procedure != null)
                     {
                         Marshal.Copy(Buf, 0, Native, N);
@@ -626,6 +625,7 @@ namespace ManagedBass
     {
         readonly byte[] Buf;
         int Head, Count;
+        long Total;
         bool Done;
 
         public BytePipe(int Capacity) { Buf = new byte[Capacity]; }
@@ -660,6 +660,7 @@ namespace ManagedBass
                 for (int i = 0; i < N; i++) Buffer[Offset + i] = Buf[(Head + i) % Buf.Length];
                 Head = (Head + N) % Buf.Length;
                 Count -= N;
+                Total += N;
                 Monitor.PulseAll(Buf);
                 return N;
             }
@@ -669,7 +670,8 @@ namespace ManagedBass
         public override bool CanSeek => false;
         public override bool CanWrite => true;
         public override long Length => throw new NotSupportedException();
-        public override long Position { get => throw new NotSupportedException(); set => throw new NotSupportedException(); }
+        // NLayer reads the position of a stream it cannot seek: the count of bytes read so far.
+        public override long Position { get { lock (Buf) return Total; } set => throw new NotSupportedException(); }
         public override void Flush() { }
         public override long Seek(long Offset, SeekOrigin Origin) => throw new NotSupportedException();
         public override void SetLength(long Value) => throw new NotSupportedException();

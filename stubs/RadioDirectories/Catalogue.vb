@@ -123,11 +123,21 @@ Public Module Catalogue
         Return GenreTree
     End Function
 
-    'the logo file is named after any of a station's ids in the three directories
+    Private ReadOnly Logos As New Dictionary(Of Integer, Byte())
+
+    'the logo file is named after any of a station's ids in the three directories; each is drawn
+    'once, one at a time (GDI+ under Mono does not draw on several threads at once)
     Private Function Logo(Path As String) As Answer
         Dim Key As String = IO.Path.GetFileNameWithoutExtension(Path)
         Dim S As Station = Stations.FirstOrDefault(Function(X) X.HasLogo AndAlso (Key = X.TuneInId OrElse Key = X.ShoutCastId OrElse Key = X.Uuid))
         If S Is Nothing Then Return Answer.NotFound()
+        SyncLock Logos
+            If Not Logos.ContainsKey(S.Number) Then Logos(S.Number) = DrawLogo(S)
+            Return New Answer With {.ContentType = "image/png", .Body = Logos(S.Number)}
+        End SyncLock
+    End Function
+
+    Private Function DrawLogo(S As Station) As Byte()
         Using Bmp As New Bitmap(64, 64)
             Using G As Graphics = Graphics.FromImage(Bmp)
                 G.Clear(Color.FromArgb(255, (S.Number * 67) Mod 200, (S.Number * 131) Mod 200, (S.Number * 29) Mod 200))
@@ -138,17 +148,22 @@ Public Module Catalogue
             End Using
             Using Ms As New MemoryStream()
                 Bmp.Save(Ms, ImageFormat.Png)
-                Return New Answer With {.ContentType = "image/png", .Body = Ms.ToArray()}
+                Return Ms.ToArray()
             End Using
         End Using
     End Function
 
-    'a short burst of an endless stream: silence in the station's content type
+    'an endless stream in the station's content type; MP3 stations send silent MPEG-1 Layer III
+    'frames (128 kbps, 44.1 kHz, mono: 417 bytes, side information and main data all zero)
     Private Function Stream(Path As String) As Answer
         Dim Number As Integer
         If Not Integer.TryParse(IO.Path.GetFileName(Path), Number) OrElse Number < 1 OrElse Number > Stations.Count Then Return Answer.NotFound()
-        Dim Mime As String = ShoutCast.MimeOf(Stations(Number - 1).Codec)
-        Return New Answer With {.ContentType = If(Mime.Length > 0, Mime, "application/octet-stream"), .Body = New Byte(16383) {}}
+        Dim S As Station = Stations(Number - 1)
+        Dim Frame(416) As Byte
+        If S.Codec = "MP3" Then
+            Frame(0) = &HFF : Frame(1) = &HFB : Frame(2) = &H90 : Frame(3) = &HC0
+        End If
+        Return New Answer With {.ContentType = ShoutCast.MimeOf(S.Codec), .Live = Frame}
     End Function
 
 End Module

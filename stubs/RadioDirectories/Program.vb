@@ -42,7 +42,6 @@ Module Program
         Dim Listeners As New List(Of TcpListener)
         For Each Entry In {Tuple.Create(HttpPort, False), Tuple.Create(HttpsPort, True)}
             Dim Listener As New TcpListener(IPAddress.Loopback, Entry.Item1)
-            Listener.Server.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
             Listener.Start()
             Listeners.Add(Listener)
             Dim Secure As Boolean = Entry.Item2
@@ -78,7 +77,9 @@ Module Program
             Catch ex As Exception
                 Return
             End Try
-            ThreadPool.QueueUserWorkItem(Sub() Serve(Client, Secure))
+            'a thread of its own, as a listener may stay for hours
+            Dim T As New Thread(Sub() Serve(Client, Secure)) With {.IsBackground = True}
+            T.Start()
         Loop
     End Sub
 
@@ -93,22 +94,40 @@ Module Program
                     Ssl.AuthenticateAsServer(Certificate, False, SslProtocols.Tls12, False)
                     Stream = Ssl
                 End If
-                Dim Req As Request = Request.Read(Stream, Secure)
+                Dim Req As Request = Request.Read(Stream)
                 If Req Is Nothing Then Return
                 Dim Ans As Answer = Catalogue.Handle(Req)
                 Say(Ans.Status & " " & If(Secure, "https://", "http://") & Req.Host & Req.Target)
                 Dim Head As String = "HTTP/1.1 " & Ans.Status & " " & If(Ans.Status = 200, "OK", "Error") & vbCrLf &
                                      "Content-Type: " & Ans.ContentType & vbCrLf &
-                                     "Content-Length: " & Ans.Body.Length & vbCrLf &
+                                     If(Ans.Live Is Nothing, "Content-Length: " & Ans.Body.Length & vbCrLf, "") &
                                      "Connection: close" & vbCrLf & vbCrLf
                 Dim HeadBytes As Byte() = Encoding.ASCII.GetBytes(Head)
                 Stream.Write(HeadBytes, 0, HeadBytes.Length)
-                If Req.Method <> "HEAD" Then Stream.Write(Ans.Body, 0, Ans.Body.Length)
+                If Req.Method = "HEAD" Then Return
+                Stream.Write(Ans.Body, 0, Ans.Body.Length)
                 Stream.Flush()
+                If Ans.Live IsNot Nothing Then Broadcast(Stream, Ans.Live)
             Catch ex As Exception
                 Say("ERROR " & ex.Message)
             End Try
         End Using
+    End Sub
+
+    'a live stream: a burst of two seconds, then one frame each 26 ms (1152 samples at 44.1 kHz)
+    'until the listener hangs up
+    Private Sub Broadcast(Stream As Stream, Frame As Byte())
+        Try
+            For I As Integer = 1 To 76
+                Stream.Write(Frame, 0, Frame.Length)
+            Next
+            Do
+                Stream.Write(Frame, 0, Frame.Length)
+                Stream.Flush()
+                Thread.Sleep(26)
+            Loop
+        Catch ex As IOException
+        End Try
     End Sub
 
 End Module
@@ -118,7 +137,6 @@ Public Class Request
     Public Target As String = ""
     Public Path As String = ""
     Public Host As String = ""
-    Public Secure As Boolean
     Public UserAgent As String = ""
     Public ReadOnly Query As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 
@@ -127,7 +145,7 @@ Public Class Request
         Return If(Query.TryGetValue(Name, Value), Value, "")
     End Function
 
-    Public Shared Function Read(Stream As Stream, Secure As Boolean) As Request
+    Public Shared Function Read(Stream As Stream) As Request
         'the head ends with an empty line; a GET has no body
         Dim Head As New List(Of Byte)
         Do
@@ -141,7 +159,7 @@ Public Class Request
         Dim Lines As String() = Encoding.ASCII.GetString(Head.ToArray()).Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
         Dim First As String() = Lines(0).Split(" "c)
         If First.Length < 2 Then Return Nothing
-        Dim R As New Request With {.Method = First(0).ToUpperInvariant(), .Target = First(1), .Secure = Secure}
+        Dim R As New Request With {.Method = First(0).ToUpperInvariant(), .Target = First(1)}
         For Each Line In Lines.Skip(1)
             Dim Colon As Integer = Line.IndexOf(":"c)
             If Colon <= 0 Then Continue For
@@ -172,6 +190,8 @@ Public Class Answer
     Public Status As Integer = 200
     Public ContentType As String = "text/plain"
     Public Body As Byte() = {}
+    'set for a live stream: this frame is sent again and again after Body
+    Public Live As Byte()
 
     Public Shared Function Text(Body As String, Optional ContentType As String = "text/plain; charset=utf-8", Optional Status As Integer = 200) As Answer
         Return New Answer With {.Status = Status, .ContentType = ContentType, .Body = Encoding.UTF8.GetBytes(Body)}

@@ -65,7 +65,6 @@ namespace Windows.Media
         public MediaPlaybackType DisplayedType { get; private set; } = MediaPlaybackType.Unknown;
         public MusicDisplayProperties DisplayedMusicProperties { get; private set; } = new MusicDisplayProperties();
         public RandomAccessStreamReference DisplayedThumbnail { get; private set; }
-        public int UpdateCount { get; private set; }
 
         public void Update()
         {
@@ -78,7 +77,6 @@ namespace Windows.Media
                 AlbumTitle = MusicProperties.AlbumTitle,
             };
             DisplayedThumbnail = Thumbnail;
-            UpdateCount++;
         }
 
         public void ClearAll()
@@ -91,12 +89,8 @@ namespace Windows.Media
 
     public sealed class SystemMediaTransportControls
     {
-        internal SystemMediaTransportControls(IntPtr windowHandle)
-        {
-            WindowHandle = windowHandle;
-        }
+        internal SystemMediaTransportControls() { }
 
-        public IntPtr WindowHandle { get; }
         public SystemMediaTransportControlsDisplayUpdater DisplayUpdater { get; } = new SystemMediaTransportControlsDisplayUpdater();
 
         public bool IsEnabled { get; set; }
@@ -153,7 +147,7 @@ namespace Windows.Media
             {
                 if (!ByWindow.TryGetValue(windowHandle, out var controls))
                 {
-                    controls = new SystemMediaTransportControls(windowHandle);
+                    controls = new SystemMediaTransportControls();
                     ByWindow.Add(windowHandle, controls);
                 }
                 return controls;

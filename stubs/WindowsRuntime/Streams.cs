@@ -6,8 +6,6 @@ namespace Windows.Storage.Streams
 {
     public interface IRandomAccessStream : IDisposable
     {
-        ulong Size { get; }
-        Stream AsStream();
     }
 
     // A random-access stream over a .NET stream, as AsRandomAccessStream gives it.
@@ -19,10 +17,6 @@ namespace Windows.Storage.Streams
         {
             Inner = inner ?? throw new ArgumentNullException(nameof(inner));
         }
-
-        public ulong Size => (ulong)Inner.Length;
-
-        public Stream AsStream() => Inner;
 
         public void Dispose() => Inner.Dispose();
     }

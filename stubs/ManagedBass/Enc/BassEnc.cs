@@ -32,7 +32,10 @@ namespace ManagedBass.Enc
         }
 
         /// <summary>Starts a copy of the channel's data to FileName when the channel is of one of the Accepted types.</summary>
-        internal static int Start(int Handle, EncodeFlags Flags, string FileName, params ChannelType[] Accepted)
+        internal static int Start(int Handle, EncodeFlags Flags, string FileName, params ChannelType[] Accepted) => Start(Handle, Flags, FileName, null, Accepted);
+
+        /// <summary>FirstFrame, when given, finds where the first whole frame starts in a block; data before it is left out.</summary>
+        internal static int Start(int Handle, EncodeFlags Flags, string FileName, Func<byte[], int, int> FirstFrame, params ChannelType[] Accepted)
         {
             Channel C = Bass.Find(Handle);
             if (C == null) return 0;
@@ -41,7 +44,7 @@ namespace ManagedBass.Enc
             try { File = new FileStream(FileName, FileMode.Create, FileAccess.Write, FileShare.Read); }
             catch (Exception) { Bass.LastError = Errors.Create; return 0; }
             int EncHandle;
-            var E = new Encoder(C, File);
+            var E = new Encoder(C, File, FirstFrame);
             lock (Encoders)
             {
                 EncHandle = _nextEncoder++;
@@ -56,17 +59,29 @@ namespace ManagedBass.Enc
         {
             readonly Channel Source;
             FileStream File;
+            Func<byte[], int, int> FirstFrame;
 
-            public Encoder(Channel Source, FileStream File)
+            public Encoder(Channel Source, FileStream File, Func<byte[], int, int> FirstFrame)
             {
                 this.Source = Source;
                 this.File = File;
+                this.FirstFrame = FirstFrame;
                 Source.Audio += Write;
             }
 
             void Write(byte[] Buffer, int Length)
             {
-                lock (this) File?.Write(Buffer, 0, Length);
+                lock (this)
+                {
+                    int Start = 0;
+                    if (FirstFrame != null)
+                    {
+                        Start = FirstFrame(Buffer, Length);
+                        if (Start < 0) return;
+                        FirstFrame = null;
+                    }
+                    File?.Write(Buffer, Start, Length - Start);
+                }
             }
 
             public void Close()

@@ -1,0 +1,436 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Reflection
+Imports System.Runtime.InteropServices
+Imports System.Threading
+Imports Tray_Streamer
+
+''' <summary>
+''' The settings window, popup, stream info, language, theme and help menu, reached from FrmMain as
+''' the user reaches them, each test in a program folder of its own. A timer plays the user: it
+''' acts on the forms that open and answers their message boxes. The program's own server is
+''' reached through a proxy on a closed local port, so nothing leaves the machine.
+''' </summary>
+Public Class SettingsWindowTests
+    Implements IDisposable
+
+    <DllImport("__Internal", CharSet:=CharSet.Ansi)>
+    Private Shared Function mono_runtime_set_main_args(Argc As Integer, Argv As String()) As Integer
+    End Function
+
+    Private ReadOnly Folder As String
+    Private ReadOnly OldArgs As String()
+    Private ReadOnly OldContext As SynchronizationContext
+    Private ReadOnly OldProxy As IWebProxy
+    Private ReadOnly OldPath As String
+    Private ReadOnly Opened As String
+    Private ReadOnly Players As New List(Of System.Windows.Forms.Timer)
+    ' Texts of the message boxes the player answered
+    Private ReadOnly Messages As New List(Of String)
+
+    Public Sub New()
+        OldContext = SynchronizationContext.Current
+        SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
+        OldArgs = Environment.GetCommandLineArgs()
+        Folder = Path.Combine(Path.GetTempPath(), "ts_set_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Folder)
+        Dim Args As String() = CType(OldArgs.Clone(), String())
+        Args(0) = Path.Combine(Folder, "TrayStreamer.exe")
+        mono_runtime_set_main_args(Args.Length, Args)
+        modTS.dbdata = Nothing
+        modTS.dbuser = Nothing
+        modTS.ProgSettings = Nothing
+        modTS.UserSettings = Nothing
+        Assert.True(ts_db.CheckDbOnStartup())
+        modTS.Station = New StationDataSmall
+        ModLanguage.SetLanguage("en")
+
+        ' The desktop opener: a script that notes what it was asked to open
+        Opened = Path.Combine(Folder, "opened.txt")
+        Dim Bin = Path.Combine(Folder, "bin")
+        Directory.CreateDirectory(Bin)
+        File.WriteAllText(Path.Combine(Bin, "xdg-open"), "#!/bin/sh" & vbLf & "echo ""$1"" >> '" & Opened & "'" & vbLf)
+        Process.Start("chmod", "+x '" & Path.Combine(Bin, "xdg-open") & "'").WaitForExit()
+        OldPath = Environment.GetEnvironmentVariable("PATH")
+        Environment.SetEnvironmentVariable("PATH", Bin & ":" & OldPath)
+
+        OldProxy = WebRequest.DefaultWebProxy
+        WebRequest.DefaultWebProxy = New WebProxy("http://127.0.0.1:" & ClosedPort())
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each Player In Players
+            Player.Dispose()
+        Next
+        For Each Frm In Application.OpenForms.Cast(Of Form).Where(Function(f) TypeOf f IsNot FrmMain).ToList
+            Frm.Dispose()
+        Next
+        ModLanguage.SetLanguage("en")
+        WebRequest.DefaultWebProxy = OldProxy
+        Environment.SetEnvironmentVariable("PATH", OldPath)
+        mono_runtime_set_main_args(OldArgs.Length, OldArgs)
+        SynchronizationContext.SetSynchronizationContext(OldContext)
+        Try
+            Directory.Delete(Folder, True)
+        Catch
+        End Try
+    End Sub
+
+    Private Shared ReadOnly Property Main As FrmMain
+        Get
+            Return Tray_Streamer.My.MyProject.Forms.FrmMain
+        End Get
+    End Property
+
+    Private Shared Function ClosedPort() As Integer
+        Dim Listener As New TcpListener(IPAddress.Loopback, 0)
+        Listener.Start()
+        Dim Port = CType(Listener.LocalEndpoint, IPEndPoint).Port
+        Listener.Stop()
+        Return Port
+    End Function
+
+    Private Shared Function CallPrivate(Target As Object, Name As String, ParamArray Args As Object()) As Object
+        Return Target.GetType().GetMethod(Name, BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.Public).Invoke(Target, Args)
+    End Function
+
+    ''' <summary>
+    ''' Plays the user while the program runs: every message box gets Reply (its text is kept in
+    ''' Messages), and each form of type T gets Act once, in the order given.
+    ''' </summary>
+    Private Sub Play(Reply As DialogResult, ParamArray Acts As Action(Of Form)())
+        Dim Todo As New Queue(Of Action(Of Form))(Acts)
+        Dim Done As New HashSet(Of Form)
+        Dim Player As New System.Windows.Forms.Timer With {.Interval = 50}
+        AddHandler Player.Tick,
+            Sub()
+                For Each Frm As Form In Application.OpenForms.Cast(Of Form).ToList
+                    If Not Frm.Visible OrElse Done.Contains(Frm) Then Continue For
+                    Dim TextField = Frm.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+                    If TextField IsNot Nothing Then
+                        Done.Add(Frm)
+                        Messages.Add(CStr(TextField.GetValue(Frm)))
+                        Frm.DialogResult = Reply
+                    ElseIf Todo.Count > 0 AndAlso Frm IsNot Main AndAlso TypeOf Frm IsNot FrmPopupWindow Then
+                        ' Taken from the queue first: the act may open a box, and the ticks go on
+                        ' inside its modal loop.
+                        Done.Add(Frm)
+                        Todo.Dequeue()(Frm)
+                    End If
+                Next
+            End Sub
+        Players.Add(Player)
+        Player.Start()
+    End Sub
+
+    Private Shared Function WaitFor(Check As Func(Of Boolean), Optional Ms As Integer = 5000) As Boolean
+        Dim Watch = Stopwatch.StartNew
+        While Not Check() AndAlso Watch.ElapsedMilliseconds < Ms
+            Application.DoEvents()
+            Thread.Sleep(20)
+        End While
+        Return Check()
+    End Function
+
+    Private Function OpenedPaths() As String()
+        Return If(File.Exists(Opened), File.ReadAllLines(Opened), New String() {})
+    End Function
+
+    Private Shared Function IconBytes(Ico As Icon) As Byte()
+        Using Bmp = Ico.ToBitmap, Stream As New MemoryStream
+            Bmp.Save(Stream, Imaging.ImageFormat.Png)
+            Return Stream.ToArray
+        End Using
+    End Function
+
+    Private Shared Sub AddCatalogStation(Id As String, Name As String, Website As String)
+        modTS.dbdata.Insert("tblStations", "'StationId','StationName','location','wUrl','sUrl','StationType','StationDes','StationState','StationLastUpdate'",
+                            New Dictionary(Of Integer, List(Of String)) From {{0, New List(Of String) From {Id, Name, "", Website, "http://127.0.0.1/" & Id, "1", "", "1", "1"}}}, Nothing)
+    End Sub
+
+    <Fact>
+    Public Sub CtrlPOpensEveryPanelAndTheMainWindowAppliesWhatWasSaved()
+        Dim Shown As New List(Of Panel)
+        Dim SavedAndClosed As Boolean = False
+        Play(DialogResult.OK,
+             Sub(Frm)
+                 Dim S = DirectCast(Frm, FrmSettings)
+                 Dim Panels = {S.PnlGeneral, S.PnlVisuals, S.PnlVisualsExt, S.PnlRecording, S.PnlSoundcard, S.PnlHotkeys, S.PnlProfiles, S.PnlBackup, S.PnlDb}
+                 For i = 0 To S.ListBox1.Items.Count - 1
+                     S.ListBox1.SelectedIndex = i
+                     Shown.AddRange(Panels.Where(Function(p) p.Visible))
+                 Next
+                 S.CbDarkMode.SelectedIndex = 1
+                 S.chkInfobar.Checked = True
+                 S.CbMediaControls.Checked = True
+                 S.txtGenProxy.Text = "127.0.0.1:3128"
+                 S.cbGenLogin.Checked = True
+                 S.tbLPMI.Value = 30
+                 S.btnSave.PerformClick()
+                 SavedAndClosed = Not S.btnSave.Enabled AndAlso S.btnCancel.Text = "&Close"
+                 S.btnCancel.PerformClick()
+             End Sub)
+
+        CallPrivate(Main, "KeyPressings", New KeyPressEventArgs(ChrW(16)))
+
+        Assert.Equal(9, Shown.Count)
+        Assert.Equal(9, Shown.Distinct.Count)
+        Assert.True(SavedAndClosed)
+        Assert.Equal(1, modTS.UserSettings.GetInteger("DarkMode", 0))
+        Assert.True(modTS.UserSettings.GetBoolean("Infobar", False))
+        Assert.Equal("127.0.0.1:3128", modTS.UserSettings.GetString("Proxy", ""))
+        Assert.True(modTS.UserSettings.GetBoolean("StartLogin", False))
+        Assert.Equal(30, modTS.UserSettings.GetInteger("LastPlayedList", 50))
+        ' On close the main window takes the dark theme and publishes to the media controls
+        Assert.Equal(DarkMode.COL_DARK_BG, Main.BackColor)
+        Assert.NotNull(GetType(FrmMain).GetField("_MediaControl", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Main))
+        Assert.True(Main.mnuConfig.Enabled)
+        Assert.Empty(Messages)
+
+        ' Put the light theme and the media controls back for the tests after this one
+        modTS.UserSettings.SetValue("DarkMode", 0)
+        modTS.UserSettings.SetValue("MediaControls", False)
+        Main.RefreshTheme()
+        CallPrivate(Main, "RefreshMediaControl")
+    End Sub
+
+    <Fact>
+    Public Sub CancelDiscardsTheChangesAndTheTrayIconFollowsTheColour()
+        Dim Preview As Byte() = Nothing
+        Dim Reverted As Boolean = False
+        Play(DialogResult.OK,
+             Sub(Frm)
+                 Dim S = DirectCast(Frm, FrmSettings)
+                 S.cbIconColor.SelectedIndex = 1
+                 Preview = IconBytes(Main.NotifyIcon1.Icon)
+                 S.chkGenPopup.Checked = True
+                 S.btnCancel.PerformClick()
+                 Reverted = S.cbIconColor.SelectedIndex = 0 AndAlso Not S.chkGenPopup.Checked AndAlso Not S.btnSave.Enabled
+                 S.btnCancel.PerformClick()
+             End Sub)
+
+        CallPrivate(Main, "MnuConfig_Click", Main.mnuConfig, EventArgs.Empty)
+
+        Assert.Equal(IconBytes(Tray_Streamer.My.Resources.radio_o32), Preview)
+        Assert.True(Reverted)
+        Assert.Equal(IconBytes(Tray_Streamer.My.Resources.radio_bg32), IconBytes(Main.NotifyIcon1.Icon))
+        Assert.Equal(0, modTS.UserSettings.GetInteger("Icon", 0))
+        Assert.False(modTS.UserSettings.GetBoolean("Popup", False))
+    End Sub
+
+    <Fact>
+    Public Sub ARecordFolderThatIsGoneAsksForANewOne()
+        modTS.UserSettings.SetValue("RecordDir", Path.Combine(Folder, "gone"))
+        Play(DialogResult.No, Sub(Frm) Frm.Close())
+
+        CallPrivate(Main, "MnuConfig_Click", Main.mnuConfig, EventArgs.Empty)
+
+        Assert.Equal({"Your recording directory doesn't exists any more, would you like to set a new directory?"}, Messages)
+        Assert.Equal(Path.Combine(Folder, "gone"), modTS.UserSettings.GetString("RecordDir", ""))
+    End Sub
+
+    <Fact>
+    Public Sub PopupTestShowsStationAndTitleInTheInfoBarColours()
+        ' FrmMain's Load shows the popup once; it hides itself until a title comes
+        Dim Popup = Tray_Streamer.My.MyProject.Forms.FrmPopupWindow
+        Popup.Show()
+        Application.DoEvents()
+        modTS.UserSettings.SetValue("Infobar", True)
+        modTS.UserSettings.SetValue("IbTxtCol", Color.Lime.ToArgb)
+        modTS.UserSettings.SetValue("NotOnTop", True)
+        modTS.Streaminfo.Station = "Test Radio"
+        modTS.Streaminfo.Title = "Test Radio: Artist - Song"
+        Dim PopupShown As Boolean = False
+        Play(DialogResult.OK,
+             Sub(Frm)
+                 DirectCast(Frm, FrmSettings).BtnPopupTest.PerformClick()
+                 PopupShown = Popup.Visible
+                 Frm.Close()
+             End Sub)
+
+        CallPrivate(Main, "MnuConfig_Click", Main.mnuConfig, EventArgs.Empty)
+
+        Assert.True(PopupShown)
+        Dim Field = Function(Name As String) GetType(FrmPopupWindow).GetField(Name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Popup)
+        Assert.Equal("Test Radio", CStr(Field("_Station")))
+        Assert.Equal("Artist - Song", CStr(Field("_Title")))
+        Assert.Equal(Color.Lime.ToArgb, DirectCast(Field("_TextColor"), SolidBrush).Color.ToArgb)
+        Assert.False(Popup.TopMost)
+        ' A click on the popup hides it
+        CallPrivate(Popup, "PbTitle_Click", Popup.PbTitle, EventArgs.Empty)
+        Assert.False(Popup.Visible)
+    End Sub
+
+    <Fact>
+    Public Sub DeskbandClientGetsTheInfoBarMessages()
+        Dim Received As New List(Of String)
+        Using Frm As New FrmMain()
+            CallPrivate(Frm, "StartPipeServer")
+            Dim Server = DirectCast(GetType(FrmMain).GetField("_PipeServer", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Frm), NamedPipes.Server)
+            Try
+                Assert.True(Server.IsRunning, Server.LastStatusMessage)
+                Using Client As New NamedPipes.Client("TrayStreamer" & VersionX(True), "<PIPE_SECRET>")
+                    AddHandler Client.MessageReceived, Sub(Msg) Received.Add(Msg)
+                    Client.Start()
+                    Assert.True(WaitFor(Function() Received.Count >= 1))
+                    Assert.Equal("UpdateDeskBand=Tray Streamer=stopped", Received(0))
+
+                    modTS.UserSettings.SetValue("Infobar", True)
+                    modTS.UserSettings.SetValue("IbTxtCol", Color.Red.ToArgb)
+                    modTS.Streaminfo.Station = "Test Radio"
+                    modTS.Streaminfo.Title = "Test Radio: Artist - Song"
+                    Frm.UpdateDeskband()
+                    Assert.True(WaitFor(Function() Received.Count >= 2))
+                    Assert.Equal("SetVisible=True\SetTextColor=" & Color.Red.ToArgb & "\SetShadowColor=0\ShowShadow=False\Filter=False\UpdateDeskBand=Test Radio=Artist - Song", Received(1))
+                    Client.Stop()
+                End Using
+            Finally
+                Server.Stop()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StreamInfoTogglesRawTagsCopiesOneOpensTheSiteAndReportsTheStation()
+        AddCatalogStation("12", "Catalog Radio", "http://127.0.0.1/catalog")
+        modTS.Station.StationId = 12
+        Main.mnuStreamInfo.PerformClick()
+        Dim Info = Tray_Streamer.My.MyProject.Forms.FrmStreamInfo
+        Try
+            Assert.True(Info.Visible)
+            Info.Refresh_Info({"icy-name: Catalog Radio", "StreamTitle='Artist - Song';"})
+            Dim Narrow = Info.Width
+            Info.cbRawInfo.Checked = True
+            Assert.Equal(Narrow * 2, Info.Width)
+            Info.lbRawInfo.SelectedIndex = 1
+            CallPrivate(Info, "LbRawInfo_DoubleClick", Info.lbRawInfo, EventArgs.Empty)
+            Assert.Equal("StreamTitle='Artist - Song';", Clipboard.GetText())
+
+            Info.BtnWebsite.PerformClick()
+            Assert.True(WaitFor(Function() OpenedPaths.Length > 0))
+            Assert.Equal({"http://127.0.0.1/catalog"}, OpenedPaths)
+
+            ' The own server can't be reached: the report ends in its error message
+            Play(DialogResult.Yes)
+            Info.btnRapport.PerformClick()
+            Assert.Equal(2, Messages.Count)
+            Assert.Equal("You want to report Catalog Radio as problematic?", Messages(0))
+            Assert.StartsWith("There has been a problem with adding your report about the station 'Catalog Radio' to the queue:", Messages(1))
+        Finally
+            Info.Close()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ALanguageFileTranslatesAndUntranslatedTextsAreWrittenAtExit()
+        Directory.CreateDirectory(Path.Combine(Folder, "Languages"))
+        File.WriteAllLines(Path.Combine(Folder, "Languages", "de.lng"), {"; Name=Deutsch", "General=Allgemein", "Database=Datenbank"})
+        Dim Navigation As String() = Nothing
+        Play(DialogResult.OK,
+             Sub(Frm)
+                 Dim S = DirectCast(Frm, FrmSettings)
+                 S.CbLanguage.SelectedItem = S.CbLanguage.Items.Cast(Of ModLanguage.LanguageInfo).Single(Function(l) l.Name = "Deutsch")
+                 S.btnSave.PerformClick()
+                 Navigation = S.ListBox1.Items.Cast(Of String).ToArray
+                 S.btnCancel.PerformClick()
+             End Sub)
+        Try
+            CallPrivate(Main, "MnuConfig_Click", Main.mnuConfig, EventArgs.Empty)
+
+            Assert.Equal("de", modTS.UserSettings.GetString("Language", ""))
+            Assert.Equal("Allgemein", Navigation(0))
+            Assert.Equal("Datenbank", Navigation(8))
+            Assert.Equal("Visuals", Navigation(1))
+            ' What FrmMain's FormClosing does at exit
+            ModLanguage.SaveMissing()
+            Dim Missing = File.ReadAllLines(Path.Combine(Folder, "Languages", "missing_de.txt"))
+            Assert.Contains("Visuals=Visuals", Missing)
+            Assert.DoesNotContain("General=General", Missing)
+        Finally
+            ModLanguage.SetLanguage("en")
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub WithoutLanguageFilesTheProgramRunsInEnglish()
+        ModLanguage.SetLanguage("")
+        Assert.Equal("en", ModLanguage.CurrentLanguage)
+        Assert.Equal({"English"}, ModLanguage.AvailableLanguages().Select(Function(l) l.Name))
+        Assert.Equal("General", ModLanguage.T("General"))
+        ModLanguage.SaveMissing()
+        Assert.False(Directory.Exists(Path.Combine(Folder, "Languages")))
+    End Sub
+
+    <Fact>
+    Public Sub HistoryOpensTheShippedFileThroughTheDesktopOpener()
+        ' The file ships beside the program; FrmMain's Load marks this build a beta
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Tray Streamer_history_beta.txt"), Path.Combine(Folder, "Tray Streamer_history_beta.txt"))
+        modInfo.BETA = True
+
+        Main.mnuHelpHistory.PerformClick()
+
+        Assert.True(WaitFor(Function() OpenedPaths.Length > 0))
+        Assert.Equal({Path.Combine(Folder, "Tray Streamer_history_beta.txt")}, OpenedPaths)
+    End Sub
+
+    <Fact>
+    Public Sub LogFilesOpensTheProgramFolderWithItsLogs()
+        Main.mnuHelpLogfiles.PerformClick()
+
+        Assert.True(WaitFor(Function() OpenedPaths.Length > 0))
+        Assert.Equal({Folder}, OpenedPaths)
+    End Sub
+
+    <Fact>
+    Public Sub AboutShowsTheInfoBox()
+        Dim Title As String = Nothing
+        Play(DialogResult.OK, Sub(Frm)
+                                  Title = DirectCast(Frm, FrmInfo).lblTitle.Text
+                                  DirectCast(Frm, FrmInfo).btnClose.PerformClick()
+                              End Sub)
+
+        Main.mnuHelpAbout.PerformClick()
+
+        Assert.Equal(Tray_Streamer.My.MyProject.Application.Info.Title, Title)
+    End Sub
+
+    <Fact>
+    Public Sub BugReportChecksItsFieldsAndEndsInTheServerError()
+        Main.mnuHelpBug.PerformClick()
+        Dim Bug = Tray_Streamer.My.MyProject.Forms.FrmBugRapport
+        Try
+            ' Slips: a short description, then a bad e-mail address
+            Bug.txtEmail.Text = "me@example.com"
+            Bug.txtProblem.Text = "It stops"
+            Assert.False(Bug.btnSend.Enabled)
+            Bug.txtProblem.Text = "It stops after a minute of play"
+            Bug.txtEmail.Text = "me@"
+            Assert.False(Bug.btnSend.Enabled)
+            Assert.Equal(Color.LightCoral, Bug.txtEmail.BackColor)
+
+            Bug.txtEmail.Text = "me@example.com"
+            Assert.True(Bug.btnSend.Enabled)
+            Play(DialogResult.Yes)
+            Bug.btnSend.PerformClick()
+            Assert.Single(Messages)
+            Assert.StartsWith("Return: ERR: ", Messages(0))
+            ' The text stays for another try, so closing asks first
+            Assert.Equal("It stops after a minute of play", Bug.txtProblem.Text)
+            Bug.Close()
+            Assert.Equal("Inputted data will be removed, continu?", Messages(1))
+        Finally
+            Bug.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub StartAtLoginWritesTheRunEntry()
+        Using Run = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Run")
+            CallPrivate(Main, "SetRunAtLogin", True)
+            Assert.Equal(Application.ExecutablePath, CStr(Run.GetValue("Tray Streamer")))
+            CallPrivate(Main, "SetRunAtLogin", False)
+            Assert.Null(Run.GetValue("Tray Streamer"))
+        End Using
+    End Sub
+
+End Class

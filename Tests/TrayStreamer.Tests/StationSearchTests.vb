@@ -1,0 +1,221 @@
+Imports System.Runtime.InteropServices
+Imports Tray_Streamer
+
+' The online station search against the stand-in directories of stubs/RadioDirectories. Their
+' host names reach 127.0.0.1 through /etc/hosts and Mono trusts the stand-in's certificate
+' authority, both made by stubs/RadioDirectories/setup.sh (root); the stand-in listens on ports
+' 80 and 443.
+Public Class StationSearchTests
+    Implements IClassFixture(Of StationSearchTests.Directories), IDisposable
+
+    Private Const DevId As String = "sc-test-key"
+
+    ''' <summary>
+    ''' The stand-in directories as a child process, stopped with the test class. Its ports are
+    ''' fixed, so a stand-in that another test run on this machine started already is used instead.
+    ''' </summary>
+    Public NotInheritable Class Directories
+        Implements IDisposable
+
+        Private ReadOnly Proc As Diagnostics.Process
+
+        Public Sub New()
+            Dim Exe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "RadioDirectories.exe")
+            Dim Info As New Diagnostics.ProcessStartInfo With {.UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True, .RedirectStandardError = True}
+            Info.FileName = Diagnostics.Process.GetCurrentProcess().MainModule.FileName
+            Info.Arguments = """" & Exe & """ --devid " & DevId & " --stdin"
+            Proc = Diagnostics.Process.Start(Info)
+            Dim Ready As New Threading.ManualResetEventSlim(False)
+            AddHandler Proc.OutputDataReceived, Sub(s, e) If e.Data Is Nothing OrElse e.Data = "READY" Then Ready.Set()
+            Proc.BeginOutputReadLine()
+            Assert.True(Ready.Wait(15000), "the stand-in directories did not start")
+            If Proc.WaitForExit(200) Then
+                Dim Err As String = Proc.StandardError.ReadToEnd()
+                Assert.True(Err.Contains("Address already in use") AndAlso Answers(), "the stand-in directories did not start: " & Err)
+            End If
+        End Sub
+
+        Private Shared Function Answers() As Boolean
+            Using Client As New Net.WebClient()
+                Return Client.DownloadString("http://api.shoutcast.com/legacy/Top500?limit=1&k=" & DevId).Contains("<stationlist>")
+            End Using
+        End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Try
+                If Not Proc.HasExited Then Proc.StandardInput.Close()
+                If Not Proc.WaitForExit(5000) Then Proc.Kill()
+            Catch ex As InvalidOperationException
+            End Try
+            Proc.Dispose()
+        End Sub
+    End Class
+
+    <DllImport("__Internal", CharSet:=CharSet.Ansi)>
+    Private Shared Function mono_runtime_set_main_args(Argc As Integer, Argv As String()) As Integer
+    End Function
+
+    Private ReadOnly Folder As String
+    Private ReadOnly OldArgs As String()
+
+    ' Each test gets a program folder of its own (Application.StartupPath under Mono is the folder
+    ' of the first command-line argument) and an empty directory cache.
+    Public Sub New(Stand As Directories)
+        ' The log file stays where the runner keeps it.
+        modTS.Logging.WriteLine("StationSearchTests")
+        OldArgs = Environment.GetCommandLineArgs()
+        Folder = Path.Combine(Path.GetTempPath(), "ts_search_" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(Folder)
+        Dim Args As String() = CType(OldArgs.Clone(), String())
+        Args(0) = Path.Combine(Folder, "TrayStreamer.exe")
+        mono_runtime_set_main_args(Args.Length, Args)
+        Dim Cache As New TuneInDirectory()
+        Cache.FlushCache()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        mono_runtime_set_main_args(OldArgs.Length, OldArgs)
+        modTS.dbdata = Nothing
+        modTS.dbuser = Nothing
+        modTS.ProgSettings = Nothing
+        modTS.UserSettings = Nothing
+        Try
+            Directory.Delete(Folder, True)
+        Catch
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TuneInKeywordSearchAppliesTheBitrateAndNamesTheGenres()
+        Dim TuneIn As New TuneInDirectory()
+
+        Dim Found = TuneIn.GetStationsByKeyword("harbour", 100)
+
+        Assert.True(TuneIn.GetLastResponse.IsOk, TuneIn.GetLastResponse.ToString())
+        ' Harbour Jazz Club sends 48 kbps
+        Assert.Equal({"Harbour Rock Radio", "Deep House Harbour"}, Found.Select(Function(S) S.Name))
+        Assert.Equal({"Classic Rock"}, Found(0).Genres)
+        Assert.Equal("http://opml.radiotime.com/Tune.ashx?id=s20001", Found(0).Stream)
+    End Sub
+
+    <Fact>
+    Public Sub RadioBrowserGenreSearchChecksItsCertificateApartFromThePin()
+        ' Http_Request pins the program's own server for the whole process; radio-browser's
+        ' certificate is not that one.
+        Assert.StartsWith("ERR", modUpdate.Http_Request("https://all.api.radio-browser.info/xml/tags"))
+        Dim Browser As New RadioBrowserDirectory()
+
+        Dim Tags = Browser.GetGenres(5).Select(Function(G) G.Name).ToList()
+        Dim Found = Browser.Search(New RadioBrowserDirectory.SearchFilter With {.Name = "jazz", .TagList = New List(Of String) From {"jazz", "bebop"}, .BitrateMin = 64}, True)
+
+        Assert.Equal({"rock", "jazz", "electronic"}, Tags)
+        Assert.Equal({"Bebop Corner Jazz"}, Found.Select(Function(S) S.Name))
+    End Sub
+
+    <Fact>
+    Public Sub ShoutCastSearchNeedsTheDevIdAndFiltersTheMediaType()
+        Dim ShoutCast As New ShoutCastDirectory()
+        Assert.Empty(ShoutCast.GetStationsByKeyword("jazz"))
+        Assert.False(ShoutCast.IsAvailable)
+        ShoutCast.SetDevId("not-" & DevId)
+        Assert.Empty(ShoutCast.GetStationsByKeyword("jazz"))
+        Assert.Equal("401: ShoutCast: Invalid devId", ShoutCast.GetLastResponse.ToString())
+        ShoutCast.SetDevId(DevId)
+
+        Dim Found = ShoutCast.GetStationsByKeyword("jazz", 0, RadioMediaType.AAC)
+        Dim Jazz As RadioGenre = ShoutCast.GetPrimaryGenres().Single(Function(G) G.Name = "Jazz")
+        Dim Subgenres As List(Of RadioGenre) = ShoutCast.GetSecondaryGenres().ToList()
+
+        ' most listeners first
+        Assert.Equal({"Blue Note Lounge Jazz", "Harbour Jazz Club"}, Found.Select(Function(S) S.Name))
+        Assert.Equal({"Jazz", "Smooth Jazz"}, Found(0).Genres)
+        Assert.Equal("http://yp.shoutcast.com/sbin/tunein-station.pls?id=99007", Found(0).Stream)
+        Assert.True(Jazz.HasChildren)
+        Assert.Equal({"Smooth Jazz", "Bebop"}, Subgenres.Where(Function(G) G.ParentId = Jazz.Id).Select(Function(G) G.Name))
+    End Sub
+
+    <Fact>
+    Public Sub TooShortAKeywordShowsTheFormsMessage()
+        Using Search As New FrmStationSearch()
+            Search.Show()
+            Search.txtFind.Text = "jazz"
+            Search.RbSearchTuneIn.Checked = True
+            Search.txtFind.Text = "jaz"
+
+            Dim Texts = Closing(Sub() Search.BtnSearch.PerformClick())
+
+            Assert.Equal({"Station to find has not enough letters please add more"}, Texts)
+            Assert.Equal(0, Search.LvStations.Items.Count)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CatalogueSearchWithoutItsServerShowsTheError()
+        Using Search As New FrmStationSearch()
+            Search.Show()
+
+            Dim Texts = Closing(Sub() Search.FindStationOnZENDEDOR("jazz radio"))
+
+            Assert.Equal({"There has been an error, please try again later"}, Texts)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DoubleClickOnAResultPlaysItAndAddsItToTheFavourites()
+        Assert.True(ts_db.CheckDbOnStartup())
+        Dim StartedId As Integer = 0
+        AddHandler Tray_Streamer.My.MyProject.Forms.FrmMain.Player.Started, Sub(Id) StartedId = Id
+        Using Search As New FrmStationSearch()
+            Search.Show()
+            Search.txtFind.Text = "harbour rock"
+            Search.RbSearchTuneIn.Checked = True
+            Assert.Empty(Closing(Sub() Search.BtnSearch.PerformClick()))
+            Dim Row As ListViewItem = Search.LvStations.Items.Cast(Of ListViewItem).Single()
+            Assert.Equal("Harbour Rock Radio", Row.Text)
+            Assert.True(WaitFor(Function() Not Search.BgwLogos.IsBusy), "the logos did not come")
+            Row.Selected = True
+            Assert.NotNull(Search.PbLogo.Image)
+
+            ' what a double-click on the row raises
+            Dim DoubleClick = GetType(Control).GetMethod("OnMouseDoubleClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+            Assert.Empty(Closing(Sub() DoubleClick.Invoke(Search.LvStations, {New MouseEventArgs(MouseButtons.Left, 2, 10, 10, 0)})))
+
+            Dim ShoutId As Object = modTS.dbuser.GetValue("tblShoutCast", "sUrl", "http://opml.radiotime.com/stream/1", "ShoutId")
+            Dim FavoriteId As Integer = CInt(modTS.dbuser.GetValue("SELECT Id FROM tblFavoritesLink WHERE ShoutId=" & CInt(ShoutId), Nothing))
+            Assert.True(FavoriteId > 0)
+            Dim Started As Boolean = False
+            Dim Texts = Closing(Sub() Started = WaitFor(Function() StartedId = -FavoriteId))
+            Assert.True(Started, "the player did not start the favourite: " & String.Join(" / ", Texts))
+        End Using
+    End Sub
+
+    ''' <summary>Runs Work and closes each message box it opens. Returns their texts.</summary>
+    Private Shared Function Closing(Work As Action) As List(Of String)
+        Dim Texts As New List(Of String)
+        Using Tick As New Timer With {.Interval = 50}
+            AddHandler Tick.Tick,
+                Sub()
+                    For Each Box As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                        Dim TextField = Box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+                        If TextField Is Nothing OrElse Not Box.Visible Then Continue For
+                        Texts.Add(CStr(TextField.GetValue(Box)))
+                        Box.DialogResult = DialogResult.OK
+                    Next
+                End Sub
+            Tick.Start()
+            Work()
+        End Using
+        Return Texts
+    End Function
+
+    Private Shared Function WaitFor(Condition As Func(Of Boolean)) As Boolean
+        Dim Until As Date = Date.UtcNow.AddSeconds(15)
+        While Not Condition()
+            If Date.UtcNow > Until Then Return False
+            Application.DoEvents()
+            Threading.Thread.Sleep(20)
+        End While
+        Return True
+    End Function
+
+End Class
