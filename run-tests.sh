@@ -17,6 +17,8 @@ CODE=${PIPESTATUS[0]}
 read -r TOTAL BAD SKIP < <(grep -oE "Total: [0-9]+, Errors: [0-9]+, Failed: [0-9]+, Skipped: [0-9]+" "$OUT" |
   awk -F'[:,] *' '{t+=$2; b+=$4+$6; s+=$8} END {print t+0, b+0, s+0}')
 rm -f "$OUT"
+PASSED=$((TOTAL - BAD - SKIP))
+# A runner that ends without its summary counts as a failure.
 [ "$TOTAL" -gt 0 ] || BAD=$((BAD + 1))
-echo "$((TOTAL - BAD - SKIP)) passed, $BAD failed"
+echo "$PASSED passed, $BAD failed"
 [ "$CODE" -eq 0 ] && [ "$BAD" -eq 0 ]

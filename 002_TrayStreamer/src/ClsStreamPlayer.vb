@@ -31,7 +31,8 @@ Public Class ClsStreamPlayer
     ' A stream that stays stalled this long is given up, as is one that has stopped.
     Private Const StallLimitSeconds As Integer = 10
 
-    Private Ui As SynchronizationContext = SynchronizationContext.Current
+    Private Ui As SynchronizationContext
+    Private UiThreadId As Integer = -1
     Private Generation As Integer = 0
     Private _State As PlayerState = PlayerState.Stopped
     Private _Handle As Integer = 0
@@ -112,7 +113,7 @@ Public Class ClsStreamPlayer
     ''' StationId 0 replays the current station.
     ''' </summary>
     Public Sub Start(StationId As Integer)
-        If SynchronizationContext.Current IsNot Nothing Then Ui = SynchronizationContext.Current
+        TakeUiThread()
         If StationId = 0 Then StationId = Station.StationId
         If StationId = 0 Then Exit Sub
 
@@ -429,12 +430,23 @@ Public Class ClsStreamPlayer
         RaiseEvent StateChanged(State)
     End Sub
 
+    ''' <summary>
+    ''' The thread that starts playing is the UI thread: the stream's events go back to it.
+    ''' </summary>
+    Private Sub TakeUiThread()
+        If TypeOf SynchronizationContext.Current Is WindowsFormsSynchronizationContext Then
+            Ui = SynchronizationContext.Current
+        ElseIf Ui Is Nothing OrElse UiThreadId <> Thread.CurrentThread.ManagedThreadId Then
+            Ui = New WindowsFormsSynchronizationContext()
+        End If
+        UiThreadId = Thread.CurrentThread.ManagedThreadId
+    End Sub
+
     Private Sub OnUi(Work As Action)
-        Dim Context As SynchronizationContext = Ui
-        If Context Is Nothing OrElse Context Is SynchronizationContext.Current Then
+        If Thread.CurrentThread.ManagedThreadId = UiThreadId Then
             Work()
         Else
-            Context.Post(Sub(S) Work(), Nothing)
+            Ui.Post(Sub(S) Work(), Nothing)
         End If
     End Sub
 

@@ -498,7 +498,8 @@ Public Class FrmSettings
                        UserSettings.GetInteger("PreBuff", 5) <> tbPreBuff.Value OrElse
                        UserSettings.GetBoolean("PreBuffOverride", False) <> cbSoundOverride.Checked OrElse
                        (SelectedDeviceId().Length > 0 AndAlso
-                        UserSettings.GetString("DeviceName", "") <> SelectedDeviceId()))
+                        UserSettings.GetString("DeviceName", "") <> SelectedDeviceId() AndAlso
+                        Not (UserSettings.GetString("DeviceName", "").Length = 0 AndAlso cmbSoundDevice.SelectedIndex = 0)))
         Catch ex As Exception
             Logging.WriteLine("Settings::ChkSettings: " & ex.ToString)
             ' If the comparison itself fails, the form is treated as changed, so Save stays

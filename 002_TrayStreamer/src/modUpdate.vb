@@ -308,6 +308,7 @@ Module modUpdate
                     ServicePointManager.Expect100Continue = True
                     ServicePointManager.CheckCertificateRevocationList = True
                     ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
+                    If Environment.OSVersion.Platform = PlatformID.Win32NT Then ServicePointManager.ReusePort = True
                     ServicePointManager.DefaultConnectionLimit = 2
 
                     Dim httpRequest As HttpWebRequest = DirectCast(WebRequest.Create(Uri), HttpWebRequest)

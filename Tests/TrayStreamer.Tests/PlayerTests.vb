@@ -44,24 +44,14 @@ Public Class PlayerTests
         Main.Recorder.Stop()
         Server.Dispose()
         mono_runtime_set_main_args(OldArgs.Length, OldArgs)
-        Try
-            Directory.Delete(Folder, True)
-        Catch
-        End Try
-    End Sub
-
-    ''' <summary>
-    ''' Runs a test with the test thread as the program's UI thread, where the player raises its
-    ''' events. The runner's own context is back before the test returns.
-    ''' </summary>
-    Private Shared Sub OnUiThread(Body As Action)
-        Dim Old = SynchronizationContext.Current
-        SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
-        Try
-            Body()
-        Finally
-            SynchronizationContext.SetSynchronizationContext(Old)
-        End Try
+        ' Background database writes of the program may still be finishing
+        For Attempt As Integer = 1 To 10
+            Try
+                If Directory.Exists(Folder) Then Directory.Delete(Folder, True)
+            Catch
+            End Try
+            Thread.Sleep(50)
+        Next
     End Sub
 
     Private Shared ReadOnly Property Main As FrmMain
@@ -110,228 +100,195 @@ Public Class PlayerTests
 
     <Fact>
     Public Sub PlayingAFavouriteShowsTheTitleAndStopSavesThePlayTime()
-        OnUiThread(
-            Sub()
-                modTS.UserSettings.SetValue("Infobar", True)
-                ' A new start of the program has an empty Last played menu
-                Main.mnuLastPlayed.DropDownItems.Clear()
-                Dim Id = AddFavorite("My Test Station", Server.Url())
+        modTS.UserSettings.SetValue("Infobar", True)
+        ' A new start of the program has an empty Last played menu
+        Main.mnuLastPlayed.DropDownItems.Clear()
+        Dim Id = AddFavorite("My Test Station", Server.Url())
 
-                Assert.True(PlayOnMain(Id), "playing")
-                Dim Title = "Test Radio: " & TestStreamServer.TitleOf(0)
-                Assert.Equal(Title, Main.lblTitle.Text)
-                Assert.Contains(TestStreamServer.TitleOf(0), Main.NotifyIcon1.Text)
-                Dim Popup = Tray_Streamer.My.MyProject.Forms.FrmPopupWindow
-                Assert.Equal(TestStreamServer.TitleOf(0), CStr(GetType(FrmPopupWindow).GetField("_Title", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Popup)))
-                Assert.True(WaitFor(Function() Main.Player.PlayedSeconds >= 2), "2 s")
+        Assert.True(PlayOnMain(Id), "playing")
+        Dim Title = "Test Radio: " & TestStreamServer.TitleOf(0)
+        Assert.Equal(Title, Main.lblTitle.Text)
+        Assert.Contains(TestStreamServer.TitleOf(0), Main.NotifyIcon1.Text)
+        Dim Popup = Tray_Streamer.My.MyProject.Forms.FrmPopupWindow
+        Assert.Equal(TestStreamServer.TitleOf(0), CStr(GetType(FrmPopupWindow).GetField("_Title", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Popup)))
+        Assert.True(WaitFor(Function() Main.Player.PlayedSeconds >= 2), "2 s")
 
-                Invoke("BtnStop_Click", Main.btnStop, EventArgs.Empty)
+        Invoke("BtnStop_Click", Main.btnStop, EventArgs.Empty)
 
-                Assert.False(Main.Player.IsPlaying)
-                Assert.Equal("My Test Station", Main.lblTitle.Text)
-                Assert.True(CInt(modTS.dbuser.GetValue("SELECT PlayTime FROM tblFavoritesStations WHERE StationName='My Test Station'", Nothing)) >= 2, "play time")
-                ' The tray's Last played menu lists it
-                Assert.True(WaitFor(Function() modTS.dbuser.GetValue("SELECT StationId FROM tblLastPlayed WHERE StationId=" & Id, Nothing) IsNot Nothing))
-                Invoke("LoadMenuLastPlayed")
-                Assert.Equal("My Test Station", Main.mnuLastPlayed.DropDownItems(0).Text)
-            End Sub)
+        Assert.False(Main.Player.IsPlaying)
+        Assert.Equal("My Test Station", Main.lblTitle.Text)
+        Assert.True(CInt(modTS.dbuser.GetValue("SELECT PlayTime FROM tblFavoritesStations WHERE StationName='My Test Station'", Nothing)) >= 2, "play time")
+        ' The tray's Last played menu lists it
+        Assert.True(WaitFor(Function() modTS.dbuser.GetValue("SELECT StationId FROM tblLastPlayed WHERE StationId=" & Id, Nothing) IsNot Nothing))
+        Invoke("LoadMenuLastPlayed")
+        Assert.Equal("My Test Station", Main.mnuLastPlayed.DropDownItems(0).Text)
     End Sub
 
     <Fact>
     Public Sub APlsStationPlaysTheFirstStreamOfItsList()
-        OnUiThread(
-            Sub()
-                Dim P = NewPlayer()
-                P.Start(AddFavorite("Listed", Server.Url("/list.pls")))
+        Dim P = NewPlayer()
+        P.Start(AddFavorite("Listed", Server.Url("/list.pls")))
 
-                Assert.True(WaitFor(Function() P.IsPlaying))
-                Assert.Equal(Server.Url(), modTS.Streaminfo.StreamUrl)
-                Assert.Equal(Server.Url("/list.pls"), modTS.Station.StreamUrl)
-            End Sub)
+        Assert.True(WaitFor(Function() P.IsPlaying))
+        Assert.Equal(Server.Url(), modTS.Streaminfo.StreamUrl)
+        Assert.Equal(Server.Url("/list.pls"), modTS.Station.StreamUrl)
     End Sub
 
     <Fact>
     Public Sub AnUnreachableStationRaisesPlayerErrorAndStaysStopped()
-        OnUiThread(
-            Sub()
-                Dim P = NewPlayer()
-                Dim Errors As New List(Of String)
-                Dim States As New List(Of ClsStreamPlayer.PlayerState)
-                Dim StartedCount As Integer = 0
-                AddHandler P.PlayerError, Sub(Message, Ex) Errors.Add(Message)
-                AddHandler P.StateChanged, Sub(State) States.Add(State)
-                AddHandler P.Started, Sub(Id) StartedCount += 1
+        Dim P = NewPlayer()
+        Dim Errors As New List(Of String)
+        Dim States As New List(Of ClsStreamPlayer.PlayerState)
+        Dim StartedCount As Integer = 0
+        AddHandler P.PlayerError, Sub(Message, Ex) Errors.Add(Message)
+        AddHandler P.StateChanged, Sub(State) States.Add(State)
+        AddHandler P.Started, Sub(Id) StartedCount += 1
 
-                P.Start(AddFavorite("Gone", "http://127.0.0.1:1/none"))
+        P.Start(AddFavorite("Gone", "http://127.0.0.1:1/none"))
 
-                Assert.True(WaitFor(Function() Errors.Count > 0))
-                Assert.Contains("Can't open the file or stream", Errors(0))
-                Assert.Equal(New ClsStreamPlayer.PlayerState() {ClsStreamPlayer.PlayerState.Connecting, ClsStreamPlayer.PlayerState.Stopped}, States.ToArray())
-                Assert.False(P.IsPlaying)
-                Assert.Equal(0, StartedCount)
-            End Sub)
+        Assert.True(WaitFor(Function() Errors.Count > 0))
+        Assert.Contains("Can't open the file or stream", Errors(0))
+        Assert.Equal(New ClsStreamPlayer.PlayerState() {ClsStreamPlayer.PlayerState.Connecting, ClsStreamPlayer.PlayerState.Stopped}, States.ToArray())
+        Assert.False(P.IsPlaying)
+        Assert.Equal(0, StartedCount)
     End Sub
 
     <Fact>
     Public Sub TheSliderFadesTheVolume()
-        OnUiThread(
-            Sub()
-                Main.Player.EnsureDevice("", 100, 5000, False, "")
-                ManagedBass.Bass.GlobalStreamVolume = 10000
-                Main.tbVolume.Value = 100
+        Main.Player.EnsureDevice("", 100, 5000, False, "")
+        ManagedBass.Bass.GlobalStreamVolume = 10000
+        Main.tbVolume.Value = 100
 
-                Main.tbVolume.Value = 30
+        Main.tbVolume.Value = 30
 
-                Assert.True(WaitFor(Function() ManagedBass.Bass.GlobalStreamVolume = 3000, 3000))
-            End Sub)
+        Assert.True(WaitFor(Function() ManagedBass.Bass.GlobalStreamVolume = 3000, 3000))
     End Sub
 
     <Fact>
     Public Sub ChoosingAnOutputDeviceReinitsAndRestartsPlayback()
-        OnUiThread(
-            Sub()
-                modTS.UserSettings.SetValue("DeviceName", "")
-                Assert.True(PlayOnMain(AddFavorite("Device Test", Server.Url())))
-                Dim OldHandle = Main.Player.StreamHandle
-                Assert.True(WaitFor(Function() Main.Player.PlayedSeconds >= 1))
+        modTS.UserSettings.SetValue("DeviceName", "")
+        Assert.True(PlayOnMain(AddFavorite("Device Test", Server.Url())))
+        Dim OldHandle = Main.Player.StreamHandle
+        Assert.True(WaitFor(Function() Main.Player.PlayedSeconds >= 1))
 
-                Invoke("UpdateSoundDevicesMenu")
-                Dim Item = Main.mnuConfig.DropDownItems.OfType(Of ToolStripMenuItem).First(Function(M) CStr(M.Tag) = "default")
-                Assert.Equal("Default", Item.Text)
-                Item.PerformClick()
+        Invoke("UpdateSoundDevicesMenu")
+        Dim Item = Main.mnuConfig.DropDownItems.OfType(Of ToolStripMenuItem).First(Function(M) CStr(M.Tag) = "default")
+        Assert.Equal("Default", Item.Text)
+        Item.PerformClick()
 
-                Assert.Equal("default", modTS.UserSettings.GetString("DeviceName", ""))
-                Assert.Equal(ManagedBass.PlaybackState.Stopped, ManagedBass.Bass.ChannelIsActive(OldHandle))
-                Assert.True(WaitFor(Function() Main.Player.IsPlaying))
-                Assert.NotEqual(OldHandle, Main.Player.StreamHandle)
-                ' The restart carries the play time on.
-                Assert.True(Main.Player.PlayedSeconds >= 1)
-            End Sub)
+        Assert.Equal("default", modTS.UserSettings.GetString("DeviceName", ""))
+        Assert.Equal(ManagedBass.PlaybackState.Stopped, ManagedBass.Bass.ChannelIsActive(OldHandle))
+        Assert.True(WaitFor(Function() Main.Player.IsPlaying))
+        Assert.NotEqual(OldHandle, Main.Player.StreamHandle)
+        ' The restart carries the play time on.
+        Assert.True(Main.Player.PlayedSeconds >= 1)
     End Sub
 
     <Fact>
     Public Sub RecordWritesTheStationMp3AndCueSheetUntilStopped()
-        OnUiThread(
-            Sub()
-                modTS.UserSettings.SetValue("RecordDir", Folder)
-                modTS.UserSettings.SetValue("RecordCueSheet", 1)
-                Server.TitleEvery = 1
-                Assert.True(PlayOnMain(AddFavorite("Rec Test", Server.Url())))
+        modTS.UserSettings.SetValue("RecordDir", Folder)
+        modTS.UserSettings.SetValue("RecordCueSheet", 1)
+        Server.TitleEvery = 1
+        Assert.True(PlayOnMain(AddFavorite("Rec Test", Server.Url())))
 
-                Invoke("BtnRecord_Click", Main.btnRecord, EventArgs.Empty)
-                Assert.True(Main.Recorder.IsRecording, "recording")
-                Dim Mp3 = Main.Recorder.CurrentFile
-                Assert.Matches("^Test Radio - \d{4}-\d\d-\d\d \d\d\.\d\d\.\d\d\.mp3$", Path.GetFileName(Mp3))
-                Dim FirstTitle = modTS.Streaminfo.Title
-                Assert.True(WaitFor(Function() modTS.Streaminfo.Title <> FirstTitle), "title change")
-                Assert.True(WaitFor(Function() New FileInfo(Mp3).Length > 2 * TestStreamServer.MetaInt))
+        Invoke("BtnRecord_Click", Main.btnRecord, EventArgs.Empty)
+        Assert.True(Main.Recorder.IsRecording, "recording")
+        Dim Mp3 = Main.Recorder.CurrentFile
+        Assert.Matches("^Test Radio - \d{4}-\d\d-\d\d \d\d\.\d\d\.\d\d\.mp3$", Path.GetFileName(Mp3))
+        Dim FirstTitle = modTS.Streaminfo.Title
+        Assert.True(WaitFor(Function() modTS.Streaminfo.Title <> FirstTitle), "title change")
+        Assert.True(WaitFor(Function() New FileInfo(Mp3).Length > 2 * TestStreamServer.MetaInt))
 
-                Invoke("BtnRecord_Click", Main.btnRecord, EventArgs.Empty)
+        Invoke("BtnRecord_Click", Main.btnRecord, EventArgs.Empty)
 
-                Assert.False(Main.Recorder.IsRecording)
-                Dim Bytes = File.ReadAllBytes(Mp3)
-                ' An MPEG frame sync right at the start
-                Assert.Equal(&HFF, CInt(Bytes(0)))
-                Dim Cue = File.ReadAllText(Path.ChangeExtension(Mp3, ".cue"))
-                Assert.Contains(Path.GetFileName(Mp3), Cue)
-                Assert.True(Cue.Split({"TRACK "}, StringSplitOptions.None).Length > 2, Cue)
-                Assert.Contains("PERFORMER ""Test Artist""", Cue)
-            End Sub)
+        Assert.False(Main.Recorder.IsRecording)
+        Dim Bytes = File.ReadAllBytes(Mp3)
+        ' An MPEG frame sync right at the start
+        Assert.Equal(&HFF, CInt(Bytes(0)))
+        Dim Cue = File.ReadAllText(Path.ChangeExtension(Mp3, ".cue"))
+        Assert.Contains(Path.GetFileName(Mp3), Cue)
+        Assert.True(Cue.Split({"TRACK "}, StringSplitOptions.None).Length > 2, Cue)
+        Assert.Contains("PERFORMER ""Test Artist""", Cue)
     End Sub
 
     <Fact>
     Public Sub RecordIsRefusedForAMissingFolder()
-        OnUiThread(
-            Sub()
-                Dim P = NewPlayer()
-                P.Start(AddFavorite("No Folder", Server.Url()))
-                Assert.True(WaitFor(Function() P.IsPlaying))
-                Dim Messages As New List(Of String)
-                Using Recorder As New ClsStreamRecorder
-                    AddHandler Recorder.RecordError, Sub(Message, Ex) Messages.Add(Message)
+        Dim P = NewPlayer()
+        P.Start(AddFavorite("No Folder", Server.Url()))
+        Assert.True(WaitFor(Function() P.IsPlaying))
+        Dim Messages As New List(Of String)
+        Using Recorder As New ClsStreamRecorder
+            AddHandler Recorder.RecordError, Sub(Message, Ex) Messages.Add(Message)
 
-                    Assert.False(Recorder.Start(P.StreamHandle, StationStreamType.mp3, "x", Path.Combine(Folder, "missing")))
+            Assert.False(Recorder.Start(P.StreamHandle, StationStreamType.mp3, "x", Path.Combine(Folder, "missing")))
 
-                    Assert.False(Recorder.IsRecording)
-                    Assert.Equal({"The record folder does not exist"}, Messages)
-                End Using
-            End Sub)
+            Assert.False(Recorder.IsRecording)
+            Assert.Equal({"The record folder does not exist"}, Messages)
+        End Using
     End Sub
 
     <Fact>
     Public Sub TheStreamInfoWindowShowsWhatTheStreamSent()
-        OnUiThread(
-            Sub()
-                Assert.True(PlayOnMain(AddFavorite("Info Test", Server.Url())))
-                Invoke("MnuStreamInfo_Click", Main, EventArgs.Empty)
-                Dim Info = Tray_Streamer.My.MyProject.Forms.FrmStreamInfo
-                Try
-                    Invoke("TmrSetLabels_Tick", Main, EventArgs.Empty)
-                    Dim Text = Info.lblStreamInfo.Text
-                    Assert.Equal(Server.Url(), Info.txtUrl.Text)
-                    Assert.Contains("Bitrate: 32 kbps", Text)
-                    Assert.Contains("Type: audio/mpeg", Text)
-                    Assert.Contains("Genre: Testing", Text)
-                    Assert.Contains("Server: TestStreamServer/1.0", Text)
-                    Assert.Contains("Meta every: " & TestStreamServer.MetaInt & " bytes", Text)
-                    Assert.Contains("Received: ", Text)
-                    Assert.Contains("This session: ", Text)
-                    Assert.Contains("icy-name: Test Radio", Info.lbRawInfo.Items.Cast(Of String))
-                Finally
-                    Info.Close()
-                End Try
-            End Sub)
+        Assert.True(PlayOnMain(AddFavorite("Info Test", Server.Url())))
+        Invoke("MnuStreamInfo_Click", Main, EventArgs.Empty)
+        Dim Info = Tray_Streamer.My.MyProject.Forms.FrmStreamInfo
+        Try
+            Invoke("TmrSetLabels_Tick", Main, EventArgs.Empty)
+            Dim Text = Info.lblStreamInfo.Text
+            Assert.Equal(Server.Url(), Info.txtUrl.Text)
+            Assert.Contains("Bitrate: 32 kbps", Text)
+            Assert.Contains("Type: audio/mpeg", Text)
+            Assert.Contains("Genre: Testing", Text)
+            Assert.Contains("Server: TestStreamServer/1.0", Text)
+            Assert.Contains("Meta every: " & TestStreamServer.MetaInt & " bytes", Text)
+            Assert.Contains("Received: ", Text)
+            Assert.Contains("This session: ", Text)
+            Assert.Contains("icy-name: Test Radio", Info.lbRawInfo.Items.Cast(Of String))
+        Finally
+            Info.Close()
+        End Try
     End Sub
 
     <Fact>
     Public Sub TitlesComeFromTheStreamMetadataOncePerChange()
-        OnUiThread(
-            Sub()
-                Dim P = NewPlayer()
-                Dim Titles As New List(Of String)
-                AddHandler P.TitleChanged, Sub(Title, Raw) Titles.Add(Title & "|" & Raw)
+        Dim P = NewPlayer()
+        Dim Titles As New List(Of String)
+        AddHandler P.TitleChanged, Sub(Title, Raw) Titles.Add(Title & "|" & Raw)
 
-                P.Start(AddFavorite("Meta Test", Server.Url()))
+        P.Start(AddFavorite("Meta Test", Server.Url()))
 
-                ' Song 1 comes three times in the stream but is shown once.
-                Assert.True(WaitFor(Function() Titles.Count >= 2))
-                Assert.Equal("Test Radio: " & TestStreamServer.TitleOf(0) & "|" & TestStreamServer.TitleOf(0), Titles(0))
-                Assert.Equal("Test Radio: " & TestStreamServer.TitleOf(1) & "|" & TestStreamServer.TitleOf(1), Titles(1))
-                Assert.Equal("StreamTitle='" & TestStreamServer.TitleOf(1) & "';StreamUrl='';", P.RawTags.Last())
-            End Sub)
+        ' Song 1 comes three times in the stream but is shown once.
+        Assert.True(WaitFor(Function() Titles.Count >= 2))
+        Assert.Equal("Test Radio: " & TestStreamServer.TitleOf(0) & "|" & TestStreamServer.TitleOf(0), Titles(0))
+        Assert.Equal("Test Radio: " & TestStreamServer.TitleOf(1) & "|" & TestStreamServer.TitleOf(1), Titles(1))
+        Assert.Equal("StreamTitle='" & TestStreamServer.TitleOf(1) & "';StreamUrl='';", P.RawTags.Last())
     End Sub
 
     <Fact>
     Public Sub ADroppedConnectionStopsThePlayerAndReportsThePlayTime()
-        OnUiThread(
-            Sub()
-                Server.DropAfter = 5 * TestStreamServer.MetaInt
-                Dim P = NewPlayer()
-                Dim Played As Integer = -1
-                AddHandler P.Stopped, Sub(Id, Seconds) Played = Seconds
+        Server.DropAfter = 5 * TestStreamServer.MetaInt
+        Dim P = NewPlayer()
+        Dim Played As Integer = -1
+        AddHandler P.Stopped, Sub(Id, Seconds) Played = Seconds
 
-                P.Start(AddFavorite("Drop Test", Server.Url()))
+        P.Start(AddFavorite("Drop Test", Server.Url()))
 
-                Assert.True(WaitFor(Function() Played >= 0, 15000, P))
-                Assert.False(P.IsPlaying)
-                Assert.InRange(Played, 3, 7)
-            End Sub)
+        Assert.True(WaitFor(Function() Played >= 0, 15000, P))
+        Assert.False(P.IsPlaying)
+        Assert.InRange(Played, 3, 7)
     End Sub
 
     <Fact>
     Public Sub AStreamThatStopsSendingStalls()
-        OnUiThread(
-            Sub()
-                Server.StallAfter = 2 * TestStreamServer.MetaInt
-                Dim P = NewPlayer()
-                Dim States As New List(Of ClsStreamPlayer.PlayerState)
-                AddHandler P.StateChanged, Sub(State) States.Add(State)
+        Server.StallAfter = 2 * TestStreamServer.MetaInt
+        Dim P = NewPlayer()
+        Dim States As New List(Of ClsStreamPlayer.PlayerState)
+        AddHandler P.StateChanged, Sub(State) States.Add(State)
 
-                P.Start(AddFavorite("Stall Test", Server.Url()))
+        P.Start(AddFavorite("Stall Test", Server.Url()))
 
-                Assert.True(WaitFor(Function() States.Contains(ClsStreamPlayer.PlayerState.Stalled), 10000, P))
-                Assert.Equal(New ClsStreamPlayer.PlayerState() {ClsStreamPlayer.PlayerState.Connecting, ClsStreamPlayer.PlayerState.Playing, ClsStreamPlayer.PlayerState.Stalled}, States.ToArray())
-                Assert.True(P.IsPlaying)
-            End Sub)
+        Assert.True(WaitFor(Function() States.Contains(ClsStreamPlayer.PlayerState.Stalled), 10000, P))
+        Assert.Equal(New ClsStreamPlayer.PlayerState() {ClsStreamPlayer.PlayerState.Connecting, ClsStreamPlayer.PlayerState.Playing, ClsStreamPlayer.PlayerState.Stalled}, States.ToArray())
+        Assert.True(P.IsPlaying)
     End Sub
 End Class

@@ -44,6 +44,8 @@ Public Class SettingsWindowTests
         Assert.True(ts_db.CheckDbOnStartup())
         modTS.Station = New StationDataSmall
         ModLanguage.SetLanguage("en")
+        ' As at the start of the program: no visuals window over the info bar
+        Main.VisualsShown = False
 
         ' The desktop opener: a script that notes what it was asked to open
         Opened = Path.Combine(Folder, "opened.txt")
@@ -96,32 +98,55 @@ Public Class SettingsWindowTests
 
     ''' <summary>
     ''' Plays the user while the program runs: every message box gets Reply (its text is kept in
-    ''' Messages), and each form of type T gets Act once, in the order given.
+    ''' Messages), and the acts, made by Act, each serve the next open form of their type in turn.
     ''' </summary>
-    Private Sub Play(Reply As DialogResult, ParamArray Acts As Action(Of Form)())
-        Dim Todo As New Queue(Of Action(Of Form))(Acts)
+    Private Sub Play(Reply As DialogResult, ParamArray Acts As KeyValuePair(Of Type, Action(Of Form))())
+        Dim Todo As New Queue(Of KeyValuePair(Of Type, Action(Of Form)))(Acts)
         Dim Done As New HashSet(Of Form)
         Dim Player As New System.Windows.Forms.Timer With {.Interval = 50}
         AddHandler Player.Tick,
             Sub()
-                For Each Frm As Form In Application.OpenForms.Cast(Of Form).ToList
-                    If Not Frm.Visible OrElse Done.Contains(Frm) Then Continue For
+                Dim Forms = Application.OpenForms.Cast(Of Form).ToList
+                Dim BoxOpen As Boolean = False
+                For Each Frm As Form In Forms
                     Dim TextField = Frm.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
-                    If TextField IsNot Nothing Then
+                    If TextField Is Nothing Then Continue For
+                    BoxOpen = True
+                    If Not Frm.Visible OrElse Done.Contains(Frm) Then Continue For
+                    Done.Add(Frm)
+                    Messages.Add(CStr(TextField.GetValue(Frm)))
+                    Frm.DialogResult = Reply
+                Next
+                ' A form that opened a box is still loading or busy: it is served on a later tick
+                If BoxOpen Then Return
+                For Each Frm As Form In Forms
+                    If Not Frm.Visible OrElse Done.Contains(Frm) Then Continue For
+                    If Todo.Count > 0 AndAlso Todo.Peek.Key Is Frm.GetType Then
+                        ' Run after this tick, so the timer goes on (and answers) while the act
+                        ' waits on a box.
                         Done.Add(Frm)
-                        Messages.Add(CStr(TextField.GetValue(Frm)))
-                        Frm.DialogResult = Reply
-                    ElseIf Todo.Count > 0 AndAlso Frm IsNot Main AndAlso TypeOf Frm IsNot FrmPopupWindow Then
-                        ' Taken from the queue first: the act may open a box, and the ticks go on
-                        ' inside its modal loop.
-                        Done.Add(Frm)
-                        Todo.Dequeue()(Frm)
+                        Dim Work = Todo.Dequeue().Value
+                        Frm.BeginInvoke(New MethodInvoker(
+                            Sub()
+                                Try
+                                    Work(Frm)
+                                Catch ex As Exception
+                                    ' Shown among the messages, and the form closed, so the test
+                                    ' fails instead of waiting
+                                    Messages.Add("ERROR: " & ex.ToString)
+                                    Frm.Close()
+                                End Try
+                            End Sub))
                     End If
                 Next
             End Sub
         Players.Add(Player)
         Player.Start()
     End Sub
+
+    Private Shared Function Act(Of T As Form)(Work As Action(Of T)) As KeyValuePair(Of Type, Action(Of Form))
+        Return New KeyValuePair(Of Type, Action(Of Form))(GetType(T), Sub(Frm) Work(DirectCast(Frm, T)))
+    End Function
 
     Private Shared Function WaitFor(Check As Func(Of Boolean), Optional Ms As Integer = 5000) As Boolean
         Dim Watch = Stopwatch.StartNew
@@ -153,8 +178,7 @@ Public Class SettingsWindowTests
         Dim Shown As New List(Of Panel)
         Dim SavedAndClosed As Boolean = False
         Play(DialogResult.OK,
-             Sub(Frm)
-                 Dim S = DirectCast(Frm, FrmSettings)
+             Act(Of FrmSettings)(Sub(S)
                  Dim Panels = {S.PnlGeneral, S.PnlVisuals, S.PnlVisualsExt, S.PnlRecording, S.PnlSoundcard, S.PnlHotkeys, S.PnlProfiles, S.PnlBackup, S.PnlDb}
                  For i = 0 To S.ListBox1.Items.Count - 1
                      S.ListBox1.SelectedIndex = i
@@ -169,7 +193,7 @@ Public Class SettingsWindowTests
                  S.btnSave.PerformClick()
                  SavedAndClosed = Not S.btnSave.Enabled AndAlso S.btnCancel.Text = "&Close"
                  S.btnCancel.PerformClick()
-             End Sub)
+             End Sub))
 
         CallPrivate(Main, "KeyPressings", New KeyPressEventArgs(ChrW(16)))
 
@@ -187,11 +211,12 @@ Public Class SettingsWindowTests
         Assert.True(Main.mnuConfig.Enabled)
         Assert.Empty(Messages)
 
-        ' Put the light theme and the media controls back for the tests after this one
+        ' The light theme puts the colours back (and the media controls go for the next tests)
         modTS.UserSettings.SetValue("DarkMode", 0)
         modTS.UserSettings.SetValue("MediaControls", False)
         Main.RefreshTheme()
         CallPrivate(Main, "RefreshMediaControl")
+        Assert.NotEqual(DarkMode.COL_DARK_BG, Main.BackColor)
     End Sub
 
     <Fact>
@@ -199,29 +224,30 @@ Public Class SettingsWindowTests
         Dim Preview As Byte() = Nothing
         Dim Reverted As Boolean = False
         Play(DialogResult.OK,
-             Sub(Frm)
-                 Dim S = DirectCast(Frm, FrmSettings)
+             Act(Of FrmSettings)(Sub(S)
                  S.cbIconColor.SelectedIndex = 1
                  Preview = IconBytes(Main.NotifyIcon1.Icon)
-                 S.chkGenPopup.Checked = True
+                 S.chkGenPopup.Checked = False
                  S.btnCancel.PerformClick()
-                 Reverted = S.cbIconColor.SelectedIndex = 0 AndAlso Not S.chkGenPopup.Checked AndAlso Not S.btnSave.Enabled
+                 Reverted = S.cbIconColor.SelectedIndex = 0 AndAlso S.chkGenPopup.Checked AndAlso Not S.btnSave.Enabled
                  S.btnCancel.PerformClick()
-             End Sub)
+             End Sub))
 
         CallPrivate(Main, "MnuConfig_Click", Main.mnuConfig, EventArgs.Empty)
 
+        Assert.Empty(Messages)
         Assert.Equal(IconBytes(Tray_Streamer.My.Resources.radio_o32), Preview)
         Assert.True(Reverted)
         Assert.Equal(IconBytes(Tray_Streamer.My.Resources.radio_bg32), IconBytes(Main.NotifyIcon1.Icon))
         Assert.Equal(0, modTS.UserSettings.GetInteger("Icon", 0))
-        Assert.False(modTS.UserSettings.GetBoolean("Popup", False))
+        Assert.True(modTS.UserSettings.GetBoolean("Popup", False))
     End Sub
 
     <Fact>
     Public Sub ARecordFolderThatIsGoneAsksForANewOne()
         modTS.UserSettings.SetValue("RecordDir", Path.Combine(Folder, "gone"))
-        Play(DialogResult.No, Sub(Frm) Frm.Close())
+        modTS.UserSettings.Save()
+        Play(DialogResult.No, Act(Of FrmSettings)(Sub(S) S.Close()))
 
         CallPrivate(Main, "MnuConfig_Click", Main.mnuConfig, EventArgs.Empty)
 
@@ -230,23 +256,42 @@ Public Class SettingsWindowTests
     End Sub
 
     <Fact>
+    Public Sub ServerInformationEndsInItsErrorMessage()
+        Dim ButtonBack As Boolean = False
+        Play(DialogResult.OK,
+             Act(Of FrmSettings)(Sub(S)
+                 S.ListBox1.SelectedIndex = 8
+                 S.BtnServerStats.PerformClick()
+                 ButtonBack = S.BtnServerStats.Enabled
+                 S.Close()
+             End Sub))
+
+        CallPrivate(Main, "MnuConfig_Click", Main.mnuConfig, EventArgs.Empty)
+
+        Assert.Equal({"There has been an error, please try again later"}, Messages)
+        Assert.True(ButtonBack)
+    End Sub
+
+    <Fact>
     Public Sub PopupTestShowsStationAndTitleInTheInfoBarColours()
         ' FrmMain's Load shows the popup once; it hides itself until a title comes
         Dim Popup = Tray_Streamer.My.MyProject.Forms.FrmPopupWindow
         Popup.Show()
-        Application.DoEvents()
+        Assert.True(WaitFor(Function() Not Popup.Visible))
         modTS.UserSettings.SetValue("Infobar", True)
         modTS.UserSettings.SetValue("IbTxtCol", Color.Lime.ToArgb)
         modTS.UserSettings.SetValue("NotOnTop", True)
+        modTS.UserSettings.Save()
         modTS.Streaminfo.Station = "Test Radio"
         modTS.Streaminfo.Title = "Test Radio: Artist - Song"
         Dim PopupShown As Boolean = False
         Play(DialogResult.OK,
-             Sub(Frm)
-                 DirectCast(Frm, FrmSettings).BtnPopupTest.PerformClick()
+             Act(Of FrmSettings)(Sub(S)
+                 S.ListBox1.SelectedIndex = 1
+                 S.BtnPopupTest.PerformClick()
                  PopupShown = Popup.Visible
-                 Frm.Close()
-             End Sub)
+                 S.Close()
+             End Sub))
 
         CallPrivate(Main, "MnuConfig_Click", Main.mnuConfig, EventArgs.Empty)
 
@@ -269,19 +314,27 @@ Public Class SettingsWindowTests
             Dim Server = DirectCast(GetType(FrmMain).GetField("_PipeServer", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Frm), NamedPipes.Server)
             Try
                 Assert.True(Server.IsRunning, Server.LastStatusMessage)
+                modTS.UserSettings.SetValue("Infobar", True)
+                modTS.UserSettings.SetValue("IbTxtCol", Color.Red.ToArgb)
+                modTS.UserSettings.SetValue("IbShCol", Color.Black.ToArgb)
+                modTS.UserSettings.SetValue("IbShadow", True)
+                modTS.UserSettings.SetValue("IbFilter", False)
+                modTS.UserSettings.Save()
+                modTS.Streaminfo.Station = "Test Radio"
+                modTS.Streaminfo.Title = "Test Radio: Artist - Song"
                 Using Client As New NamedPipes.Client("TrayStreamer" & VersionX(True), "<PIPE_SECRET>")
                     AddHandler Client.MessageReceived, Sub(Msg) Received.Add(Msg)
                     Client.Start()
-                    Assert.True(WaitFor(Function() Received.Count >= 1))
-                    Assert.Equal("UpdateDeskBand=Tray Streamer=stopped", Received(0))
-
-                    modTS.UserSettings.SetValue("Infobar", True)
-                    modTS.UserSettings.SetValue("IbTxtCol", Color.Red.ToArgb)
-                    modTS.Streaminfo.Station = "Test Radio"
-                    modTS.Streaminfo.Title = "Test Radio: Artist - Song"
-                    Frm.UpdateDeskband()
+                    ' On connect: a default text, then the info bar as it stands
                     Assert.True(WaitFor(Function() Received.Count >= 2))
-                    Assert.Equal("SetVisible=True\SetTextColor=" & Color.Red.ToArgb & "\SetShadowColor=0\ShowShadow=False\Filter=False\UpdateDeskBand=Test Radio=Artist - Song", Received(1))
+                    Assert.Equal("UpdateDeskBand=Tray Streamer=stopped", Received(0))
+                    Dim Bar = "SetVisible=True\SetTextColor=" & Color.Red.ToArgb & "\SetShadowColor=" & Color.Black.ToArgb & "\ShowShadow=True\Filter=False\UpdateDeskBand=Test Radio="
+                    Assert.Equal(Bar & "Artist - Song", Received(1))
+
+                    modTS.Streaminfo.Title = "Test Radio: Next - Tune"
+                    Frm.UpdateDeskband()
+                    Assert.True(WaitFor(Function() Received.Count >= 3))
+                    Assert.Equal(Bar & "Next - Tune", Received(2))
                     Client.Stop()
                 End Using
             Finally
@@ -327,13 +380,12 @@ Public Class SettingsWindowTests
         File.WriteAllLines(Path.Combine(Folder, "Languages", "de.lng"), {"; Name=Deutsch", "General=Allgemein", "Database=Datenbank"})
         Dim Navigation As String() = Nothing
         Play(DialogResult.OK,
-             Sub(Frm)
-                 Dim S = DirectCast(Frm, FrmSettings)
+             Act(Of FrmSettings)(Sub(S)
                  S.CbLanguage.SelectedItem = S.CbLanguage.Items.Cast(Of ModLanguage.LanguageInfo).Single(Function(l) l.Name = "Deutsch")
                  S.btnSave.PerformClick()
                  Navigation = S.ListBox1.Items.Cast(Of String).ToArray
                  S.btnCancel.PerformClick()
-             End Sub)
+             End Sub))
         Try
             CallPrivate(Main, "MnuConfig_Click", Main.mnuConfig, EventArgs.Empty)
 
@@ -366,11 +418,14 @@ Public Class SettingsWindowTests
         ' The file ships beside the program; FrmMain's Load marks this build a beta
         File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Tray Streamer_history_beta.txt"), Path.Combine(Folder, "Tray Streamer_history_beta.txt"))
         modInfo.BETA = True
+        Try
+            Main.mnuHelpHistory.PerformClick()
 
-        Main.mnuHelpHistory.PerformClick()
-
-        Assert.True(WaitFor(Function() OpenedPaths.Length > 0))
-        Assert.Equal({Path.Combine(Folder, "Tray Streamer_history_beta.txt")}, OpenedPaths)
+            Assert.True(WaitFor(Function() OpenedPaths.Length > 0))
+            Assert.Equal({Path.Combine(Folder, "Tray Streamer_history_beta.txt")}, OpenedPaths)
+        Finally
+            modInfo.BETA = False
+        End Try
     End Sub
 
     <Fact>
@@ -384,10 +439,10 @@ Public Class SettingsWindowTests
     <Fact>
     Public Sub AboutShowsTheInfoBox()
         Dim Title As String = Nothing
-        Play(DialogResult.OK, Sub(Frm)
-                                  Title = DirectCast(Frm, FrmInfo).lblTitle.Text
-                                  DirectCast(Frm, FrmInfo).btnClose.PerformClick()
-                              End Sub)
+        Play(DialogResult.OK, Act(Of FrmInfo)(Sub(Info)
+                                                  Title = Info.lblTitle.Text
+                                                  Info.btnClose.PerformClick()
+                                              End Sub))
 
         Main.mnuHelpAbout.PerformClick()
 
@@ -425,10 +480,14 @@ Public Class SettingsWindowTests
 
     <Fact>
     Public Sub StartAtLoginWritesTheRunEntry()
-        Using Run = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Run")
-            CallPrivate(Main, "SetRunAtLogin", True)
+        Const RunKey As String = "Software\Microsoft\Windows\CurrentVersion\Run"
+        Microsoft.Win32.Registry.CurrentUser.CreateSubKey(RunKey).Close()
+        CallPrivate(Main, "SetRunAtLogin", True)
+        Using Run = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(RunKey)
             Assert.Equal(Application.ExecutablePath, CStr(Run.GetValue("Tray Streamer")))
-            CallPrivate(Main, "SetRunAtLogin", False)
+        End Using
+        CallPrivate(Main, "SetRunAtLogin", False)
+        Using Run = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(RunKey)
             Assert.Null(Run.GetValue("Tray Streamer"))
         End Using
     End Sub

@@ -9,8 +9,8 @@ Imports Tray_Streamer
 ''' The station manager and the windows it opens, on the databases a new start makes in a program
 ''' folder of its own (under Mono Application.StartupPath is the folder of the first command-line
 ''' argument). The program's own server is reached through a proxy on a closed 127.0.0.1 port, so
-''' those requests fail here without leaving the machine. A timer plays the user: it answers each
-''' message box and hands each other dialog to OnDialog.
+''' those requests fail here without leaving the machine. Timers play the user: they answer each
+''' message box with Yes or OK and hand each other dialog to OnDialog.
 ''' </summary>
 Public Class StationManagerTests
     Implements IDisposable
@@ -28,8 +28,6 @@ Public Class StationManagerTests
     Private ReadOnly Seen As New HashSet(Of Form)
     ''' <summary>The texts of the message boxes answered so far.</summary>
     Private ReadOnly Texts As New List(Of String)
-    ''' <summary>The answer to a Yes/No question.</summary>
-    Private YesNo As DialogResult = DialogResult.Yes
     ''' <summary>Gets each other dialog that opens; returns False to be called again on the next tick.</summary>
     Private OnDialog As Func(Of Form, Boolean)
     Private DialogError As Exception
@@ -94,24 +92,23 @@ Public Class StationManagerTests
         Dialogs.Start()
     End Sub
 
-    Private Function TopForm() As Form
-        Dim Top As Form = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Visible)
-        Return If(Top Is Nothing OrElse Seen.Contains(Top), Nothing, Top)
+    Private Function OpenBox() As Form
+        Return Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Visible AndAlso Not Seen.Contains(f) AndAlso f.GetType().GetField("msgbox_text", Flags) IsNot Nothing)
     End Function
 
     Private Sub AnswerBoxes(sender As Object, e As EventArgs)
-        Dim Box As Form = TopForm()
-        Dim TextField = Box?.GetType().GetField("msgbox_text", Flags)
-        If TextField Is Nothing Then Exit Sub
+        Dim Box As Form = OpenBox()
+        If Box Is Nothing Then Exit Sub
         Seen.Add(Box)
-        Texts.Add(CStr(TextField.GetValue(Box)))
+        Texts.Add(CStr(Box.GetType().GetField("msgbox_text", Flags).GetValue(Box)))
         Dim Asks As Boolean = Box.Controls.OfType(Of Button)().Any(Function(b) b.Text.Replace("&", "") = "Yes")
-        Box.DialogResult = If(Asks, YesNo, DialogResult.OK)
+        Box.DialogResult = If(Asks, DialogResult.Yes, DialogResult.OK)
     End Sub
 
     Private Sub UseDialogs(sender As Object, e As EventArgs)
-        Dim Dlg As Form = TopForm()
-        If Dlg Is Nothing OrElse Not Dlg.Modal OrElse OnDialog Is Nothing OrElse Dlg.GetType().GetField("msgbox_text", Flags) IsNot Nothing Then Exit Sub
+        If OnDialog Is Nothing OrElse OpenBox() IsNot Nothing Then Exit Sub
+        Dim Dlg As Form = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Visible AndAlso f.Modal AndAlso Not Seen.Contains(f))
+        If Dlg Is Nothing Then Exit Sub
         Try
             If OnDialog(Dlg) Then Seen.Add(Dlg)
         Catch Ex As Exception
@@ -173,6 +170,8 @@ Public Class StationManagerTests
             Dim Main = Forms.FrmMain
             Dim Started As Integer = 0
             Dim OnStarted As ClsStreamPlayer.StartedEventHandler = Sub(Id) Started = Id
+            ' no song-change balloons: one left open breaks the runner's exit under Mono
+            modTS.UserSettings.SetValue("Popup", False)
             AddHandler Main.Player.Started, OnStarted
             Try
                 ' as at the program's start
@@ -398,6 +397,7 @@ Public Class StationManagerTests
         Dim Main = Forms.FrmMain
         Dim Started As Integer = 0
         Dim OnStarted As ClsStreamPlayer.StartedEventHandler = Sub(Id) Started = Id
+        modTS.UserSettings.SetValue("Popup", False)
         Dim Mine As String() = Nothing, Theirs As String() = Nothing, MineAfter As String() = Nothing, Shown As String = Nothing
         OnDialog = Function(Dlg)
                        Dim Profile = DirectCast(Dlg, FrmProfileStations)

@@ -186,6 +186,7 @@ Public Class StationSearchTests
             Dim Started As Boolean = False
             Dim Texts = Closing(Sub() Started = WaitFor(Function() StartedId = -FavoriteId))
             Assert.True(Started, "the player did not start the favourite: " & String.Join(" / ", Texts))
+            Tray_Streamer.My.MyProject.Forms.FrmMain.Player.Stop()
         End Using
     End Sub
 

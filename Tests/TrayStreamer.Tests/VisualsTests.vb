@@ -172,6 +172,11 @@ Public Class VisualsTests
         Finally
             Main.Player.Stop()
             Threading.SynchronizationContext.SetSynchronizationContext(OldContext)
+            ' The databases of this program folder are not left to later tests
+            modTS.dbdata = Nothing
+            modTS.dbuser = Nothing
+            modTS.ProgSettings = Nothing
+            modTS.UserSettings = Nothing
         End Try
     End Sub
 

@@ -1,14 +1,13 @@
-#!/usr/bin/env bash
 # Stand-in set-up for the directory stand-in (RadioDirectories.exe): points the directories' host names at 127.0.0.1 in /etc/hosts,
 # makes a certificate authority and a server certificate for radio-browser's HTTPS at run time and has Mono trust that authority.
-# Needs root and openssl; running it again changes nothing. Certificates go to $TS_RADIODIR_CERTS (default /var/tmp/ts-radiodirectories).
+# Needs root and openssl; running it again changes nothing. The certificates go to /var/tmp/ts-radiodirectories, where the stand-in looks.
 set -eu
-DIR="${TS_RADIODIR_CERTS:-/var/tmp/ts-radiodirectories}"
+DIR=/var/tmp/ts-radiodirectories
 HOSTS="opml.radiotime.com api.shoutcast.com yp.shoutcast.com all.api.radio-browser.info"
 grep -q "all.api.radio-browser.info" /etc/hosts || echo "127.0.0.1 $HOSTS" >> /etc/hosts
 mkdir -p "$DIR"
 cd "$DIR"
-if [ ! -f server.pfx ]; then
+if [ ! -f server.pfx ] || ! openssl x509 -checkend 86400 -noout -in server.crt >/dev/null; then
   openssl req -x509 -newkey rsa:2048 -nodes -days 30 -subj "/CN=Radio directory stand-in CA" \
     -addext "basicConstraints=critical,CA:TRUE" -addext "keyUsage=critical,keyCertSign,cRLSign" \
     -keyout ca.key -out ca.crt 2>/dev/null
