@@ -9,12 +9,14 @@ OUT="$(mktemp)"
 # The tests run in a network namespace with only loopback, so the multicast (SSDP) of the cast
 # tests stays on this machine (needs root and iproute2).
 bash stubs/UpnpRenderer/netns.sh tsnet && TS_NETNS=tsnet || TS_NETNS=
+# The station-search tests reach the directories' host names through /etc/hosts on 127.0.0.1.
+bash stubs/RadioDirectories/setup.sh
 ${TS_NETNS:+ip netns exec "$TS_NETNS"} xvfb-run -a mono "$RUNNER" \
   Tests/TrayStreamer.Tests/bin/Debug/net48/TrayStreamer.Tests.dll \
   Tests/ManagedBass.Visuals.Tests/bin/Debug/net48/ManagedBass.Visuals.Tests.dll \
   -parallel none -noshadow 2>&1 | tee "$OUT"
 CODE=${PIPESTATUS[0]}
-read -r TOTAL BAD SKIP < <(grep -oE "Total: [0-9]+, Errors: [0-9]+, Failed: [0-9]+, Skipped: [0-9]+" "$OUT" |
+read -r TOTAL BAD SKIP < <(grep -oE "Total: +[0-9]+, Errors: +[0-9]+, Failed: +[0-9]+, Skipped: +[0-9]+" "$OUT" |
   awk -F'[:,] *' '{t+=$2; b+=$4+$6; s+=$8} END {print t+0, b+0, s+0}')
 rm -f "$OUT"
 PASSED=$((TOTAL - BAD - SKIP))

@@ -4,6 +4,7 @@ Imports Tray_Streamer
 ' The SSDP search goes to a multicast group, so these run only inside a network namespace with
 ' loopback alone (stubs/UpnpRenderer/netns.sh, then "ip netns exec tsnet ..."): nothing leaves
 ' the machine.
+<Collection("Program")>
 Public Class CastTests
 
     Private Const StreamUrl As String = "http://127.0.0.1:8000/live.mp3"
@@ -21,7 +22,7 @@ Public Class CastTests
         Private ReadOnly Ready As New Threading.ManualResetEventSlim(False)
 
         Public Sub New(Name As String, Volume As Integer)
-            Dim Exe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "UpnpRenderer.exe")
+            Dim Exe As String = Path.Combine(IO.Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location), "UpnpRenderer.exe")
             Dim Args As String = "--name """ & Name & """ --port " & FreePort() & " --volume " & Volume & " --stdin"
             Dim Info As New Diagnostics.ProcessStartInfo With {.UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True}
             If Type.GetType("Mono.Runtime") IsNot Nothing Then

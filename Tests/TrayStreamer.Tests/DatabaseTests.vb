@@ -6,6 +6,7 @@ Imports Tray_Streamer
 ''' Application.StartupPath is the folder of the first command-line argument, so each test points
 ''' that argument at a temporary folder and starts with no database loaded.
 ''' </summary>
+<Collection("Program")>
 Public Class DatabaseTests
     Implements IDisposable
 

@@ -1,5 +1,6 @@
 Imports Tray_Streamer
 
+<Collection("Program")>
 Public Class HelperTests
 
     <Fact>

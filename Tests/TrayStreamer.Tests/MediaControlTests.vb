@@ -9,6 +9,7 @@ Imports Windows.Media
 ''' against the local test stream: what the program publishes on the controls of its window, and
 ''' what a press on them does. Each test has a program folder of its own with fresh databases.
 ''' </summary>
+<Collection("Program")>
 Public Class MediaControlTests
     Implements IDisposable
 

@@ -53,6 +53,7 @@ Friend NotInheritable Class NavTestDb
 
 End Class
 
+<Collection("Program")>
 Public Class NavigatorTests
 
     ' Three favourites, added out of name order; the walk follows the names, as the tray menu.

@@ -8,6 +8,7 @@ Imports Tray_Streamer
 ''' stream, through FrmMain, ClsStreamPlayer and ClsStreamRecorder. Each test has a program folder
 ''' of its own with fresh databases.
 ''' </summary>
+<Collection("Program")>
 Public Class PlayerTests
     Implements IDisposable
 

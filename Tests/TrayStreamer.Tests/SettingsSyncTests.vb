@@ -1,6 +1,7 @@
 Imports Tray_Streamer
 Imports Newtonsoft.Json.Linq
 
+<Collection("Program")>
 Public Class SettingsSyncTests
 
     Private Shared Function NewSync(Folder As String) As ClsSettingsSync

@@ -11,6 +11,7 @@ Imports Tray_Streamer
 ''' acts on the forms that open and answers their message boxes. The program's own server is
 ''' reached through a proxy on a closed local port, so nothing leaves the machine.
 ''' </summary>
+<Collection("Program")>
 Public Class SettingsWindowTests
     Implements IDisposable
 
@@ -416,7 +417,7 @@ Public Class SettingsWindowTests
     <Fact>
     Public Sub HistoryOpensTheShippedFileThroughTheDesktopOpener()
         ' The file ships beside the program; FrmMain's Load marks this build a beta
-        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Tray Streamer_history_beta.txt"), Path.Combine(Folder, "Tray Streamer_history_beta.txt"))
+        File.Copy(Path.Combine(IO.Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location), "Tray Streamer_history_beta.txt"), Path.Combine(Folder, "Tray Streamer_history_beta.txt"))
         modInfo.BETA = True
         Try
             Main.mnuHelpHistory.PerformClick()

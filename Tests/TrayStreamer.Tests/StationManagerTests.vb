@@ -12,6 +12,7 @@ Imports Tray_Streamer
 ''' those requests fail here without leaving the machine. Timers play the user: they answer each
 ''' message box with Yes or OK and hand each other dialog to OnDialog.
 ''' </summary>
+<Collection("Program")>
 Public Class StationManagerTests
     Implements IDisposable
 

@@ -5,6 +5,7 @@ Imports Tray_Streamer
 ' host names reach 127.0.0.1 through /etc/hosts and Mono trusts the stand-in's certificate
 ' authority, both made by stubs/RadioDirectories/setup.sh (root); the stand-in listens on ports
 ' 80 and 443.
+<Collection("Program")>
 Public Class StationSearchTests
     Implements IClassFixture(Of StationSearchTests.Directories), IDisposable
 
@@ -20,7 +21,7 @@ Public Class StationSearchTests
         Private ReadOnly Proc As Diagnostics.Process
 
         Public Sub New()
-            Dim Exe As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "RadioDirectories.exe")
+            Dim Exe As String = Path.Combine(IO.Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location), "RadioDirectories.exe")
             Dim Info As New Diagnostics.ProcessStartInfo With {.UseShellExecute = False, .RedirectStandardInput = True, .RedirectStandardOutput = True, .RedirectStandardError = True}
             Info.FileName = Diagnostics.Process.GetCurrentProcess().MainModule.FileName
             Info.Arguments = """" & Exe & """ --devid " & DevId & " --stdin"

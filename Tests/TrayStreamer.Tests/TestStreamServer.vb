@@ -15,7 +15,7 @@ Public Class TestStreamServer
     Private Const BytesPerSecond As Integer = 4000
 
     Private ReadOnly Listener As New TcpListener(IPAddress.Loopback, 0)
-    Private ReadOnly Mp3 As Byte() = File.ReadAllBytes(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "tone.mp3"))
+    Private ReadOnly Mp3 As Byte() = File.ReadAllBytes(Path.Combine(IO.Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location), "data", "tone.mp3"))
     Private ReadOnly Clients As New List(Of TcpClient)
     Private Closed As Boolean
 

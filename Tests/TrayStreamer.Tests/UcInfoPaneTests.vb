@@ -1,5 +1,6 @@
 Imports TrayStreamerStationInfoPane
 
+<Collection("Program")>
 Public Class UcInfoPaneTests
 
     Private Shared Function LabelText(Pane As UcInfoPane, Name As String) As String

@@ -9,6 +9,7 @@ Imports Tray_Streamer
 ''' as the program's build does. Under Mono Application.StartupPath is the folder of the first
 ''' command-line argument, so each test points that argument at a temporary folder.
 ''' </summary>
+<Collection("Program")>
 Public Class VisualsTests
     Implements IDisposable
 
