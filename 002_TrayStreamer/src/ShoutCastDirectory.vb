@@ -115,17 +115,6 @@ Public Class ShoutCastDirectory
         Return RadioStations
     End Function
 
-    ''' <summary>Drops stations below BitRate or of another known media type.</summary>
-    Private Sub FilterLocal(ByVal BitRate As Integer, ByVal MediaType As RadioMediaType)
-        If BitRate <= 0 AndAlso MediaType = RadioMediaType.Unknown Then Exit Sub
-        For i As Integer = RadioStations.Count - 1 To 0 Step -1
-            Dim Remove As Boolean = False
-            If BitRate > 0 AndAlso RadioStations(i).Bitrate > 0 AndAlso RadioStations(i).Bitrate < BitRate Then Remove = True
-            If MediaType <> RadioMediaType.Unknown AndAlso RadioStations(i).MediaType <> RadioMediaType.Unknown AndAlso RadioStations(i).MediaType <> MediaType Then Remove = True
-            If Remove Then RadioStations.RemoveAt(i)
-        Next
-    End Sub
-
     ''' <summary>Parse a legacy stationlist into RadioStations.</summary>
     Private Function ParseStationsXML(ByVal PathAndQuery As String) As Boolean
         Try

@@ -65,22 +65,6 @@ Inherits RadioDirectoryBase
         Return RadioStations
     End Function
 
-    ''' <summary>Drops stations that don't match the optional bitrate/media type filters.</summary>
-    Private Sub FilterLocal(ByVal BitRate As Integer, ByVal MediaType As RadioMediaType)
-        If BitRate <= 0 AndAlso MediaType = RadioMediaType.Unknown Then Exit Sub
-        ' Walk backwards so that RemoveAt does not shift stations that have not been checked yet.
-        For i As Integer = RadioStations.Count - 1 To 0 Step -1
-            Dim Remove As Boolean = False
-            ' A station whose bitrate is 0 (unknown) is kept. For example, with BitRate 128 a 96
-            ' kbps station is dropped, but a station reporting 0 stays.
-            If BitRate > 0 AndAlso RadioStations(i).Bitrate > 0 AndAlso RadioStations(i).Bitrate < BitRate Then Remove = True
-            ' A station whose media type is Unknown is kept even when a specific type is
-            ' requested.
-            If MediaType <> RadioMediaType.Unknown AndAlso RadioStations(i).MediaType <> RadioMediaType.Unknown AndAlso RadioStations(i).MediaType <> MediaType Then Remove = True
-            If Remove Then RadioStations.RemoveAt(i)
-        Next
-    End Sub
-
     ''' <summary>Parse RadioTime OPML into RadioStations via XmlReader.</summary>
     Private Function ParseStationsOPML(ByVal XMLuri As String) As Boolean
 
