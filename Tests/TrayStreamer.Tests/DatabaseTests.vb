@@ -1,4 +1,3 @@
-Imports System.Runtime.InteropServices
 Imports Tray_Streamer
 
 ''' <summary>
@@ -10,98 +9,29 @@ Imports Tray_Streamer
 Public Class DatabaseTests
     Implements IDisposable
 
-    <DllImport("__Internal", CharSet:=CharSet.Ansi)>
-    Private Shared Function mono_runtime_set_main_args(Argc As Integer, Argv As String()) As Integer
-    End Function
-
-    Private ReadOnly Folder As String
-    Private ReadOnly OldArgs As String()
-    Private ReadOnly OldDbs As Sqlite_in() = {modTS.dbdata, modTS.dbuser}
-    Private ReadOnly OldSettings As ClsMySettings() = {modTS.ProgSettings, modTS.UserSettings}
+    Private ReadOnly Program As ProgramFolder
 
     Public Sub New()
         ' The log file stays where the runner keeps it.
         modTS.Logging.WriteLine("DatabaseTests")
-        OldArgs = Environment.GetCommandLineArgs()
-        Folder = Path.Combine(Path.GetTempPath(), "ts_db_" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(Folder)
-        Dim Args As String() = CType(OldArgs.Clone(), String())
-        Args(0) = Path.Combine(Folder, "TrayStreamer.exe")
-        mono_runtime_set_main_args(Args.Length, Args)
-        If Application.StartupPath <> Folder Then
-            mono_runtime_set_main_args(OldArgs.Length, OldArgs)
-            Throw New InvalidOperationException("The program folder could not be moved to " & Folder)
-        End If
-        Restart()
+        Program = New ProgramFolder("ts_db_")
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        modTS.dbdata = OldDbs(0)
-        modTS.dbuser = OldDbs(1)
-        modTS.ProgSettings = OldSettings(0)
-        modTS.UserSettings = OldSettings(1)
-        mono_runtime_set_main_args(OldArgs.Length, OldArgs)
-        Try
-            Directory.Delete(Folder, True)
-        Catch
-        End Try
-    End Sub
-
-    ''' <summary>What a new start of the program holds: no database or settings loaded.</summary>
-    Private Shared Sub Restart()
-        modTS.dbdata = Nothing
-        modTS.dbuser = Nothing
-        modTS.ProgSettings = Nothing
-        modTS.UserSettings = Nothing
-        modTS.DbDataNew = False
-        modTS.DbUserNew = False
+        Program.Dispose()
     End Sub
 
     Private ReadOnly Property DataFile As String
         Get
-            Return Path.Combine(Folder, "ts_data.db")
+            Return Path.Combine(Program.Folder, "ts_data.db")
         End Get
     End Property
 
     Private ReadOnly Property UserFile As String
         Get
-            Return Path.Combine(Folder, "ts_user_" & Environment.UserName & ".db")
+            Return Path.Combine(Program.Folder, "ts_user_" & Environment.UserName & ".db")
         End Get
     End Property
-
-    ''' <summary>
-    ''' Runs Work while every message box it opens is answered with Reply. Returns their texts.
-    ''' </summary>
-    Private Shared Function Answering(Reply As DialogResult, Work As Action) As List(Of String)
-        Dim Texts As New List(Of String)
-        Using Tick As New Timer With {.Interval = 50}
-            AddHandler Tick.Tick,
-                Sub()
-                    For Each Box As Form In Application.OpenForms.Cast(Of Form)().ToList()
-                        Dim TextField = Box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-                        If TextField Is Nothing OrElse Not Box.Visible Then Continue For
-                        Texts.Add(CStr(TextField.GetValue(Box)))
-                        Box.DialogResult = Reply
-                    Next
-                End Sub
-            Tick.Start()
-            Work()
-        End Using
-        Return Texts
-    End Function
-
-    ''' <summary>Calls a private member of a form, as its event or caller would.</summary>
-    Private Shared Function CallPrivate(Target As Object, Name As String, ParamArray Args As Object()) As Object
-        Return Target.GetType().GetMethod(Name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Target, Args)
-    End Function
-
-    Private Shared Function Row(ParamArray Values As String()) As Dictionary(Of Integer, List(Of String))
-        Return New Dictionary(Of Integer, List(Of String)) From {{0, Values.ToList()}}
-    End Function
-
-    Private Shared Function Count(Db As Sqlite_in, Table As String) As Long
-        Return CLng(Db.GetValue("SELECT count(*) FROM " & Table, Nothing))
-    End Function
 
     ''' <summary>A station in group 3 (or in none), as the station list update writes them.</summary>
     Private Shared Sub AddCatalogStation(Id As String, Name As String, Optional GroupId As String = "3")
@@ -152,7 +82,7 @@ Public Class DatabaseTests
         Assert.True(Newer.Save())
 
         Dim Started As Boolean = True
-        Dim Texts = Answering(DialogResult.OK, Sub() Started = ts_db.CheckDbOnStartup())
+        Dim Texts = AnsweringMessageBoxes(DialogResult.OK, Sub() Started = ts_db.CheckDbOnStartup())
 
         Assert.False(Started)
         Assert.Contains(Texts, Function(t) t.Contains("program database is higher then supported"))
@@ -206,7 +136,7 @@ Public Class DatabaseTests
         modTS.ProgSettings.SetValue("Use", modTS.ProgSettings.GetValue(Of Long)("Use", 0L) + 1)
         Assert.True(modTS.UserSettings.Save() AndAlso modTS.ProgSettings.Save())
 
-        Restart()
+        ProgramFolder.Restart()
         Assert.True(ts_db.CheckDbOnStartup())
 
         Assert.False(modTS.DbDataNew OrElse modTS.DbUserNew)
@@ -260,7 +190,7 @@ Public Class DatabaseTests
         AddFavoriteLink("12")
 
         Using Settings As New FrmSettings()
-            Dim Texts = Answering(DialogResult.Yes, Sub() CallPrivate(Settings, "BtnDbClear_Click", Nothing, EventArgs.Empty))
+            Dim Texts = AnsweringMessageBoxes(DialogResult.Yes, Sub() CallPrivate(Settings, "BtnDbClear_Click", Nothing, EventArgs.Empty))
             Assert.Contains(Texts, Function(t) t.StartsWith("Database is now clear"))
         End Using
 
@@ -279,12 +209,12 @@ Public Class DatabaseTests
         modTS.dbuser.Execute("INSERT INTO tblLastPlayed (StationId, LastPlayTime) VALUES (12, 1), (98, 1), (-50, 1)")
 
         Using Settings As New FrmSettings()
-            Dim Texts = Answering(DialogResult.OK, Sub() CallPrivate(Settings, "BtnDbClean_Click", Nothing, EventArgs.Empty))
+            Dim Texts = AnsweringMessageBoxes(DialogResult.OK, Sub() CallPrivate(Settings, "BtnDbClean_Click", Nothing, EventArgs.Empty))
             Assert.Contains(Texts, Function(t) t.Contains("Removed favorites: 2") AndAlso t.Contains("Removed last played: 2") AndAlso t.Contains("Removed stations: 1"))
         End Using
 
-        Assert.Single(Directory.GetFiles(Folder, "ts_data_*.db"))
-        Assert.Single(Directory.GetFiles(Folder, "ts_user_" & Environment.UserName & "_*.db"))
+        Assert.Single(Directory.GetFiles(Program.Folder, "ts_data_*.db"))
+        Assert.Single(Directory.GetFiles(Program.Folder, "ts_user_" & Environment.UserName & "_*.db"))
         Assert.Equal("12", CStr(modTS.dbuser.GetValue("SELECT group_concat(StationId) FROM tblFavoritesLink", Nothing)))
         Assert.Equal("12", CStr(modTS.dbuser.GetValue("SELECT group_concat(StationId) FROM tblLastPlayed", Nothing)))
         Assert.Equal(1L, Count(modTS.dbdata, "tblStations"))

@@ -1,5 +1,3 @@
-Imports System.Reflection
-Imports System.Runtime.InteropServices
 Imports System.Threading
 Imports Tray_Streamer
 Imports Windows.Media
@@ -13,30 +11,14 @@ Imports Windows.Media
 Public Class MediaControlTests
     Implements IDisposable
 
-    <DllImport("__Internal", CharSet:=CharSet.Ansi)>
-    Private Shared Function mono_runtime_set_main_args(Argc As Integer, Argv As String()) As Integer
-    End Function
-
-    Private ReadOnly Folder As String
-    Private ReadOnly OldArgs As String()
-    Private ReadOnly OldContext As SynchronizationContext
+    Private ReadOnly OldContext As SynchronizationContext = SynchronizationContext.Current
+    Private ReadOnly Program As ProgramFolder
     Private ReadOnly Server As New TestStreamServer
 
     Public Sub New()
-        OldContext = SynchronizationContext.Current
         ' Presses on the controls are posted to the program's UI thread; here that is the test thread.
         SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
-        OldArgs = Environment.GetCommandLineArgs()
-        Folder = Path.Combine(Path.GetTempPath(), "ts_media_" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(Folder)
-        Dim Args As String() = CType(OldArgs.Clone(), String())
-        Args(0) = Path.Combine(Folder, "TrayStreamer.exe")
-        mono_runtime_set_main_args(Args.Length, Args)
-        modTS.dbdata = Nothing
-        modTS.dbuser = Nothing
-        modTS.ProgSettings = Nothing
-        modTS.UserSettings = Nothing
-        Assert.True(ts_db.CheckDbOnStartup())
+        Program = New ProgramFolder("ts_media_", CreateDatabases:=True)
         modTS.Station = New StationDataSmall
         ' The walk list of another test's database must not carry over.
         GetNavigator().Invalidate()
@@ -47,21 +29,11 @@ Public Class MediaControlTests
         Main.Player.Stop()
         ' Leaves FrmMain without media controls for the next test.
         modTS.UserSettings.SetValue("MediaControls", False)
-        Invoke("UpdateMediaControl")
+        CallPrivate(Main, "UpdateMediaControl")
         Server.Dispose()
-        mono_runtime_set_main_args(OldArgs.Length, OldArgs)
+        Program.Dispose()
         SynchronizationContext.SetSynchronizationContext(OldContext)
-        Try
-            Directory.Delete(Folder, True)
-        Catch
-        End Try
     End Sub
-
-    Private Shared ReadOnly Property Main As FrmMain
-        Get
-            Return Tray_Streamer.My.MyProject.Forms.FrmMain
-        End Get
-    End Property
 
     ' The media controls of FrmMain's window, as Windows hands them out
     Private Shared ReadOnly Property Controls As SystemMediaTransportControls
@@ -77,37 +49,14 @@ Public Class MediaControlTests
     End Property
 
     Private Shared Function GetNavigator() As ClsNavigator.ClsStationNavigator
-        Return CType(GetType(FrmMain).GetField("Navigator", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Main), ClsNavigator.ClsStationNavigator)
+        Return PrivateField(Of ClsNavigator.ClsStationNavigator)(Main, "Navigator")
     End Function
-
-    ''' <summary>A favourite of the user database; returns its station id (minus the link id).</summary>
-    Private Shared Function AddFavorite(Name As String, Url As String) As Integer
-        Dim FavId = modTS.dbuser.Insert("tblFavoritesStations", "'StationName','sUrl','StationType','PlayTime'",
-                                         New Dictionary(Of Integer, List(Of String)) From {{0, New List(Of String) From {Name, Url, "0", "0"}}}, Nothing)
-        Dim LinkId = modTS.dbuser.Insert("tblFavoritesLink", "'FavId','InsertTime'",
-                                         New Dictionary(Of Integer, List(Of String)) From {{0, New List(Of String) From {FavId.ToString, "1"}}}, Nothing)
-        Return -LinkId
-    End Function
-
-    ' Runs the message loop until Done or the time is up
-    Private Shared Function WaitFor(Done As Func(Of Boolean), Optional Ms As Integer = 10000) As Boolean
-        Dim Watch = Stopwatch.StartNew
-        While Not Done() AndAlso Watch.ElapsedMilliseconds < Ms
-            Application.DoEvents()
-            Thread.Sleep(20)
-        End While
-        Return Done()
-    End Function
-
-    Private Shared Sub Invoke(Name As String, ParamArray Args As Object())
-        GetType(FrmMain).GetMethod(Name, BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.Public).Invoke(Main, Args)
-    End Sub
 
     ' Plays a station with the Play button and waits for its first title on the controls
     Private Shared Sub Play(Id As Integer)
         Main.Player.EnsureDevice("", 100, 5000, False, "")
         modTS.Station.StationId = Id
-        Invoke("BtnPlay_Click", Main.btnPlay, EventArgs.Empty)
+        CallPrivate(Main, "BtnPlay_Click", Main.btnPlay, EventArgs.Empty)
         Assert.True(WaitFor(Function() Main.Player.IsPlaying AndAlso Shown.Title.StartsWith("Song")))
     End Sub
 
@@ -138,7 +87,7 @@ Public Class MediaControlTests
     Public Sub StopPublishesStopped()
         Play(AddFavorite("Media Test", Server.Url()))
 
-        Invoke("BtnStop_Click", Main.btnStop, EventArgs.Empty)
+        CallPrivate(Main, "BtnStop_Click", Main.btnStop, EventArgs.Empty)
 
         Assert.True(WaitFor(Function() Controls.PlaybackStatus = MediaPlaybackStatus.Stopped))
         Assert.False(Main.Player.IsPlaying)
@@ -194,7 +143,7 @@ Public Class MediaControlTests
                                      Dialog.Close()
                                  End Sub
         Clicker.Start()
-        Invoke("MnuConfig_Click", Main.mnuConfig, EventArgs.Empty)
+        CallPrivate(Main, "MnuConfig_Click", Main.mnuConfig, EventArgs.Empty)
         Clicker.Dispose()
 
         Assert.NotNull(Dialog)

@@ -3,19 +3,16 @@ Imports Tray_Streamer
 Imports Nav = Tray_Streamer.ClsNavigator.ClsStationNavigator
 
 ''' <summary>
-''' A data and a user database in a temp folder with the tables ts_db creates, set as the
-''' program's dbdata/dbuser until disposed (the previous ones come back then).
+''' A data and a user database with the tables ts_db creates, in a program folder of their own,
+''' set as the program's dbdata/dbuser until disposed (the previous ones come back then).
 ''' </summary>
 Friend NotInheritable Class NavTestDb
     Implements IDisposable
 
-    Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "ts_test_" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly OldData As Sqlite_in = dbdata
-    Private ReadOnly OldUser As Sqlite_in = dbuser
-    Private ReadOnly OldSettings As ClsMySettings = UserSettings
+    Private ReadOnly Program As New ProgramFolder("ts_test_")
+    Public ReadOnly Folder As String = Program.Folder
 
     Public Sub New()
-        Directory.CreateDirectory(Folder)
         Dim DataFile As String = Path.Combine(Folder, "ts_data.db")
         Dim UserFile As String = Path.Combine(Folder, "ts_user_test.db")
         SQLiteConnection.CreateFile(DataFile)
@@ -33,22 +30,14 @@ Friend NotInheritable Class NavTestDb
 
     ' A catalogue station, and optionally a favourite link to it.
     Public Sub AddStation(Id As Integer, Name As String, Favorite As Boolean)
-        dbdata.Insert("tblStations", "'StationId','StationName','sUrl','StationType','StationState'",
-                      New Dictionary(Of Integer, List(Of String)) From {{0, New List(Of String) From {Id.ToString(), Name, "http://127.0.0.1/" & Id, "1", "1"}}})
+        dbdata.Insert("tblStations", "'StationId','StationName','sUrl','StationType','StationState'", Row(Id.ToString(), Name, "http://127.0.0.1/" & Id, "1", "1"))
         If Favorite Then
-            dbuser.Insert("tblFavoritesLink", "'StationId'", New Dictionary(Of Integer, List(Of String)) From {{0, New List(Of String) From {Id.ToString()}}})
+            dbuser.Insert("tblFavoritesLink", "'StationId'", Row(Id.ToString()))
         End If
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        dbdata = OldData
-        dbuser = OldUser
-        UserSettings = OldSettings
-        SQLiteConnection.ClearAllPools()
-        Try
-            Directory.Delete(Folder, True)
-        Catch ex As IOException
-        End Try
+        Program.Dispose()
     End Sub
 
 End Class

@@ -1,6 +1,3 @@
-Imports System.Reflection
-Imports System.Runtime.InteropServices
-Imports System.Threading
 Imports Tray_Streamer
 
 ''' <summary>
@@ -12,27 +9,12 @@ Imports Tray_Streamer
 Public Class PlayerTests
     Implements IDisposable
 
-    <DllImport("__Internal", CharSet:=CharSet.Ansi)>
-    Private Shared Function mono_runtime_set_main_args(Argc As Integer, Argv As String()) As Integer
-    End Function
-
-    Private ReadOnly Folder As String
-    Private ReadOnly OldArgs As String()
+    ' Background database writes of the program may still be finishing when a test ends
+    Private ReadOnly Program As New ProgramFolder("ts_play_", CreateDatabases:=True) With {.DeleteAttempts = 10}
     Private ReadOnly Server As New TestStreamServer
     Private ReadOnly Players As New List(Of ClsStreamPlayer)
 
     Public Sub New()
-        OldArgs = Environment.GetCommandLineArgs()
-        Folder = Path.Combine(Path.GetTempPath(), "ts_play_" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(Folder)
-        Dim Args As String() = CType(OldArgs.Clone(), String())
-        Args(0) = Path.Combine(Folder, "TrayStreamer.exe")
-        mono_runtime_set_main_args(Args.Length, Args)
-        modTS.dbdata = Nothing
-        modTS.dbuser = Nothing
-        modTS.ProgSettings = Nothing
-        modTS.UserSettings = Nothing
-        Assert.True(ts_db.CheckDbOnStartup())
         modTS.Station = New StationDataSmall
     End Sub
 
@@ -44,31 +26,8 @@ Public Class PlayerTests
         Main.Player.Stop()
         Main.Recorder.Stop()
         Server.Dispose()
-        mono_runtime_set_main_args(OldArgs.Length, OldArgs)
-        ' Background database writes of the program may still be finishing
-        For Attempt As Integer = 1 To 10
-            Try
-                If Directory.Exists(Folder) Then Directory.Delete(Folder, True)
-            Catch
-            End Try
-            Thread.Sleep(50)
-        Next
+        Program.Dispose()
     End Sub
-
-    Private Shared ReadOnly Property Main As FrmMain
-        Get
-            Return Tray_Streamer.My.MyProject.Forms.FrmMain
-        End Get
-    End Property
-
-    ''' <summary>A favourite of the user database; returns its station id (minus the link id).</summary>
-    Private Shared Function AddFavorite(Name As String, Url As String) As Integer
-        Dim FavId = modTS.dbuser.Insert("tblFavoritesStations", "'StationName','sUrl','StationType','PlayTime'",
-                                         New Dictionary(Of Integer, List(Of String)) From {{0, New List(Of String) From {Name, Url, "0", "0"}}}, Nothing)
-        Dim LinkId = modTS.dbuser.Insert("tblFavoritesLink", "'FavId','InsertTime'",
-                                         New Dictionary(Of Integer, List(Of String)) From {{0, New List(Of String) From {FavId.ToString, "1"}}}, Nothing)
-        Return -LinkId
-    End Function
 
     Private Function NewPlayer() As ClsStreamPlayer
         Dim P As New ClsStreamPlayer
@@ -77,25 +36,10 @@ Public Class PlayerTests
         Return P
     End Function
 
-    ' Runs the message loop (and the player's timer poll) until Done or the time is up
-    Private Shared Function WaitFor(Done As Func(Of Boolean), Optional Ms As Integer = 10000, Optional Poll As ClsStreamPlayer = Nothing) As Boolean
-        Dim Watch = Stopwatch.StartNew
-        While Not Done() AndAlso Watch.ElapsedMilliseconds < Ms
-            Application.DoEvents()
-            Poll?.Poll()
-            Thread.Sleep(20)
-        End While
-        Return Done()
-    End Function
-
-    Private Shared Sub Invoke(Name As String, ParamArray Args As Object())
-        GetType(FrmMain).GetMethod(Name, BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.Public).Invoke(Main, Args)
-    End Sub
-
     Private Shared Function PlayOnMain(Id As Integer) As Boolean
         Main.Player.EnsureDevice("", 100, 5000, False, "")
         modTS.Station.StationId = Id
-        Invoke("BtnPlay_Click", Main.btnPlay, EventArgs.Empty)
+        CallPrivate(Main, "BtnPlay_Click", Main.btnPlay, EventArgs.Empty)
         Return WaitFor(Function() Main.Player.IsPlaying AndAlso modTS.Streaminfo.Title.Contains("Song"))
     End Function
 
@@ -111,17 +55,17 @@ Public Class PlayerTests
         Assert.Equal(Title, Main.lblTitle.Text)
         Assert.Contains(TestStreamServer.TitleOf(0), Main.NotifyIcon1.Text)
         Dim Popup = Tray_Streamer.My.MyProject.Forms.FrmPopupWindow
-        Assert.Equal(TestStreamServer.TitleOf(0), CStr(GetType(FrmPopupWindow).GetField("_Title", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Popup)))
+        Assert.Equal(TestStreamServer.TitleOf(0), PrivateField(Of String)(Popup, "_Title"))
         Assert.True(WaitFor(Function() Main.Player.PlayedSeconds >= 2), "2 s")
 
-        Invoke("BtnStop_Click", Main.btnStop, EventArgs.Empty)
+        CallPrivate(Main, "BtnStop_Click", Main.btnStop, EventArgs.Empty)
 
         Assert.False(Main.Player.IsPlaying)
         Assert.Equal("My Test Station", Main.lblTitle.Text)
         Assert.True(CInt(modTS.dbuser.GetValue("SELECT PlayTime FROM tblFavoritesStations WHERE StationName='My Test Station'", Nothing)) >= 2, "play time")
         ' The tray's Last played menu lists it
         Assert.True(WaitFor(Function() modTS.dbuser.GetValue("SELECT StationId FROM tblLastPlayed WHERE StationId=" & Id, Nothing) IsNot Nothing))
-        Invoke("LoadMenuLastPlayed")
+        CallPrivate(Main, "LoadMenuLastPlayed")
         Assert.Equal("My Test Station", Main.mnuLastPlayed.DropDownItems(0).Text)
     End Sub
 
@@ -172,7 +116,7 @@ Public Class PlayerTests
         Dim OldHandle = Main.Player.StreamHandle
         Assert.True(WaitFor(Function() Main.Player.PlayedSeconds >= 1))
 
-        Invoke("UpdateSoundDevicesMenu")
+        CallPrivate(Main, "UpdateSoundDevicesMenu")
         Dim Item = Main.mnuConfig.DropDownItems.OfType(Of ToolStripMenuItem).First(Function(M) CStr(M.Tag) = "default")
         Assert.Equal("Default", Item.Text)
         Item.PerformClick()
@@ -187,12 +131,12 @@ Public Class PlayerTests
 
     <Fact>
     Public Sub RecordWritesTheStationMp3AndCueSheetUntilStopped()
-        modTS.UserSettings.SetValue("RecordDir", Folder)
+        modTS.UserSettings.SetValue("RecordDir", Program.Folder)
         modTS.UserSettings.SetValue("RecordCueSheet", 1)
         Server.TitleEvery = 1
         Assert.True(PlayOnMain(AddFavorite("Rec Test", Server.Url())))
 
-        Invoke("BtnRecord_Click", Main.btnRecord, EventArgs.Empty)
+        CallPrivate(Main, "BtnRecord_Click", Main.btnRecord, EventArgs.Empty)
         Assert.True(Main.Recorder.IsRecording, "recording")
         Dim Mp3 = Main.Recorder.CurrentFile
         Assert.Matches("^Test Radio - \d{4}-\d\d-\d\d \d\d\.\d\d\.\d\d\.mp3$", Path.GetFileName(Mp3))
@@ -200,7 +144,7 @@ Public Class PlayerTests
         Assert.True(WaitFor(Function() modTS.Streaminfo.Title <> FirstTitle), "title change")
         Assert.True(WaitFor(Function() New FileInfo(Mp3).Length > 2 * TestStreamServer.MetaInt))
 
-        Invoke("BtnRecord_Click", Main.btnRecord, EventArgs.Empty)
+        CallPrivate(Main, "BtnRecord_Click", Main.btnRecord, EventArgs.Empty)
 
         Assert.False(Main.Recorder.IsRecording)
         Dim Bytes = File.ReadAllBytes(Mp3)
@@ -221,7 +165,7 @@ Public Class PlayerTests
         Using Recorder As New ClsStreamRecorder
             AddHandler Recorder.RecordError, Sub(Message, Ex) Messages.Add(Message)
 
-            Assert.False(Recorder.Start(P.StreamHandle, StationStreamType.mp3, "x", Path.Combine(Folder, "missing")))
+            Assert.False(Recorder.Start(P.StreamHandle, StationStreamType.mp3, "x", Path.Combine(Program.Folder, "missing")))
 
             Assert.False(Recorder.IsRecording)
             Assert.Equal({"The record folder does not exist"}, Messages)
@@ -231,10 +175,10 @@ Public Class PlayerTests
     <Fact>
     Public Sub TheStreamInfoWindowShowsWhatTheStreamSent()
         Assert.True(PlayOnMain(AddFavorite("Info Test", Server.Url())))
-        Invoke("MnuStreamInfo_Click", Main, EventArgs.Empty)
+        CallPrivate(Main, "MnuStreamInfo_Click", Main, EventArgs.Empty)
         Dim Info = Tray_Streamer.My.MyProject.Forms.FrmStreamInfo
         Try
-            Invoke("TmrSetLabels_Tick", Main, EventArgs.Empty)
+            CallPrivate(Main, "TmrSetLabels_Tick", Main, EventArgs.Empty)
             Dim Text = Info.lblStreamInfo.Text
             Assert.Equal(Server.Url(), Info.txtUrl.Text)
             Assert.Contains("Bitrate: 32 kbps", Text)

@@ -1,7 +1,4 @@
 Imports System.Net
-Imports System.Net.Sockets
-Imports System.Reflection
-Imports System.Runtime.InteropServices
 Imports System.Threading
 Imports Tray_Streamer
 
@@ -15,13 +12,8 @@ Imports Tray_Streamer
 Public Class SettingsWindowTests
     Implements IDisposable
 
-    <DllImport("__Internal", CharSet:=CharSet.Ansi)>
-    Private Shared Function mono_runtime_set_main_args(Argc As Integer, Argv As String()) As Integer
-    End Function
-
-    Private ReadOnly Folder As String
-    Private ReadOnly OldArgs As String()
-    Private ReadOnly OldContext As SynchronizationContext
+    Private ReadOnly OldContext As SynchronizationContext = SynchronizationContext.Current
+    Private ReadOnly Program As ProgramFolder
     Private ReadOnly OldProxy As IWebProxy
     Private ReadOnly OldPath As String
     Private ReadOnly Opened As String
@@ -30,27 +22,16 @@ Public Class SettingsWindowTests
     Private ReadOnly Messages As New List(Of String)
 
     Public Sub New()
-        OldContext = SynchronizationContext.Current
         SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
-        OldArgs = Environment.GetCommandLineArgs()
-        Folder = Path.Combine(Path.GetTempPath(), "ts_set_" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(Folder)
-        Dim Args As String() = CType(OldArgs.Clone(), String())
-        Args(0) = Path.Combine(Folder, "TrayStreamer.exe")
-        mono_runtime_set_main_args(Args.Length, Args)
-        modTS.dbdata = Nothing
-        modTS.dbuser = Nothing
-        modTS.ProgSettings = Nothing
-        modTS.UserSettings = Nothing
-        Assert.True(ts_db.CheckDbOnStartup())
+        Program = New ProgramFolder("ts_set_", CreateDatabases:=True)
         modTS.Station = New StationDataSmall
         ModLanguage.SetLanguage("en")
         ' As at the start of the program: no visuals window over the info bar
         Main.VisualsShown = False
 
         ' The desktop opener: a script that notes what it was asked to open
-        Opened = Path.Combine(Folder, "opened.txt")
-        Dim Bin = Path.Combine(Folder, "bin")
+        Opened = Path.Combine(Program.Folder, "opened.txt")
+        Dim Bin = Path.Combine(Program.Folder, "bin")
         Directory.CreateDirectory(Bin)
         File.WriteAllText(Path.Combine(Bin, "xdg-open"), "#!/bin/sh" & vbLf & "echo ""$1"" >> '" & Opened & "'" & vbLf)
         Process.Start("chmod", "+x '" & Path.Combine(Bin, "xdg-open") & "'").WaitForExit()
@@ -71,31 +52,9 @@ Public Class SettingsWindowTests
         ModLanguage.SetLanguage("en")
         WebRequest.DefaultWebProxy = OldProxy
         Environment.SetEnvironmentVariable("PATH", OldPath)
-        mono_runtime_set_main_args(OldArgs.Length, OldArgs)
+        Program.Dispose()
         SynchronizationContext.SetSynchronizationContext(OldContext)
-        Try
-            Directory.Delete(Folder, True)
-        Catch
-        End Try
     End Sub
-
-    Private Shared ReadOnly Property Main As FrmMain
-        Get
-            Return Tray_Streamer.My.MyProject.Forms.FrmMain
-        End Get
-    End Property
-
-    Private Shared Function ClosedPort() As Integer
-        Dim Listener As New TcpListener(IPAddress.Loopback, 0)
-        Listener.Start()
-        Dim Port = CType(Listener.LocalEndpoint, IPEndPoint).Port
-        Listener.Stop()
-        Return Port
-    End Function
-
-    Private Shared Function CallPrivate(Target As Object, Name As String, ParamArray Args As Object()) As Object
-        Return Target.GetType().GetMethod(Name, BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.Public).Invoke(Target, Args)
-    End Function
 
     ''' <summary>
     ''' Plays the user while the program runs: every message box gets Reply (its text is kept in
@@ -110,12 +69,12 @@ Public Class SettingsWindowTests
                 Dim Forms = Application.OpenForms.Cast(Of Form).ToList
                 Dim BoxOpen As Boolean = False
                 For Each Frm As Form In Forms
-                    Dim TextField = Frm.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
-                    If TextField Is Nothing Then Continue For
+                    Dim Text As String = MessageBoxText(Frm)
+                    If Text Is Nothing Then Continue For
                     BoxOpen = True
                     If Not Frm.Visible OrElse Done.Contains(Frm) Then Continue For
                     Done.Add(Frm)
-                    Messages.Add(CStr(TextField.GetValue(Frm)))
+                    Messages.Add(Text)
                     Frm.DialogResult = Reply
                 Next
                 ' A form that opened a box is still loading or busy: it is served on a later tick
@@ -149,15 +108,6 @@ Public Class SettingsWindowTests
         Return New KeyValuePair(Of Type, Action(Of Form))(GetType(T), Sub(Frm) Work(DirectCast(Frm, T)))
     End Function
 
-    Private Shared Function WaitFor(Check As Func(Of Boolean), Optional Ms As Integer = 5000) As Boolean
-        Dim Watch = Stopwatch.StartNew
-        While Not Check() AndAlso Watch.ElapsedMilliseconds < Ms
-            Application.DoEvents()
-            Thread.Sleep(20)
-        End While
-        Return Check()
-    End Function
-
     Private Function OpenedPaths() As String()
         Return If(File.Exists(Opened), File.ReadAllLines(Opened), New String() {})
     End Function
@@ -171,7 +121,7 @@ Public Class SettingsWindowTests
 
     Private Shared Sub AddCatalogStation(Id As String, Name As String, Website As String)
         modTS.dbdata.Insert("tblStations", "'StationId','StationName','location','wUrl','sUrl','StationType','StationDes','StationState','StationLastUpdate'",
-                            New Dictionary(Of Integer, List(Of String)) From {{0, New List(Of String) From {Id, Name, "", Website, "http://127.0.0.1/" & Id, "1", "", "1", "1"}}}, Nothing)
+                            Row(Id, Name, "", Website, "http://127.0.0.1/" & Id, "1", "", "1", "1"), Nothing)
     End Sub
 
     <Fact>
@@ -208,7 +158,7 @@ Public Class SettingsWindowTests
         Assert.Equal(30, modTS.UserSettings.GetInteger("LastPlayedList", 50))
         ' On close the main window takes the dark theme and publishes to the media controls
         Assert.Equal(DarkMode.COL_DARK_BG, Main.BackColor)
-        Assert.NotNull(GetType(FrmMain).GetField("_MediaControl", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Main))
+        Assert.NotNull(PrivateField(Of Object)(Main, "_MediaControl"))
         Assert.True(Main.mnuConfig.Enabled)
         Assert.Empty(Messages)
 
@@ -246,14 +196,14 @@ Public Class SettingsWindowTests
 
     <Fact>
     Public Sub ARecordFolderThatIsGoneAsksForANewOne()
-        modTS.UserSettings.SetValue("RecordDir", Path.Combine(Folder, "gone"))
+        modTS.UserSettings.SetValue("RecordDir", Path.Combine(Program.Folder, "gone"))
         modTS.UserSettings.Save()
         Play(DialogResult.No, Act(Of FrmSettings)(Sub(S) S.Close()))
 
         CallPrivate(Main, "MnuConfig_Click", Main.mnuConfig, EventArgs.Empty)
 
         Assert.Equal({"Your recording directory doesn't exists any more, would you like to set a new directory?"}, Messages)
-        Assert.Equal(Path.Combine(Folder, "gone"), modTS.UserSettings.GetString("RecordDir", ""))
+        Assert.Equal(Path.Combine(Program.Folder, "gone"), modTS.UserSettings.GetString("RecordDir", ""))
     End Sub
 
     <Fact>
@@ -297,7 +247,7 @@ Public Class SettingsWindowTests
         CallPrivate(Main, "MnuConfig_Click", Main.mnuConfig, EventArgs.Empty)
 
         Assert.True(PopupShown)
-        Dim Field = Function(Name As String) GetType(FrmPopupWindow).GetField(Name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Popup)
+        Dim Field = Function(Name As String) PrivateField(Of Object)(Popup, Name)
         Assert.Equal("Test Radio", CStr(Field("_Station")))
         Assert.Equal("Artist - Song", CStr(Field("_Title")))
         Assert.Equal(Color.Lime.ToArgb, DirectCast(Field("_TextColor"), SolidBrush).Color.ToArgb)
@@ -312,7 +262,7 @@ Public Class SettingsWindowTests
         Dim Received As New List(Of String)
         Using Frm As New FrmMain()
             CallPrivate(Frm, "StartPipeServer")
-            Dim Server = DirectCast(GetType(FrmMain).GetField("_PipeServer", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Frm), NamedPipes.Server)
+            Dim Server = PrivateField(Of NamedPipes.Server)(Frm, "_PipeServer")
             Try
                 Assert.True(Server.IsRunning, Server.LastStatusMessage)
                 modTS.UserSettings.SetValue("Infobar", True)
@@ -377,8 +327,8 @@ Public Class SettingsWindowTests
 
     <Fact>
     Public Sub ALanguageFileTranslatesAndUntranslatedTextsAreWrittenAtExit()
-        Directory.CreateDirectory(Path.Combine(Folder, "Languages"))
-        File.WriteAllLines(Path.Combine(Folder, "Languages", "de.lng"), {"; Name=Deutsch", "General=Allgemein", "Database=Datenbank"})
+        Directory.CreateDirectory(Path.Combine(Program.Folder, "Languages"))
+        File.WriteAllLines(Path.Combine(Program.Folder, "Languages", "de.lng"), {"; Name=Deutsch", "General=Allgemein", "Database=Datenbank"})
         Dim Navigation As String() = Nothing
         Play(DialogResult.OK,
              Act(Of FrmSettings)(Sub(S)
@@ -396,7 +346,7 @@ Public Class SettingsWindowTests
             Assert.Equal("Visuals", Navigation(1))
             ' What FrmMain's FormClosing does at exit
             ModLanguage.SaveMissing()
-            Dim Missing = File.ReadAllLines(Path.Combine(Folder, "Languages", "missing_de.txt"))
+            Dim Missing = File.ReadAllLines(Path.Combine(Program.Folder, "Languages", "missing_de.txt"))
             Assert.Contains("Visuals=Visuals", Missing)
             Assert.DoesNotContain("General=General", Missing)
         Finally
@@ -411,19 +361,19 @@ Public Class SettingsWindowTests
         Assert.Equal({"English"}, ModLanguage.AvailableLanguages().Select(Function(l) l.Name))
         Assert.Equal("General", ModLanguage.T("General"))
         ModLanguage.SaveMissing()
-        Assert.False(Directory.Exists(Path.Combine(Folder, "Languages")))
+        Assert.False(Directory.Exists(Path.Combine(Program.Folder, "Languages")))
     End Sub
 
     <Fact>
     Public Sub HistoryOpensTheShippedFileThroughTheDesktopOpener()
         ' The file ships beside the program; FrmMain's Load marks this build a beta
-        File.Copy(Path.Combine(IO.Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location), "Tray Streamer_history_beta.txt"), Path.Combine(Folder, "Tray Streamer_history_beta.txt"))
+        File.Copy(Path.Combine(IO.Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly().Location), "Tray Streamer_history_beta.txt"), Path.Combine(Program.Folder, "Tray Streamer_history_beta.txt"))
         modInfo.BETA = True
         Try
             Main.mnuHelpHistory.PerformClick()
 
             Assert.True(WaitFor(Function() OpenedPaths.Length > 0))
-            Assert.Equal({Path.Combine(Folder, "Tray Streamer_history_beta.txt")}, OpenedPaths)
+            Assert.Equal({Path.Combine(Program.Folder, "Tray Streamer_history_beta.txt")}, OpenedPaths)
         Finally
             modInfo.BETA = False
         End Try
@@ -434,7 +384,7 @@ Public Class SettingsWindowTests
         Main.mnuHelpLogfiles.PerformClick()
 
         Assert.True(WaitFor(Function() OpenedPaths.Length > 0))
-        Assert.Equal({Folder}, OpenedPaths)
+        Assert.Equal({Program.Folder}, OpenedPaths)
     End Sub
 
     <Fact>

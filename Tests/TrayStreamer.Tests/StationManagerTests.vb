@@ -1,8 +1,5 @@
-Imports System.Data.SQLite
 Imports System.Net
-Imports System.Net.Sockets
 Imports System.Reflection
-Imports System.Runtime.InteropServices
 Imports Tray_Streamer
 
 ''' <summary>
@@ -16,13 +13,8 @@ Imports Tray_Streamer
 Public Class StationManagerTests
     Implements IDisposable
 
-    <DllImport("__Internal", CharSet:=CharSet.Ansi)>
-    Private Shared Function mono_runtime_set_main_args(Argc As Integer, Argv As String()) As Integer
-    End Function
-
     Private Const Flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
-    Private ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "ts_stations_" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly OldArgs As String() = Environment.GetCommandLineArgs()
+    Private ReadOnly Program As New ProgramFolder("ts_stations_", CreateDatabases:=True)
     Private ReadOnly OldProxy As IWebProxy = WebRequest.DefaultWebProxy
     Private Boxes As Timer
     Private Dialogs As Timer
@@ -41,16 +33,7 @@ Public Class StationManagerTests
     End Property
 
     Public Sub New()
-        Directory.CreateDirectory(Folder)
-        Dim Args As String() = CType(OldArgs.Clone(), String())
-        Args(0) = Path.Combine(Folder, "TrayStreamer.exe")
-        mono_runtime_set_main_args(Args.Length, Args)
-        Restart()
-        Assert.True(ts_db.CheckDbOnStartup())
-        Dim Closed As New TcpListener(IPAddress.Loopback, 0)
-        Closed.Start()
-        WebRequest.DefaultWebProxy = New WebProxy("127.0.0.1", DirectCast(Closed.LocalEndpoint, IPEndPoint).Port)
-        Closed.Stop()
+        WebRequest.DefaultWebProxy = New WebProxy("127.0.0.1", ClosedPort())
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -61,23 +44,8 @@ Public Class StationManagerTests
         Forms.FrmGroups = Nothing
         Forms.FrmProfileStations = Nothing
         WebRequest.DefaultWebProxy = OldProxy
-        Restart()
-        mono_runtime_set_main_args(OldArgs.Length, OldArgs)
-        SQLiteConnection.ClearAllPools()
-        Try
-            Directory.Delete(Folder, True)
-        Catch
-        End Try
+        Program.Dispose()
         If DialogError IsNot Nothing Then Throw New Exception("A dialog failed", DialogError)
-    End Sub
-
-    Private Shared Sub Restart()
-        modTS.dbdata = Nothing
-        modTS.dbuser = Nothing
-        modTS.ProgSettings = Nothing
-        modTS.UserSettings = Nothing
-        modTS.DbDataNew = False
-        modTS.DbUserNew = False
     End Sub
 
     ''' <summary>
@@ -94,14 +62,14 @@ Public Class StationManagerTests
     End Sub
 
     Private Function OpenBox() As Form
-        Return Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Visible AndAlso Not Seen.Contains(f) AndAlso f.GetType().GetField("msgbox_text", Flags) IsNot Nothing)
+        Return Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Visible AndAlso Not Seen.Contains(f) AndAlso MessageBoxText(f) IsNot Nothing)
     End Function
 
     Private Sub AnswerBoxes(sender As Object, e As EventArgs)
         Dim Box As Form = OpenBox()
         If Box Is Nothing Then Exit Sub
         Seen.Add(Box)
-        Texts.Add(CStr(Box.GetType().GetField("msgbox_text", Flags).GetValue(Box)))
+        Texts.Add(MessageBoxText(Box))
         Dim Asks As Boolean = Box.Controls.OfType(Of Button)().Any(Function(b) b.Text.Replace("&", "") = "Yes")
         Box.DialogResult = If(Asks, DialogResult.Yes, DialogResult.OK)
     End Sub
@@ -120,19 +88,6 @@ Public Class StationManagerTests
         End Try
     End Sub
 
-    Private Shared Function WaitFor(Done As Func(Of Boolean)) As Boolean
-        Dim Until As Date = Date.UtcNow.AddSeconds(15)
-        Do Until Done() OrElse Date.UtcNow > Until
-            Application.DoEvents()
-            Threading.Thread.Sleep(20)
-        Loop
-        Return Done()
-    End Function
-
-    Private Shared Function Row(ParamArray Values As String()) As Dictionary(Of Integer, List(Of String))
-        Return New Dictionary(Of Integer, List(Of String)) From {{0, Values.ToList()}}
-    End Function
-
     ''' <summary>A catalogue station, in group 3 "Jazz" unless GroupId is empty.</summary>
     Private Shared Sub AddCatalogStation(Id As String, Name As String, Optional Url As String = Nothing, Optional GroupId As String = "3")
         If GroupId.Length > 0 Then
@@ -142,10 +97,6 @@ Public Class StationManagerTests
         modTS.dbdata.Insert("tblStations", "'StationId','StationName','location','wUrl','sUrl','StationType','StationDes','StationState','StationLastUpdate'",
                             Row(Id, Name, "Harbour", "", If(Url, "http://127.0.0.1/stream/" & Id), "1", "", "1", "1"), Nothing)
     End Sub
-
-    Private Shared Function Count(Db As Sqlite_in, Sql As String) As Long
-        Return CLng(Db.GetValue("SELECT count(*) FROM " & Sql, Nothing))
-    End Function
 
     Private Shared Function Names(Nodes As TreeNodeCollection) As String()
         Return Nodes.Cast(Of TreeNode)().Select(Function(n) n.Text).ToArray()
@@ -238,9 +189,9 @@ Public Class StationManagerTests
     <Fact>
     Public Sub DroppedPlaylistsOpenTheAddDialogForEachEntry()
         StartUser()
-        Dim M3u As String = Path.Combine(Folder, "drop.m3u")
-        Dim Pls As String = Path.Combine(Folder, "drop.pls")
-        Dim Txt As String = Path.Combine(Folder, "drop.txt")
+        Dim M3u As String = Path.Combine(Program.Folder, "drop.m3u")
+        Dim Pls As String = Path.Combine(Program.Folder, "drop.pls")
+        Dim Txt As String = Path.Combine(Program.Folder, "drop.txt")
         File.WriteAllText(M3u, "#EXTM3U" & vbLf & "#EXTINF:-1,Dropped Radio One" & vbLf & "http://127.0.0.1/stream/drop1" & vbLf)
         File.WriteAllText(Pls, "[playlist]" & vbLf & "File1=http://127.0.0.1/stream/drop2" & vbLf & "Title1=Dropped Radio Two" & vbLf & "Length1=-1" & vbLf & "NumberOfEntries=1" & vbLf & "Version=2" & vbLf)
         File.WriteAllText(Txt, "http://127.0.0.1/stream/drop3" & vbLf)
@@ -387,8 +338,8 @@ Public Class StationManagerTests
         AddCatalogStation("13", "Bay Blues")
         modTS.dbuser.Insert("tblFavoritesLink", "'StationId','InsertTime'", Row("13", "1"), Nothing)
         ' the other user's database: a copy of a user database with favourites of its own
-        Dim OtherFile As String = Path.Combine(Folder, "ts_user_other.db")
-        File.Copy(Path.Combine(Folder, "ts_user_" & Environment.UserName & ".db"), OtherFile)
+        Dim OtherFile As String = Path.Combine(Program.Folder, "ts_user_other.db")
+        File.Copy(Path.Combine(Program.Folder, "ts_user_" & Environment.UserName & ".db"), OtherFile)
         Dim Other As New Sqlite_in(OtherFile, False)
         Other.Execute("DELETE FROM tblFavoritesLink")
         Other.Insert("tblFavoritesLink", "'StationId','InsertTime'", Row("12", "1"), Nothing)

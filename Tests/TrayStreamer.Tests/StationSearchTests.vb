@@ -1,4 +1,3 @@
-Imports System.Runtime.InteropServices
 Imports Tray_Streamer
 
 ' The online station search against the stand-in directories of stubs/RadioDirectories. Their
@@ -52,38 +51,19 @@ Public Class StationSearchTests
         End Sub
     End Class
 
-    <DllImport("__Internal", CharSet:=CharSet.Ansi)>
-    Private Shared Function mono_runtime_set_main_args(Argc As Integer, Argv As String()) As Integer
-    End Function
+    Private ReadOnly Program As ProgramFolder
 
-    Private ReadOnly Folder As String
-    Private ReadOnly OldArgs As String()
-
-    ' Each test gets a program folder of its own (Application.StartupPath under Mono is the folder
-    ' of the first command-line argument) and an empty directory cache.
+    ' Each test gets a program folder of its own and an empty directory cache.
     Public Sub New(Stand As Directories)
         ' The log file stays where the runner keeps it.
         modTS.Logging.WriteLine("StationSearchTests")
-        OldArgs = Environment.GetCommandLineArgs()
-        Folder = Path.Combine(Path.GetTempPath(), "ts_search_" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(Folder)
-        Dim Args As String() = CType(OldArgs.Clone(), String())
-        Args(0) = Path.Combine(Folder, "TrayStreamer.exe")
-        mono_runtime_set_main_args(Args.Length, Args)
+        Program = New ProgramFolder("ts_search_")
         Dim Cache As New TuneInDirectory()
         Cache.FlushCache()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        mono_runtime_set_main_args(OldArgs.Length, OldArgs)
-        modTS.dbdata = Nothing
-        modTS.dbuser = Nothing
-        modTS.ProgSettings = Nothing
-        modTS.UserSettings = Nothing
-        Try
-            Directory.Delete(Folder, True)
-        Catch
-        End Try
+        Program.Dispose()
     End Sub
 
     <Fact>
@@ -143,7 +123,7 @@ Public Class StationSearchTests
             Search.RbSearchTuneIn.Checked = True
             Search.txtFind.Text = "jaz"
 
-            Dim Texts = Closing(Sub() Search.BtnSearch.PerformClick())
+            Dim Texts = AnsweringMessageBoxes(DialogResult.OK, Sub() Search.BtnSearch.PerformClick())
 
             Assert.Equal({"Station to find has not enough letters please add more"}, Texts)
             Assert.Equal(0, Search.LvStations.Items.Count)
@@ -155,7 +135,7 @@ Public Class StationSearchTests
         Using Search As New FrmStationSearch()
             Search.Show()
 
-            Dim Texts = Closing(Sub() Search.FindStationOnZENDEDOR("jazz radio"))
+            Dim Texts = AnsweringMessageBoxes(DialogResult.OK, Sub() Search.FindStationOnZENDEDOR("jazz radio"))
 
             Assert.Equal({"There has been an error, please try again later"}, Texts)
         End Using
@@ -165,12 +145,12 @@ Public Class StationSearchTests
     Public Sub DoubleClickOnAResultPlaysItAndAddsItToTheFavourites()
         Assert.True(ts_db.CheckDbOnStartup())
         Dim StartedId As Integer = 0
-        AddHandler Tray_Streamer.My.MyProject.Forms.FrmMain.Player.Started, Sub(Id) StartedId = Id
+        AddHandler Main.Player.Started, Sub(Id) StartedId = Id
         Using Search As New FrmStationSearch()
             Search.Show()
             Search.txtFind.Text = "harbour rock"
             Search.RbSearchTuneIn.Checked = True
-            Assert.Empty(Closing(Sub() Search.BtnSearch.PerformClick()))
+            Assert.Empty(AnsweringMessageBoxes(DialogResult.OK, Sub() Search.BtnSearch.PerformClick()))
             Dim Row As ListViewItem = Search.LvStations.Items.Cast(Of ListViewItem).Single()
             Assert.Equal("Harbour Rock Radio", Row.Text)
             Assert.True(WaitFor(Function() Not Search.BgwLogos.IsBusy), "the logos did not come")
@@ -179,45 +159,16 @@ Public Class StationSearchTests
 
             ' what a double-click on the row raises
             Dim DoubleClick = GetType(Control).GetMethod("OnMouseDoubleClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-            Assert.Empty(Closing(Sub() DoubleClick.Invoke(Search.LvStations, {New MouseEventArgs(MouseButtons.Left, 2, 10, 10, 0)})))
+            Assert.Empty(AnsweringMessageBoxes(DialogResult.OK, Sub() DoubleClick.Invoke(Search.LvStations, {New MouseEventArgs(MouseButtons.Left, 2, 10, 10, 0)})))
 
             Dim ShoutId As Object = modTS.dbuser.GetValue("tblShoutCast", "sUrl", "http://opml.radiotime.com/stream/1", "ShoutId")
             Dim FavoriteId As Integer = CInt(modTS.dbuser.GetValue("SELECT Id FROM tblFavoritesLink WHERE ShoutId=" & CInt(ShoutId), Nothing))
             Assert.True(FavoriteId > 0)
             Dim Started As Boolean = False
-            Dim Texts = Closing(Sub() Started = WaitFor(Function() StartedId = -FavoriteId))
+            Dim Texts = AnsweringMessageBoxes(DialogResult.OK, Sub() Started = WaitFor(Function() StartedId = -FavoriteId))
             Assert.True(Started, "the player did not start the favourite: " & String.Join(" / ", Texts))
-            Tray_Streamer.My.MyProject.Forms.FrmMain.Player.Stop()
+            Main.Player.Stop()
         End Using
     End Sub
-
-    ''' <summary>Runs Work and closes each message box it opens. Returns their texts.</summary>
-    Private Shared Function Closing(Work As Action) As List(Of String)
-        Dim Texts As New List(Of String)
-        Using Tick As New Timer With {.Interval = 50}
-            AddHandler Tick.Tick,
-                Sub()
-                    For Each Box As Form In Application.OpenForms.Cast(Of Form)().ToList()
-                        Dim TextField = Box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-                        If TextField Is Nothing OrElse Not Box.Visible Then Continue For
-                        Texts.Add(CStr(TextField.GetValue(Box)))
-                        Box.DialogResult = DialogResult.OK
-                    Next
-                End Sub
-            Tick.Start()
-            Work()
-        End Using
-        Return Texts
-    End Function
-
-    Private Shared Function WaitFor(Condition As Func(Of Boolean)) As Boolean
-        Dim Until As Date = Date.UtcNow.AddSeconds(15)
-        While Not Condition()
-            If Date.UtcNow > Until Then Return False
-            Application.DoEvents()
-            Threading.Thread.Sleep(20)
-        End While
-        Return True
-    End Function
 
 End Class

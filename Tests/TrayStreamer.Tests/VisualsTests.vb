@@ -1,6 +1,4 @@
 Imports System.IO.MemoryMappedFiles
-Imports System.Reflection
-Imports System.Runtime.InteropServices
 Imports ManagedBass.Visuals
 Imports Tray_Streamer
 
@@ -13,50 +11,25 @@ Imports Tray_Streamer
 Public Class VisualsTests
     Implements IDisposable
 
-    <DllImport("__Internal", CharSet:=CharSet.Ansi)>
-    Private Shared Function mono_runtime_set_main_args(Argc As Integer, Argv As String()) As Integer
-    End Function
-
-    Private ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "ts_vis_" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly OldArgs As String() = Environment.GetCommandLineArgs()
+    Private ReadOnly Program As ProgramFolder
 
     Public Sub New()
         ' The log file stays where the runner keeps it.
         modTS.Logging.WriteLine("VisualsTests")
+        Program = New ProgramFolder("ts_vis_")
         Dim Built As String = Path.Combine(Path.GetDirectoryName(GetType(VisualsTests).Assembly.Location), "VisHost")
-        Directory.CreateDirectory(Path.Combine(Folder, "VisHost"))
+        Directory.CreateDirectory(Path.Combine(Program.Folder, "VisHost"))
         For Each Name As String In Directory.GetFiles(Built)
-            File.Copy(Name, Path.Combine(Folder, "VisHost", Path.GetFileName(Name)))
+            File.Copy(Name, Path.Combine(Program.Folder, "VisHost", Path.GetFileName(Name)))
         Next
-        Dim Args As String() = CType(OldArgs.Clone(), String())
-        Args(0) = Path.Combine(Folder, "TrayStreamer.exe")
-        mono_runtime_set_main_args(Args.Length, Args)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        mono_runtime_set_main_args(OldArgs.Length, OldArgs)
-        Try
-            Directory.Delete(Folder, True)
-        Catch
-        End Try
+        Program.Dispose()
     End Sub
 
-    Private Shared Function Field(Of T)(Owner As Object, Name As String) As T
-        Return DirectCast(Owner.GetType().GetField(Name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Owner), T)
-    End Function
-
-    ' Runs the message loop until Done or the time is up
-    Private Shared Function WaitFor(Done As Func(Of Boolean), Optional Ms As Integer = 8000) As Boolean
-        Dim Watch = Stopwatch.StartNew
-        While Not Done() AndAlso Watch.ElapsedMilliseconds < Ms
-            Application.DoEvents()
-            Threading.Thread.Sleep(10)
-        End While
-        Return Done()
-    End Function
-
     Private Shared Function Canvas(Frm As FrmVisuals) As Control
-        Return Field(Of Control)(Frm, "Canvas")
+        Return PrivateField(Of Control)(Frm, "Canvas")
     End Function
 
     Private Shared Function CanvasText(Frm As FrmVisuals, Name As String) As String
@@ -64,7 +37,7 @@ Public Class VisualsTests
     End Function
 
     Private Shared Sub KeyPress(Frm As FrmVisuals, Key As Char)
-        GetType(FrmVisuals).GetMethod("FrmVisuals_KeyPress", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Frm, {Frm, New KeyPressEventArgs(Key)})
+        CallPrivate(Frm, "FrmVisuals_KeyPress", Frm, New KeyPressEventArgs(Key))
     End Sub
 
     ' Nothing lit above the lowest two rows of the canvas
@@ -91,7 +64,7 @@ Public Class VisualsTests
 
     ' Opens the Winamp plugins menu and picks the module of Dll once the scan has listed it
     Private Shared Sub StartPlugin(Frm As FrmVisuals, Dll As String)
-        Dim Menu = Field(Of ToolStripMenuItem)(Frm, "MnuWinamp")
+        Dim Menu = PrivateField(Of ToolStripMenuItem)(Frm, "MnuWinamp")
         Dim Item As ToolStripMenuItem = Nothing
         Frm.ContextMenuStrip1.Show(Frm, New Point(10, 10))
         Menu.ShowDropDown()
@@ -107,10 +80,9 @@ Public Class VisualsTests
 
     <Fact>
     Public Sub CtrlKOpensTheVisualsWithTheTitle()
-        Dim Main = Tray_Streamer.My.MyProject.Forms.FrmMain
         Main.lblTitle.Text = "Radio Test - Song"
 
-        GetType(FrmMain).GetMethod("KeyPressings", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Main, {New KeyPressEventArgs(ChrW(11))})
+        CallPrivate(Main, "KeyPressings", New KeyPressEventArgs(ChrW(11)))
         Dim Frm = Tray_Streamer.My.MyProject.Forms.FrmVisuals
         Try
             Assert.True(Frm.Visible)
@@ -126,7 +98,7 @@ Public Class VisualsTests
     Public Sub EveryStyleRestsAtZeroWithoutAStream()
         Using Frm As New FrmVisuals
             Frm.Show()
-            Dim Renderer = Field(Of SpectrumRenderer)(Frm, "Renderer")
+            Dim Renderer = PrivateField(Of SpectrumRenderer)(Frm, "Renderer")
             For Each Item In {Frm.VisWave, Frm.VisEllipse, Frm.VisBean, Frm.VisDot, Frm.VisBars}
                 Item.PerformClick()
                 Assert.Equal({Item}, Frm.VisualisationToolStripMenuItem.DropDownItems.OfType(Of ToolStripMenuItem).Where(Function(M) M.Checked))
@@ -141,22 +113,13 @@ Public Class VisualsTests
     Public Sub EveryStyleMovesWithTheMusicAndRestsWhenStopped()
         Dim OldContext = Threading.SynchronizationContext.Current
         Threading.SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
-        Dim Main = Tray_Streamer.My.MyProject.Forms.FrmMain
         Try
             Using Server As New TestStreamServer
                 ' A favourite of a fresh user database, played from the main window
-                modTS.dbdata = Nothing
-                modTS.dbuser = Nothing
-                modTS.ProgSettings = Nothing
-                modTS.UserSettings = Nothing
                 Assert.True(ts_db.CheckDbOnStartup())
-                Dim FavId = modTS.dbuser.Insert("tblFavoritesStations", "'StationName','sUrl','StationType','PlayTime'",
-                                                 New Dictionary(Of Integer, List(Of String)) From {{0, New List(Of String) From {"Vis Test", Server.Url(), "0", "0"}}}, Nothing)
-                Dim LinkId = modTS.dbuser.Insert("tblFavoritesLink", "'FavId','InsertTime'",
-                                                 New Dictionary(Of Integer, List(Of String)) From {{0, New List(Of String) From {FavId.ToString, "1"}}}, Nothing)
-                modTS.Station = New StationDataSmall With {.StationId = -LinkId}
+                modTS.Station = New StationDataSmall With {.StationId = AddFavorite("Vis Test", Server.Url())}
                 Main.Player.EnsureDevice("", 100, 5000, False, "")
-                GetType(FrmMain).GetMethod("BtnPlay_Click", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Main, {Main.btnPlay, EventArgs.Empty})
+                CallPrivate(Main, "BtnPlay_Click", Main.btnPlay, EventArgs.Empty)
                 Assert.True(WaitFor(Function() Main.Player.IsPlaying))
 
                 Using Frm As New FrmVisuals
@@ -173,11 +136,6 @@ Public Class VisualsTests
         Finally
             Main.Player.Stop()
             Threading.SynchronizationContext.SetSynchronizationContext(OldContext)
-            ' The databases of this program folder are not left to later tests
-            modTS.dbdata = Nothing
-            modTS.dbuser = Nothing
-            modTS.ProgSettings = Nothing
-            modTS.UserSettings = Nothing
         End Try
     End Sub
 
@@ -185,7 +143,7 @@ Public Class VisualsTests
     Public Sub MirrorStereoCounterAndFullScreenToggle()
         Using Frm As New FrmVisuals
             Frm.Show()
-            Dim Renderer = Field(Of SpectrumRenderer)(Frm, "Renderer")
+            Dim Renderer = PrivateField(Of SpectrumRenderer)(Frm, "Renderer")
 
             Frm.MnuMirror.PerformClick()
             Assert.True(Renderer.Mirror)
@@ -193,7 +151,7 @@ Public Class VisualsTests
             Frm.MnuStereo.PerformClick()
             Assert.True(Renderer.Stereo)
             Assert.False(Renderer.Mirror)
-            Assert.True(Field(Of SpectrumAnalyzer)(Frm, "Analyzer").Stereo)
+            Assert.True(PrivateField(Of SpectrumAnalyzer)(Frm, "Analyzer").Stereo)
 
             KeyPress(Frm, "F"c)
             Assert.True(Frm.MnuFps.Checked)
@@ -211,8 +169,8 @@ Public Class VisualsTests
         Dim Dll As String = PlacePlugin()
         Using Frm As New FrmVisuals
             Frm.Show()
-            Dim Winamp = Field(Of ClsWinampVis)(Frm, "_Winamp")
-            Dim RenderTimer = Field(Of Timer)(Frm, "_RenderTimer")
+            Dim Winamp = PrivateField(Of ClsWinampVis)(Frm, "_Winamp")
+            Dim RenderTimer = PrivateField(Of Timer)(Frm, "_RenderTimer")
             Streaminfo.Title = "Visuals test title"
 
             StartPlugin(Frm, Dll)
@@ -221,7 +179,7 @@ Public Class VisualsTests
             Assert.False(RenderTimer.Enabled)
 
             ' The title and a new sequence number in the shared memory the host reads
-            Dim Memory = Field(Of MemoryMappedViewAccessor)(Winamp, "View")
+            Dim Memory = PrivateField(Of MemoryMappedViewAccessor)(Winamp, "View")
             Assert.True(WaitFor(Function() Memory.ReadInt32(2336) = "Visuals test title".Length))
             Dim Chars(17) As Char
             Memory.ReadArray(2340, Chars, 0, 18)
@@ -233,7 +191,7 @@ Public Class VisualsTests
 
             ' "Built-in visuals": the quit flag ends the host before Stop would kill it
             Dim Watch = Stopwatch.StartNew
-            Field(Of ToolStripMenuItem)(Frm, "MnuWinamp").DropDownItems.OfType(Of ToolStripMenuItem).First().PerformClick()
+            PrivateField(Of ToolStripMenuItem)(Frm, "MnuWinamp").DropDownItems.OfType(Of ToolStripMenuItem).First().PerformClick()
             Assert.True(Watch.ElapsedMilliseconds < 1400)
             Assert.False(Winamp.IsRunning)
             Assert.True(RenderTimer.Enabled)
@@ -245,18 +203,18 @@ Public Class VisualsTests
         Dim Dll As String = PlacePlugin()
         Using Frm As New FrmVisuals
             Frm.Show()
-            Dim Winamp = Field(Of ClsWinampVis)(Frm, "_Winamp")
+            Dim Winamp = PrivateField(Of ClsWinampVis)(Frm, "_Winamp")
             Dim Stopped As Integer = -1
             AddHandler Winamp.HostStopped, Sub(Vis, ExitCode) Stopped = ExitCode
 
             StartPlugin(Frm, Dll)
             Assert.True(Winamp.IsRunning)
-            Field(Of Process)(Winamp, "Host").Kill()
+            PrivateField(Of Process)(Winamp, "Host").Kill()
 
             Assert.True(WaitFor(Function() Stopped <> -1))
             Assert.NotEqual(0, Stopped)
             Assert.False(Winamp.IsRunning)
-            Assert.True(Field(Of Timer)(Frm, "_RenderTimer").Enabled)
+            Assert.True(PrivateField(Of Timer)(Frm, "_RenderTimer").Enabled)
         End Using
     End Sub
 
