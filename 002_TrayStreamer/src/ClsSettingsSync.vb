@@ -28,6 +28,8 @@ Public Class ClsSettingsSync
         Public Property Machine As String = ""
         Public Property FilePath As String = ""
         Public Property Written As Date
+        ''' <summary>False for a file that could not be read as a snapshot.</summary>
+        Public Property IsReadable As Boolean
 
         Public Overrides Function ToString() As String
             Return Machine & " (" & Written.ToLocalTime.ToString("g") & ")"
@@ -184,7 +186,7 @@ Public Class ClsSettingsSync
             For Each Snapshot In ListSnapshots()
                 If String.Equals(Snapshot.Machine, Environment.MachineName, StringComparison.OrdinalIgnoreCase) Then
                     Own = Snapshot.Written
-                ElseIf ReadSnapshot(Snapshot.FilePath) Is Nothing Then
+                ElseIf Not Snapshot.IsReadable Then
                     Continue For
                 ElseIf Newest Is Nothing OrElse Snapshot.Written > Newest.Written Then
                     Newest = Snapshot
@@ -213,7 +215,7 @@ Public Class ClsSettingsSync
             Dim Written As Date = File.GetLastWriteTimeUtc(FilePath)
             Dim Snapshot As JObject = ReadSnapshot(FilePath)
             If Snapshot IsNot Nothing Then Written = Snapshot.Value(Of Date)("Written").ToUniversalTime()
-            Result.Add(New SnapshotInfo With {.Machine = Name, .FilePath = FilePath, .Written = Written})
+            Result.Add(New SnapshotInfo With {.Machine = Name, .FilePath = FilePath, .Written = Written, .IsReadable = Snapshot IsNot Nothing})
         Next
         Return Result.OrderByDescending(Function(S) S.Written).ToList()
     End Function
