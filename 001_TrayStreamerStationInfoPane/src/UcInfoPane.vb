@@ -96,8 +96,9 @@ Public Class UcInfoPane
 	Private Sub LblWebUrl_Click(sender As Object, e As EventArgs) Handles LblWebUrl.Click
 		' Only absolute http or https addresses are opened. Clicking empty or other text does
 		' nothing.
+		' Mono's shell open never reaches the desktop opener, so on Unix xdg-open is started itself.
 		If IsRealUrl(LblWebUrl.Text) = True Then
-			Process.Start(LblWebUrl.Text)
+			Process.Start(If(Environment.OSVersion.Platform = PlatformID.Unix, New ProcessStartInfo("xdg-open", """" & LblWebUrl.Text & """"), New ProcessStartInfo(LblWebUrl.Text)))
 		End If
 	End Sub
 	Public Function IsRealUrl(ByVal url As String) As Boolean

@@ -183,9 +183,10 @@ Public Class ClsCueSheet
 
     Public Sub StopCUE(Optional DeleteWhenEmpty As Boolean = True)
         SyncLock Locker
-            ' These are captured before the reset below sets TrackCounter back to 1.
+            ' These are captured before the reset below sets TrackCounter back to 1. With no sheet
+            ' open there is none of this recording to delete; CueFileName may name an earlier one.
             Dim cueHasTracks As Boolean = TrackCounter > 1
-            Dim cueFile As String = CueFileName
+            Dim cueFile As String = If(FileWriter Is Nothing, "", CueFileName)
 
             CloseWriter()
 

@@ -98,8 +98,8 @@ Partial Public Class FrmMain
         ' menus are built only once from here.
         If bLoaded = False Then
             Hide()
-            bLoaded = True
             LoadStationMenus()
+            bLoaded = True
 
         End If
     End Sub
@@ -350,7 +350,6 @@ Partial Public Class FrmMain
         LoadMenuFavorites()
         UpdateStationLogo()
 
-        TableFavorites = True
         Navigator.Invalidate()
         UpdatePrevNextTooltips()
         ' A placeholder with Tag 0 keeps mnuFavoStation from being Nothing. Both click handlers

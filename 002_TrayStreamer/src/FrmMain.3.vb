@@ -167,14 +167,15 @@ Partial Public Class FrmMain
                 ' the cast over to the new one. The current station keeps playing if
                 ' the renderer accepts; only a rejected handover falls back to local.
                 Dim RawTags As String() = If(Player.RawTags IsNot Nothing, HeaderTagsOnly(Player.RawTags), CastRawTags)
+                ' Prefer the resolved stream URL and fall back to the station's configured URL
+                ' when it is empty. It is read before the stop, whose menu reload sets it back to
+                ' the station's URL.
+                Dim url As String = If(Streaminfo.StreamUrl.Length > 0, Streaminfo.StreamUrl, Station.StreamUrl)
 
                 If CastDevice IsNot Nothing AndAlso Not (CastDevice Is device) Then StopCast()
                 Recorder.Stop()
                 Player.Stop()
 
-                ' Prefer the resolved stream URL and fall back to the station's configured URL
-                ' when it is empty.
-                Dim url As String = If(Streaminfo.StreamUrl.Length > 0, Streaminfo.StreamUrl, Station.StreamUrl)
                 ' The entry is checked only if the renderer accepted the stream.
                 item.Checked = Upnp.Play(device, url, Station.Name)
 

@@ -162,11 +162,12 @@ Partial Public Class FrmMain
         End Try
 
         Try
-            'do the database update in a background thread.
+            'do the database update in a background thread, finished before the menu reads it.
             Dim t As New Threading.Thread(AddressOf UpdLastPlay) With {
                 .IsBackground = True
             }
             t.Start(StationID)
+            t.Join()
             'display the update in the contextmenu.
             LoadMenuLastPlayed()
             DarkMode.ThemeMenuText(ContextMenuStrip1, DarkMode.IsDarkFor(FormTheme))

@@ -120,9 +120,11 @@ Partial Public Class FrmMain
         ' Finally ensures the base form is disposed even if disposing the components throws.
         Try
             ' Managed components are released only on the disposing path, not when called from the
-            ' finalizer. The container can be Nothing, so it is checked first.
+            ' finalizer. The container can be Nothing, so it is checked first. Mono's NotifyIcon
+            ' does not join the container, so the tray icon is disposed by itself.
             If disposing AndAlso components IsNot Nothing Then
                 components.Dispose()
+                NotifyIcon1.Dispose()
             End If
         Finally
             MyBase.Dispose(disposing)

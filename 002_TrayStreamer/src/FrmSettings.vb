@@ -492,6 +492,8 @@ Public Class FrmSettings
                        StringComparison.OrdinalIgnoreCase) OrElse
                        UserSettings.GetBoolean("StationState", False) <> cbStationStatus.Checked OrElse
                        UserSettings.GetBoolean("MediaControls", False) <> CbMediaControls.Checked OrElse
+                       UserSettings.GetString("SyncFolder", "") <> TbBackupLocation.Text.Trim OrElse
+                       UserSettings.GetBoolean("SyncEnabled", False) <> CbBackupCreate.Checked OrElse
                        UserSettings.GetString("RecordDir", "") <> txtGenRecord.Text.Trim OrElse
                        UserSettings.GetBoolean("RecordCut", False) <> ChkRecCut.Checked OrElse
                        UserSettings.GetInteger("RecordCueSheet", 0) <> CbRecCueSheet.SelectedIndex OrElse
@@ -864,6 +866,8 @@ Public Class FrmSettings
             'Clear all tables
             dbdata.ClearAllTables()
             dbuser.ClearAllTables()
+            ProgSettings.Reset()
+            UserSettings.Reset()
             'Recreate the needed stations
             CheckDbOnStartup()
             'Going to stop
@@ -877,6 +881,24 @@ Public Class FrmSettings
             btnDbClear.Enabled = True
             'Refresh the db info
             Call GetDbInfo(False)
+        End Try
+    End Sub
+
+    '###########################################################
+    '  Database - clear the cache directory of the station search
+    '###########################################################
+    Private Sub BtnClearCache_Click(sender As Object, e As EventArgs) Handles BtnClearCache.Click
+        ' The directories share one file cache, so one flush clears the results of all of them.
+        Call New TuneInDirectory().FlushCache()
+        Try
+            Dim LogoCache As String = IO.Path.Combine(Application.StartupPath, "FileCache", "LogoCache")
+            If IO.Directory.Exists(LogoCache) Then
+                For Each Logo As String In IO.Directory.GetFiles(LogoCache)
+                    IO.File.Delete(Logo)
+                Next
+            End If
+        Catch ex As Exception
+            Logging.WriteLine("Settings::ClearCache: " & ex.Message)
         End Try
     End Sub
 

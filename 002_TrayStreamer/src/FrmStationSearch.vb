@@ -303,7 +303,8 @@ Public Class FrmStationSearch
         Finally
             LvStations.EndUpdate()
         End Try
-        ColumnSort(0)
+        ' Only the first view picks the name column; later ones keep the order that is set.
+        If lvwColumnSorter.Order = SortOrder.None Then ColumnSort(0) Else LvStations.Sort()
         LvStations.Enabled = True
     End Sub
 
@@ -723,6 +724,12 @@ Public Class FrmStationSearch
             ScGenreSec.Clear()
             ScGenreSec.AddRange(ShoutcastDir.GetSecondaryGenres())
         End If
+    End Sub
+    Private Sub MnuStationShoutCastEnable_Click(sender As Object, e As EventArgs) Handles MnuStationShoutCastEnable.Click
+        ' The same ShoutCast check as at load; its completion sets this item and the ShoutCast choice.
+        If BgwScGenre.IsBusy Then Return
+        GenreFetchSource = LastSearchServerEnum.Shoutcast
+        BgwScGenre.RunWorkerAsync(LastSearchServerEnum.Shoutcast)
     End Sub
     Private Sub BgwScGenre_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BgwScGenre.RunWorkerCompleted
         If Not e.Error Is Nothing Then Logging.WriteLine("StationSearch::BgwScGenre: " & e.Error.ToString())

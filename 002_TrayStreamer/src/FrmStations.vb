@@ -332,7 +332,7 @@ Public Class FrmStations
                 cmsFavoAdd.Enabled = False
                 cmsFavoRem.Enabled = True
                 CmsRestartStation.Enabled = True
-                CmsRestartStation.Checked = (ColumnInt(row, "Restart") <> 0)
+                CmsRestartStation.Checked = SafeStr(row("Restart")).Equals("True", StringComparison.OrdinalIgnoreCase)
             Else
                 cmsFavoAdd.Enabled = True
                 cmsFavoRem.Enabled = False

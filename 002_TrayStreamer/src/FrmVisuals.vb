@@ -90,7 +90,6 @@ Public Class FrmVisuals
                                             .Renderer = Renderer,
                                             .ContextMenuStrip = ContextMenuStrip}
 
-        AddHandler Canvas.KeyPress, AddressOf FrmVisuals_KeyPress
         AddHandler Canvas.HandleDestroyed, AddressOf Canvas_HandleDestroyed
         ' Double-clicking the spectrum toggles full screen.
         AddHandler Canvas.DoubleClick, Sub() TsFullscreen_Click(Me, EventArgs.Empty)
@@ -547,8 +546,9 @@ Public Class FrmVisuals
             ' Does nothing if the folder already exists.
             IO.Directory.CreateDirectory(Folder)
             ' UseShellExecute is needed to open a folder; Process.Start does not use the shell by
-            ' default on .NET.
-            Process.Start(New ProcessStartInfo(Folder) With {.UseShellExecute = True})
+            ' default on .NET. Mono's shell open never reaches the desktop opener, so on Unix
+            ' xdg-open is started itself.
+            Process.Start(If(Environment.OSVersion.Platform = PlatformID.Unix, New ProcessStartInfo("xdg-open", """" & Folder & """"), New ProcessStartInfo(Folder) With {.UseShellExecute = True}))
         Catch Ex As Exception
             Logging.WriteLine("FrmVisuals::OpenPluginFolder: " & Ex.Message)
         End Try

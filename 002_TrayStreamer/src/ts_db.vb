@@ -102,6 +102,9 @@ Public Module ts_db
             .Add("DarkMode", 0, ClsMySettings.SettingType.AUTOMATIC, False)  '0=default,1=true,2=false
             .Add("Language", "", ClsMySettings.SettingType.AUTOMATIC, False)
             .Add("NotOnTop", False, ClsMySettings.SettingType.AUTOMATIC, False)
+            .Add("SyncFolder", "", ClsMySettings.SettingType.AUTOMATIC, False)
+            .Add("SyncEnabled", False, ClsMySettings.SettingType.AUTOMATIC, False)
+            .Add("MediaControls", False, ClsMySettings.SettingType.AUTOMATIC, False)
             .Add("StationState", False, ClsMySettings.SettingType.AUTOMATIC, True)
         End With
 

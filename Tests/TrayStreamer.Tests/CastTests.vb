@@ -121,6 +121,25 @@ Public Class CastTests
         End Using
     End Sub
 
+    ' A playlist station that plays in the program is cast with the stream it resolved to.
+    <Fact>
+    Public Sub APlayingPlaylistStationCastsItsStream()
+        Using Renderer As New StandIn("Kitchen Speaker", 20), Server As New TestStreamServer, Program As New ProgramFolder("ts_cast_", CreateDatabases:=True) With {.DeleteAttempts = 10}
+            Dim Device As ClsUpnpRenderer.UpnpDevice = Discover(New ClsUpnpRenderer)
+            modTS.Station = New StationDataSmall
+            Main.Player.EnsureDevice("", 100, 5000, False, "")
+            modTS.Station.StationId = AddFavorite("Listed", Server.Url("/list.pls"))
+            CallPrivate(Main, "BtnPlay_Click", Main.btnPlay, EventArgs.Empty)
+            Assert.True(WaitFor(Function() Main.Player.IsPlaying))
+
+            CallPrivate(Main, "MnuConfigStream_click", New ToolStripMenuItem With {.Tag = Device}, EventArgs.Empty)
+
+            Assert.Contains("CurrentURI=" & Server.Url(), Renderer.Logged("SetAVTransportURI"))
+            Assert.False(Main.Player.IsPlaying)
+            CallPrivate(Main, "BtnStop_Click", Main.btnStop, EventArgs.Empty)
+        End Using
+    End Sub
+
     <Fact>
     Public Sub VolumeSliderSetsTheRendererVolume()
         Using Renderer As New StandIn("Kitchen Speaker", 20)

@@ -133,6 +133,9 @@ Public Class DatabaseTests
     Public Sub SettingsSurviveARestart()
         Assert.True(ts_db.CheckDbOnStartup())
         modTS.UserSettings.SetValue("Volume", 77)
+        modTS.UserSettings.SetValue("SyncFolder", Program.Folder)
+        modTS.UserSettings.SetValue("SyncEnabled", True)
+        modTS.UserSettings.SetValue("MediaControls", True)
         modTS.ProgSettings.SetValue("Use", modTS.ProgSettings.GetValue(Of Long)("Use", 0L) + 1)
         Assert.True(modTS.UserSettings.Save() AndAlso modTS.ProgSettings.Save())
 
@@ -141,6 +144,8 @@ Public Class DatabaseTests
 
         Assert.False(modTS.DbDataNew OrElse modTS.DbUserNew)
         Assert.Equal(77, modTS.UserSettings.GetInteger("Volume"))
+        Assert.Equal(Program.Folder, modTS.UserSettings.GetString("SyncFolder"))
+        Assert.True(modTS.UserSettings.GetBoolean("SyncEnabled") AndAlso modTS.UserSettings.GetBoolean("MediaControls"))
         Assert.Equal(2L, modTS.ProgSettings.GetLong("Use"))
     End Sub
 
@@ -188,6 +193,8 @@ Public Class DatabaseTests
         Assert.True(ts_db.CheckDbOnStartup())
         AddCatalogStation("12", "Catalog")
         AddFavoriteLink("12")
+        modTS.UserSettings.SetValue("Proxy", "127.0.0.1:3128")
+        modTS.ProgSettings.SetValue("UpdProg", 0)
 
         Using Settings As New FrmSettings()
             Dim Texts = AnsweringMessageBoxes(DialogResult.Yes, Sub() CallPrivate(Settings, "BtnDbClear_Click", Nothing, EventArgs.Empty))
@@ -196,6 +203,12 @@ Public Class DatabaseTests
 
         Assert.Equal(0L, Count(modTS.dbdata, "tblStations") + Count(modTS.dbdata, "tblGroups") + Count(modTS.dbuser, "tblFavoritesLink"))
         AssertUserColumns()
+        ' The settings in memory are back at their defaults, also as the exit saves them
+        Assert.True(modTS.UserSettings.Save() AndAlso modTS.ProgSettings.Save())
+        ProgramFolder.Restart()
+        Assert.True(ts_db.CheckDbOnStartup())
+        Assert.Equal("", modTS.UserSettings.GetString("Proxy", "-"))
+        Assert.Equal(2, modTS.ProgSettings.GetInteger("UpdProg"))
     End Sub
 
     <Fact>

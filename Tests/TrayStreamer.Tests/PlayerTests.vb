@@ -51,6 +51,8 @@ Public Class PlayerTests
         Dim Id = AddFavorite("My Test Station", Server.Url())
 
         Assert.True(PlayOnMain(Id), "playing")
+        ' The tray's Last played menu lists it at once
+        Assert.Equal("My Test Station", Main.mnuLastPlayed.DropDownItems(0).Text)
         Dim Title = "Test Radio: " & TestStreamServer.TitleOf(0)
         Assert.Equal(Title, Main.lblTitle.Text)
         Assert.Contains(TestStreamServer.TitleOf(0), Main.NotifyIcon1.Text)
@@ -63,10 +65,45 @@ Public Class PlayerTests
         Assert.False(Main.Player.IsPlaying)
         Assert.Equal("My Test Station", Main.lblTitle.Text)
         Assert.True(CInt(modTS.dbuser.GetValue("SELECT PlayTime FROM tblFavoritesStations WHERE StationName='My Test Station'", Nothing)) >= 2, "play time")
-        ' The tray's Last played menu lists it
-        Assert.True(WaitFor(Function() modTS.dbuser.GetValue("SELECT StationId FROM tblLastPlayed WHERE StationId=" & Id, Nothing) IsNot Nothing))
-        CallPrivate(Main, "LoadMenuLastPlayed")
-        Assert.Equal("My Test Station", Main.mnuLastPlayed.DropDownItems(0).Text)
+    End Sub
+
+    <Fact>
+    Public Sub AutoplayPlaysTheLastFavouriteAtTheStart()
+        Dim Id = AddFavorite("Autoplay Radio", Server.Url())
+        modTS.UserSettings.SetValue("PlayLast", True)
+        modTS.UserSettings.SetValue("LastFavo", Id)
+        Using Frm As New FrmMain()
+            CallPrivate(Frm, "FrmMain_Shown", Frm, EventArgs.Empty)
+            Assert.True(WaitFor(Function() Frm.Player.IsPlaying), "autoplay")
+            Assert.Equal(Id, modTS.Station.StationId)
+            Frm.Player.Stop()
+        End Using
+    End Sub
+
+    ' A choice from the tray's Last played menu while a favourite plays: the favourite's play time
+    ' is saved, and previous and next walk the Last played list from then on.
+    <Fact>
+    Public Sub NextAndPreviousAfterALastPlayedChoiceWalkTheLastPlayedList()
+        For Each Entry In {"101,One,300", "102,Two,200", "103,Three,100"}
+            Dim Cols = Entry.Split(","c)
+            modTS.dbdata.Insert("tblStations", "'StationId','StationName','sUrl','StationType','StationState'", Row(Cols(0), Cols(1), Server.Url(), "1", "1"), Nothing)
+            modTS.dbuser.Insert("tblLastPlayed", "'StationId','LastPlayTime'", Row(Cols(0), Cols(2)), Nothing)
+        Next
+        Dim Fav = AddFavorite("Fav", Server.Url())
+        ' as at the program's start
+        Main.LoadStationMenus()
+        Assert.True(PlayOnMain(Fav))
+        Assert.True(WaitFor(Function() Main.Player.PlayedSeconds >= 1))
+
+        Main.mnuLastPlayed.DropDownItems.Cast(Of ToolStripItem).Single(Function(i) i.Text = "Two").PerformClick()
+
+        Assert.True(WaitFor(Function() modTS.Station.StationId = 102 AndAlso Main.Player.IsPlaying), "Two")
+        Assert.True(CInt(modTS.dbuser.GetValue("SELECT PlayTime FROM tblFavoritesStations WHERE StationName='Fav'", Nothing)) >= 1, "play time")
+        Assert.True(Main.btnNext.Enabled)
+        CallPrivate(Main, "BtnNext_Click", Main.btnNext, EventArgs.Empty)
+        Assert.True(WaitFor(Function() modTS.Station.StationId <> 102 AndAlso Main.Player.IsPlaying), "next")
+        ' Still the Last played list of four, not the one favourite
+        Assert.True(Main.btnNext.Enabled OrElse Main.btnPrev.Enabled)
     End Sub
 
     <Fact>
@@ -154,6 +191,14 @@ Public Class PlayerTests
         Assert.Contains(Path.GetFileName(Mp3), Cue)
         Assert.True(Cue.Split({"TRACK "}, StringSplitOptions.None).Length > 2, Cue)
         Assert.Contains("PERFORMER ""Test Artist""", Cue)
+
+        ' A second recording without a cue sheet leaves the first one's sheet alone
+        modTS.UserSettings.SetValue("RecordCueSheet", 2)
+        Threading.Thread.Sleep(1000)
+        CallPrivate(Main, "BtnRecord_Click", Main.btnRecord, EventArgs.Empty)
+        Assert.NotEqual(Mp3, Main.Recorder.CurrentFile)
+        CallPrivate(Main, "BtnRecord_Click", Main.btnRecord, EventArgs.Empty)
+        Assert.True(File.Exists(Path.ChangeExtension(Mp3, ".cue")))
     End Sub
 
     <Fact>

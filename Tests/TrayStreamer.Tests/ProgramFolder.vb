@@ -154,3 +154,33 @@ Public Module ProgramTestHelpers
     End Function
 
 End Module
+
+''' <summary>
+''' The desktop opener: an xdg-open script first on PATH, in a folder of its own, that notes what
+''' it was asked to open. Dispose brings back the PATH of before.
+''' </summary>
+Public NotInheritable Class DesktopOpener
+    Implements IDisposable
+
+    Private ReadOnly Bin As String = Path.Combine(Path.GetTempPath(), "ts_opener_" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly Log As String = Path.Combine(Bin, "opened.txt")
+    Private ReadOnly OldPath As String = Environment.GetEnvironmentVariable("PATH")
+
+    Public Sub New()
+        Directory.CreateDirectory(Bin)
+        File.WriteAllText(Path.Combine(Bin, "xdg-open"), "#!/bin/sh" & vbLf & "echo ""$1"" >> '" & Log & "'" & vbLf)
+        Process.Start("chmod", "+x '" & Path.Combine(Bin, "xdg-open") & "'").WaitForExit()
+        Environment.SetEnvironmentVariable("PATH", Bin & ":" & OldPath)
+    End Sub
+
+    ''' <summary>What it was asked to open so far.</summary>
+    Public Function Opened() As String()
+        Return If(File.Exists(Log), File.ReadAllLines(Log), New String() {})
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Environment.SetEnvironmentVariable("PATH", OldPath)
+        Directory.Delete(Bin, True)
+    End Sub
+
+End Class

@@ -15,8 +15,8 @@ Public Class SettingsWindowTests
     Private ReadOnly OldContext As SynchronizationContext = SynchronizationContext.Current
     Private ReadOnly Program As ProgramFolder
     Private ReadOnly OldProxy As IWebProxy
-    Private ReadOnly OldPath As String
-    Private ReadOnly Opened As String
+    ' The desktop opener, noting what it was asked to open
+    Private ReadOnly Opener As New DesktopOpener()
     Private ReadOnly Players As New List(Of System.Windows.Forms.Timer)
     ' Texts of the message boxes the player answered
     Private ReadOnly Messages As New List(Of String)
@@ -28,15 +28,6 @@ Public Class SettingsWindowTests
         ModLanguage.SetLanguage("en")
         ' As at the start of the program: no visuals window over the info bar
         Main.VisualsShown = False
-
-        ' The desktop opener: a script that notes what it was asked to open
-        Opened = Path.Combine(Program.Folder, "opened.txt")
-        Dim Bin = Path.Combine(Program.Folder, "bin")
-        Directory.CreateDirectory(Bin)
-        File.WriteAllText(Path.Combine(Bin, "xdg-open"), "#!/bin/sh" & vbLf & "echo ""$1"" >> '" & Opened & "'" & vbLf)
-        Process.Start("chmod", "+x '" & Path.Combine(Bin, "xdg-open") & "'").WaitForExit()
-        OldPath = Environment.GetEnvironmentVariable("PATH")
-        Environment.SetEnvironmentVariable("PATH", Bin & ":" & OldPath)
 
         OldProxy = WebRequest.DefaultWebProxy
         WebRequest.DefaultWebProxy = New WebProxy("http://127.0.0.1:" & ClosedPort())
@@ -51,7 +42,7 @@ Public Class SettingsWindowTests
         Next
         ModLanguage.SetLanguage("en")
         WebRequest.DefaultWebProxy = OldProxy
-        Environment.SetEnvironmentVariable("PATH", OldPath)
+        Opener.Dispose()
         Program.Dispose()
         SynchronizationContext.SetSynchronizationContext(OldContext)
     End Sub
@@ -109,7 +100,7 @@ Public Class SettingsWindowTests
     End Function
 
     Private Function OpenedPaths() As String()
-        Return If(File.Exists(Opened), File.ReadAllLines(Opened), New String() {})
+        Return Opener.Opened()
     End Function
 
     Private Shared Function IconBytes(Ico As Icon) As Byte()
@@ -128,8 +119,16 @@ Public Class SettingsWindowTests
     Public Sub CtrlPOpensEveryPanelAndTheMainWindowAppliesWhatWasSaved()
         Dim Shown As New List(Of Panel)
         Dim SavedAndClosed As Boolean = False
+        Dim BackupAloneSaves As Boolean = False
         Play(DialogResult.OK,
              Act(Of FrmSettings)(Sub(S)
+                 ' The backup folder or its tick alone is a change to save
+                 S.TbBackupLocation.Text = Program.Folder
+                 BackupAloneSaves = S.btnSave.Enabled
+                 S.TbBackupLocation.Text = ""
+                 S.CbBackupCreate.Checked = True
+                 BackupAloneSaves = BackupAloneSaves AndAlso S.btnSave.Enabled
+                 S.CbBackupCreate.Checked = False
                  Dim Panels = {S.PnlGeneral, S.PnlVisuals, S.PnlVisualsExt, S.PnlRecording, S.PnlSoundcard, S.PnlHotkeys, S.PnlProfiles, S.PnlBackup, S.PnlDb}
                  For i = 0 To S.ListBox1.Items.Count - 1
                      S.ListBox1.SelectedIndex = i
@@ -151,6 +150,7 @@ Public Class SettingsWindowTests
         Assert.Equal(9, Shown.Count)
         Assert.Equal(9, Shown.Distinct.Count)
         Assert.True(SavedAndClosed)
+        Assert.True(BackupAloneSaves)
         Assert.Equal(1, modTS.UserSettings.GetInteger("DarkMode", 0))
         Assert.True(modTS.UserSettings.GetBoolean("Infobar", False))
         Assert.Equal("127.0.0.1:3128", modTS.UserSettings.GetString("Proxy", ""))
@@ -427,6 +427,16 @@ Public Class SettingsWindowTests
         Finally
             Bug.Dispose()
         End Try
+    End Sub
+
+    ' Under Mono the tray icon is not among the window's components
+    <Fact>
+    Public Sub ClosingTheMainWindowDisposesTheTrayIcon()
+        Dim IconDisposed As Boolean = False
+        Using Frm As New FrmMain()
+            AddHandler Frm.NotifyIcon1.Disposed, Sub() IconDisposed = True
+        End Using
+        Assert.True(IconDisposed)
     End Sub
 
     <Fact>

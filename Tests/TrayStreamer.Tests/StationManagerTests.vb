@@ -173,6 +173,12 @@ Public Class StationManagerTests
             Frm.tvStations.SelectedNode = Frm.tvStations.Nodes(0).Nodes(0)
             Frm.CmsRestartStation.PerformClick()
             Assert.Equal(1L, CLng(modTS.dbuser.GetValue("SELECT AutoRestart FROM tblFavoritesLink WHERE StationId=12", Nothing)))
+            ' Selected again, the item shows the flag, and a click turns it off
+            Frm.tvStations.SelectedNode = Frm.tvStations.Nodes(1).Nodes(0)
+            Frm.tvStations.SelectedNode = Frm.tvStations.Nodes(0).Nodes(0)
+            Assert.True(Frm.CmsRestartStation.Checked)
+            Frm.CmsRestartStation.PerformClick()
+            Assert.Equal(0L, CLng(modTS.dbuser.GetValue("SELECT AutoRestart FROM tblFavoritesLink WHERE StationId=12", Nothing)))
 
             Frm.cmsFavoRem.PerformClick()
             Assert.Empty(Frm.tvStations.Nodes(0).Nodes)

@@ -115,6 +115,30 @@ Public Class StationSearchTests
         Assert.Equal({"Smooth Jazz", "Bebop"}, Subgenres.Where(Function(G) G.ParentId = Jazz.Id).Select(Function(G) G.Name))
     End Sub
 
+    ' Settings > Database > Clear cache empties the cache directory
+    <Fact>
+    Public Sub ClearCacheMakesTheSameSearchAskTheDirectoryAgain()
+        ' The cache folder is fixed at the first directory made, in an earlier test's program folder
+        Dim Cache = GetType(RadioDirectoryBase).GetField("ObjectCache", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing)
+        Directory.CreateDirectory(PrivateField(Of String)(Cache, "Folder"))
+        Dim Logo = Path.Combine(Program.Folder, "FileCache", "LogoCache", "logo.png")
+        Directory.CreateDirectory(Path.GetDirectoryName(Logo))
+        File.WriteAllBytes(Logo, {1})
+        Dim TuneIn As New TuneInDirectory()
+        TuneIn.GetStationsByKeyword("harbour")
+        TuneIn.GetStationsByKeyword("harbour")
+        Assert.Equal("From cache", TuneIn.GetLastResponse.StatusText)
+
+        Using Settings As New FrmSettings()
+            CallPrivate(Settings, "BtnClearCache_Click", Settings.BtnClearCache, EventArgs.Empty)
+        End Using
+
+        TuneIn.GetStationsByKeyword("harbour")
+        Assert.True(TuneIn.GetLastResponse.IsOk)
+        Assert.NotEqual("From cache", TuneIn.GetLastResponse.StatusText)
+        Assert.False(File.Exists(Logo))
+    End Sub
+
     <Fact>
     Public Sub TooShortAKeywordShowsTheFormsMessage()
         Using Search As New FrmStationSearch()
@@ -138,6 +162,14 @@ Public Class StationSearchTests
             Dim Texts = AnsweringMessageBoxes(DialogResult.OK, Sub() Search.FindStationOnZENDEDOR("jazz radio"))
 
             Assert.Equal({"There has been an error, please try again later"}, Texts)
+            ' Nor has the ShoutCast key come from there; once it is in, "Check ShoutCast search" runs
+            ' the check again and offers ShoutCast.
+            Assert.True(WaitFor(Function() Search.MnuStationShoutCastEnable.Enabled))
+            Assert.False(Search.RbSearchShoutCast.Enabled)
+            PrivateField(Of ShoutCastDirectory)(Search, "ShoutcastDir").SetDevId(DevId)
+            Search.MnuStationShoutCastEnable.PerformClick()
+            Assert.True(WaitFor(Function() Search.RbSearchShoutCast.Enabled))
+            Assert.True(Search.MnuStationShoutCastEnable.Checked)
         End Using
     End Sub
 
@@ -148,8 +180,15 @@ Public Class StationSearchTests
         AddHandler Main.Player.Started, Sub(Id) StartedId = Id
         Using Search As New FrmStationSearch()
             Search.Show()
-            Search.txtFind.Text = "harbour rock"
+            Search.txtFind.Text = "harbour"
             Search.RbSearchTuneIn.Checked = True
+            ' The same search twice: the names A..Z both times
+            For Each Attempt In {1, 2}
+                Assert.Empty(AnsweringMessageBoxes(DialogResult.OK, Sub() Search.BtnSearch.PerformClick()))
+                Dim Names = Search.LvStations.Items.Cast(Of ListViewItem).Select(Function(i) i.Text).ToList()
+                Assert.Equal({"Deep House Harbour", "Harbour Jazz Club", "Harbour Rock Radio"}, Names)
+            Next
+            Search.txtFind.Text = "harbour rock"
             Assert.Empty(AnsweringMessageBoxes(DialogResult.OK, Sub() Search.BtnSearch.PerformClick()))
             Dim Row As ListViewItem = Search.LvStations.Items.Cast(Of ListViewItem).Single()
             Assert.Equal("Harbour Rock Radio", Row.Text)

@@ -17,6 +17,12 @@ Public Class UcInfoPaneTests
             Pane.StationLocation = "Gent, Belgium"
             Assert.Equal("Radio One", LabelText(Pane, "LblStationName"))
             Assert.Equal("Gent, Belgium", LabelText(Pane, "lblLocation"))
+            ' A click on the website opens it through the desktop opener
+            Using Opener As New DesktopOpener()
+                CallPrivate(Pane, "LblWebUrl_Click", Nothing, EventArgs.Empty)
+                Assert.True(WaitFor(Function() Opener.Opened.Length > 0))
+                Assert.Equal({"https://radio.example"}, Opener.Opened)
+            End Using
 
             Pane.ClearLabels()
             Assert.Equal("", LabelText(Pane, "LblStationName"))

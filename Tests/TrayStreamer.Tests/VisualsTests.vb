@@ -36,8 +36,10 @@ Public Class VisualsTests
         Return CStr(Canvas(Frm).GetType.GetProperty(Name).GetValue(Canvas(Frm)))
     End Function
 
+    ' A key typed on the spectrum, as the window system hands it to the canvas
     Private Shared Sub KeyPress(Frm As FrmVisuals, Key As Char)
-        CallPrivate(Frm, "FrmVisuals_KeyPress", Frm, New KeyPressEventArgs(Key))
+        Dim CharMessage = Message.Create(Canvas(Frm).Handle, &H102, New IntPtr(AscW(Key)), IntPtr.Zero)
+        GetType(Control).GetMethod("WndProc", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Canvas(Frm), New Object() {CharMessage})
     End Sub
 
     ' Nothing lit above the lowest two rows of the canvas
@@ -177,6 +179,11 @@ Public Class VisualsTests
             Assert.True(Winamp.IsRunning)
             Assert.Equal(Dll, Winamp.Current.DllPath)
             Assert.False(RenderTimer.Enabled)
+            Using Opener As New DesktopOpener()
+                PrivateField(Of ToolStripMenuItem)(Frm, "MnuWinamp").DropDownItems.OfType(Of ToolStripMenuItem).Single(Function(M) M.Text = "Open plugins folder").PerformClick()
+                Assert.True(WaitFor(Function() Opener.Opened.Length > 0))
+                Assert.Equal({ClsWinampVis.PreferredPluginFolder}, Opener.Opened)
+            End Using
 
             ' The title and a new sequence number in the shared memory the host reads
             Dim Memory = PrivateField(Of MemoryMappedViewAccessor)(Winamp, "View")
