@@ -129,8 +129,10 @@ Public Class CastTests
             modTS.Station = New StationDataSmall
             Main.Player.EnsureDevice("", 100, 5000, False, "")
             modTS.Station.StationId = AddFavorite("Listed", Server.Url("/list.pls"))
+            ' as after the program's start
+            CallPrivate(Main, "FrmMain_Shown", Main, EventArgs.Empty)
             CallPrivate(Main, "BtnPlay_Click", Main.btnPlay, EventArgs.Empty)
-            Assert.True(WaitFor(Function() Main.Player.IsPlaying))
+            Assert.True(WaitFor(Function() Main.Player.PlayedSeconds >= 1))
 
             CallPrivate(Main, "MnuConfigStream_click", New ToolStripMenuItem With {.Tag = Device}, EventArgs.Empty)
 

@@ -90,7 +90,8 @@ Public Class PlayerTests
             modTS.dbuser.Insert("tblLastPlayed", "'StationId','LastPlayTime'", Row(Cols(0), Cols(2)), Nothing)
         Next
         Dim Fav = AddFavorite("Fav", Server.Url())
-        ' as at the program's start
+        ' as after the program's start
+        CallPrivate(Main, "FrmMain_Shown", Main, EventArgs.Empty)
         Main.LoadStationMenus()
         Assert.True(PlayOnMain(Fav))
         Assert.True(WaitFor(Function() Main.Player.PlayedSeconds >= 1))
