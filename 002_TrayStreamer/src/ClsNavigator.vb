@@ -56,14 +56,18 @@ Module ClsNavigator
         End Property
 
         ' The list is kept while walking, so the last-played list does not reorder under the
-        ' walk each time a station plays. A station that is not in the kept list reloads it once.
+        ' walk each time a station plays. A station that is not in the kept list reloads it once;
+        ' one that is not in the new list either (a favourite, shown while the player switches)
+        ' leaves the kept list as it was.
         Public Sub SetCurrent(StationId As Integer)
             CurrentId = StationId
             Dim Fresh As Boolean = Entries Is Nothing
             Position = IndexOf(StationId)
             If Position < 0 AndAlso Not Fresh Then
+                Dim Kept As List(Of NavEntry) = Entries
                 Invalidate()
                 Position = IndexOf(StationId)
+                If Position < 0 Then Entries = Kept
             End If
         End Sub
 

@@ -350,7 +350,8 @@ Partial Public Class FrmMain
         LoadMenuFavorites()
         UpdateStationLogo()
 
-        Navigator.Invalidate()
+        ' The Last played list is kept while walking, so a stop does not reorder it under the walk.
+        If TableFavorites Then Navigator.Invalidate()
         UpdatePrevNextTooltips()
         ' A placeholder with Tag 0 keeps mnuFavoStation from being Nothing. Both click handlers
         ' ignore tag 0.
@@ -563,6 +564,8 @@ Partial Public Class FrmMain
         ' favourites list.
         TableFavorites = False
         CheckFavoritesMenu(num)
+        ' A choice begins a new walk, over the list as the menu shows it now.
+        Navigator.Invalidate()
         Player.Start(num)
 
     End Sub

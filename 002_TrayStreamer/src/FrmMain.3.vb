@@ -502,6 +502,9 @@ Partial Public Class FrmMain
                 btnPlay.Enabled = False
                 btnStop.Enabled = True
                 lblTitle.Left = 0
+                ' The stop before it set the walk on the station stopped; a start that fails
+                ' raises no Started, so the walk follows the new station here.
+                UpdatePrevNextTooltips()
 
             Case ClsStreamPlayer.PlayerState.Playing
                 btnPlay.Enabled = True

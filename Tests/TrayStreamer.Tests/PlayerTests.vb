@@ -81,7 +81,9 @@ Public Class PlayerTests
     End Sub
 
     ' A choice from the tray's Last played menu while a favourite plays: the favourite's play time
-    ' is saved, and previous and next walk the Last played list from then on.
+    ' is saved, and previous and next walk the Last played list in the order the menu showed at the
+    ' choice, though each station that plays moves to its top. After a favourite that fails to
+    ' start, Previous goes to the favourite before it.
     <Fact>
     Public Sub NextAndPreviousAfterALastPlayedChoiceWalkTheLastPlayedList()
         For Each Entry In {"101,One,300", "102,Two,200", "103,Three,100"}
@@ -90,21 +92,39 @@ Public Class PlayerTests
             modTS.dbuser.Insert("tblLastPlayed", "'StationId','LastPlayTime'", Row(Cols(0), Cols(2)), Nothing)
         Next
         Dim Fav = AddFavorite("Fav", Server.Url())
+        Dim Gone = AddFavorite("Gone", "http://127.0.0.1:" & ClosedPort() & "/none")
         ' as after the program's start
         CallPrivate(Main, "FrmMain_Shown", Main, EventArgs.Empty)
         Main.LoadStationMenus()
         Assert.True(PlayOnMain(Fav))
         Assert.True(WaitFor(Function() Main.Player.PlayedSeconds >= 1))
+        ' Each station plays a second, so that its stop saves the play time and reloads the menus.
+        Dim Plays = Function(Click As Action, Id As Integer) As Boolean
+                        Click()
+                        Return WaitFor(Function() modTS.Station.StationId = Id AndAlso Main.Player.PlayedSeconds >= 1)
+                    End Function
+        Dim Choose = Sub(Menu As ToolStripMenuItem, Name As String) Menu.DropDownItems.Cast(Of ToolStripItem).Single(Function(i) i.Text = Name).PerformClick()
+        Dim NextClick = Sub() CallPrivate(Main, "BtnNext_Click", Main.btnNext, EventArgs.Empty)
+        Dim PrevClick = Sub() CallPrivate(Main, "BtnPrev_Click", Main.btnPrev, EventArgs.Empty)
 
-        Main.mnuLastPlayed.DropDownItems.Cast(Of ToolStripItem).Single(Function(i) i.Text = "Two").PerformClick()
-
-        Assert.True(WaitFor(Function() modTS.Station.StationId = 102 AndAlso Main.Player.IsPlaying), "Two")
+        Assert.True(Plays(Sub() Choose(Main.mnuLastPlayed, "Two"), 102), "Two")
         Assert.True(CInt(modTS.dbuser.GetValue("SELECT PlayTime FROM tblFavoritesStations WHERE StationName='Fav'", Nothing)) >= 1, "play time")
-        Assert.True(Main.btnNext.Enabled)
-        CallPrivate(Main, "BtnNext_Click", Main.btnNext, EventArgs.Empty)
-        Assert.True(WaitFor(Function() modTS.Station.StationId <> 102 AndAlso Main.Player.IsPlaying), "next")
-        ' Still the Last played list of four, not the one favourite
-        Assert.True(Main.btnNext.Enabled OrElse Main.btnPrev.Enabled)
+        ' The walk: One, Two, Three (favourites are not in it)
+        Assert.True(Plays(NextClick, 103), "next")
+        Assert.True(Plays(PrevClick, 102), "previous")
+        ' A new choice walks the list as the menu shows it now: Two, Three, One
+        Assert.True(Plays(Sub() Choose(Main.mnuLastPlayed, "Three"), 103), "Three")
+        Assert.True(Plays(NextClick, 101), "next after a new choice")
+
+        ' The favourites walk: Fav, Gone
+        Assert.True(Plays(Sub() Choose(Main.mnuStations, "Fav"), Fav), "Fav")
+        Dim Failed = False
+        AnsweringMessageBoxes(DialogResult.OK, Sub()
+                                                    NextClick()
+                                                    Failed = WaitFor(Function() modTS.Station.StationId = Gone AndAlso Main.lblTime.Text = "--:--:--")
+                                                End Sub)
+        Assert.True(Failed, "Gone fails")
+        Assert.True(Plays(PrevClick, Fav), "previous after the failed start")
     End Sub
 
     <Fact>
