@@ -23,6 +23,7 @@ public class SpectrumAnalyzer
     int _fftSize;
     int _sampleRate;
     float[] _fft = [];
+    int _channels = 2;
 
     /// <summary>
     /// Speed at which bands rise toward a higher target value. 0 is frozen, 1 snaps instantly.
@@ -172,8 +173,18 @@ public class SpectrumAnalyzer
     /// <returns>True when BASS_ChannelGetData succeeded and fresh FFT data was used.</returns>
     public bool Update(int Handle)
     {
-        // In stereo mode FFTIndividual interleaves left and right bins, which is why the buffer is
-        // sized at twice the bin count.
+        // In stereo mode FFTIndividual interleaves the bins of every channel, which is why the
+        // buffer is sized at the bin count times the channel count.
+        if (_stereo)
+        {
+            _channels = Bass.ChannelGetInfo(Handle, out ChannelInfo Info) && Info.Channels > 0 ? Info.Channels : 2;
+
+            if (_fft.Length < _fftSize * _channels)
+            {
+                _fft = new float[_fftSize * _channels];
+            }
+        }
+
         DataFlags Flags = _stereo ? (_resolution | DataFlags.FFTIndividual) : _resolution;
 
         // A zero or negative return means no fresh data; bands then fall by DecaySpeed per frame
@@ -364,8 +375,8 @@ public class SpectrumAnalyzer
 
     void FillStereoBands()
     {
-        FillBands(_fft, 2, 0, _leftBands);
-        FillBands(_fft, 2, 1, _rightBands);
+        FillBands(_fft, _channels, 0, _leftBands);
+        FillBands(_fft, _channels, Math.Min(1, _channels - 1), _rightBands);
     }
 
     /// <summary>
@@ -382,8 +393,8 @@ public class SpectrumAnalyzer
 
             for (int Bin = Start; Bin <= End && Bin < _fftSize; Bin++)
             {
-                // Stride 2 with offset 0 or 1 selects the left or right channel from interleaved
-                // stereo data.
+                // Stride is the channel count; offset 0 or 1 selects the left or right channel
+                // from the interleaved data.
                 int Index = (Bin * Stride) + Offset;
 
                 if (Index < Source.Length && Source[Index] > Magnitude)
