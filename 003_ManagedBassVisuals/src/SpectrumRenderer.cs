@@ -20,6 +20,7 @@ public class SpectrumRenderer : IDisposable
     Color _highColor = Color.FromArgb(255, 255, 80, 40);
     Color _peakColor = Color.White;
     float _lineWidth = 2f;
+    bool _inverted;
 
     #region Style properties
 
@@ -64,7 +65,11 @@ public class SpectrumRenderer : IDisposable
     /// <summary>
     /// True to graph the inverse of the spectrum, so zero climbs away from the top edge.
     /// </summary>
-    public bool Inverted { get; set; }
+    public bool Inverted
+    {
+        get { return _inverted; }
+        set { _inverted = value; Invalidate(); }
+    }
 
     /// <summary>
     /// Pixels of empty space between neighboring bars in bar and block styles.
