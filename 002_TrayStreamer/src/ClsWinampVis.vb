@@ -83,8 +83,8 @@ Partial Public Class ClsWinampVis
     Private Sequence As Integer = 0
     Private StoppingOnPurpose As Boolean = False
     Private LastTitle As String = Nothing
-    Private ReadOnly Fft(4095) As Single
-    Private ReadOnly Samples(2303) As Single
+    Private Fft(4095) As Single
+    Private Samples(2303) As Single
     Private ReadOnly SpectrumBytes((2 * 576) - 1) As Byte
     Private ReadOnly WaveBytes((2 * 576) - 1) As Byte
     Private LastHandle As Integer = 0
@@ -538,9 +538,12 @@ Partial Public Class ClsWinampVis
 
                 Dim Info As ManagedBass.ChannelInfo
                 If Handle <> 0 AndAlso ManagedBass.Bass.ChannelGetInfo(Handle, Info) Then
-                    ' Channels are clamped to 1..2. If ChannelGetInfo fails, the values of the
+                    ' Channels are at least 1. If ChannelGetInfo fails, the values of the
                     ' previous stream stay in use.
-                    StreamChannels = Math.Max(1, Math.Min(2, Info.Channels))
+                    StreamChannels = Math.Max(1, Info.Channels)
+                    ' FFTIndividual gives 1024 bins and the waveform 576 frames for each channel
+                    If Fft.Length < 1024 * StreamChannels Then ReDim Fft(1024 * StreamChannels - 1)
+                    If Samples.Length < 576 * StreamChannels Then ReDim Samples(576 * StreamChannels - 1)
                     StreamRate = If(Info.Frequency > 0, Info.Frequency, 44100)
                 End If
             End If
