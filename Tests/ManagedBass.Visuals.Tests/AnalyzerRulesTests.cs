@@ -39,6 +39,16 @@ public class AnalyzerRulesTests
 
         Assert.Equal(Band1k, Loudest(Analyzer.LeftBands));
         Assert.Equal(Band5k, Loudest(Analyzer.RightBands));
+
+        // A mono stream gives both sides the band that a mono analyzer finds loudest
+        using var MonoTone = new ToneStream("tone.mp3");
+        var Mono = new SpectrumAnalyzer(32, DataFlags.FFT2048);
+        var Both = new SpectrumAnalyzer(32, DataFlags.FFT2048, true);
+        Run(Mono, MonoTone.Handle);
+        Run(Both, MonoTone.Handle);
+
+        Assert.Equal(Loudest(Mono.Bands), Loudest(Both.LeftBands));
+        Assert.Equal(Loudest(Mono.Bands), Loudest(Both.RightBands));
     }
 
     [Fact]

@@ -5,8 +5,8 @@ using ManagedBass;
 using Xunit;
 
 /// <summary>
-/// The test tone (left 1 kHz, right 5 kHz, 44.1 kHz MP3) served once by a local HTTP server and
-/// played as an internet stream.
+/// The test tone (left 1 kHz, right 5 kHz, 44.1 kHz MP3), or another file of data, served once by
+/// a local HTTP server and played as an internet stream.
 /// </summary>
 sealed class ToneStream : IDisposable
 {
@@ -15,9 +15,9 @@ sealed class ToneStream : IDisposable
 
     public int Handle { get; private set; }
 
-    public ToneStream()
+    public ToneStream(string FileName = "visuals_tone.mp3")
     {
-        byte[] Mp3 = File.ReadAllBytes(Path.Combine(Path.GetDirectoryName(typeof(ToneStream).Assembly.Location)!, "data", "visuals_tone.mp3"));
+        byte[] Mp3 = File.ReadAllBytes(Path.Combine(Path.GetDirectoryName(typeof(ToneStream).Assembly.Location)!, "data", FileName));
         Listener.Start();
         Server = Task.Run(() => Serve(Mp3));
 
