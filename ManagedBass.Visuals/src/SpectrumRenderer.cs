@@ -133,8 +133,8 @@ public class SpectrumRenderer : IDisposable
         }
 
         SmoothingMode PreviousSmoothing = Graphics.SmoothingMode;
-        // Anti-aliasing is only worth its cost for the diagonal edges of Line and Filled. The
-        // caller's mode is restored in the finally block.
+        // Anti-aliasing is only worth its cost for the diagonal and curved edges of Line, Filled,
+        // Wave, Ellipse and Bean. The caller's mode is restored in the finally block.
         Graphics.SmoothingMode = Style is SpectrumStyle.Line or SpectrumStyle.Filled or SpectrumStyle.Wave or SpectrumStyle.Ellipse or SpectrumStyle.Bean ? SmoothingMode.AntiAlias : SmoothingMode.HighSpeed;
 
         try
@@ -235,8 +235,7 @@ public class SpectrumRenderer : IDisposable
 
             if (PeakHeight > 0 && analyzer.Peaks[Band] > 0f)
             {
-                float Peak = analyzer.Peaks[Band] * usable;
-                FillPeak(g, area, X, FillWidth, Peak, usable);
+                FillPeak(g, area, X, FillWidth, analyzer.Peaks[Band] * usable, usable);
             }
         }
     }
@@ -483,9 +482,9 @@ public class SpectrumRenderer : IDisposable
             }
 
             // Inverted bars hang from the top edge; otherwise they rise from the bottom edge.
-            float Settle = Inverted ? area.Top + offset : area.Bottom - offset - height;
+            float Y = Inverted ? area.Top + offset : area.Bottom - offset - height;
 
-            FillShape(g, _gradient, x, Settle, width, height);
+            FillShape(g, _gradient, x, Y, width, height);
         }
     }
 
