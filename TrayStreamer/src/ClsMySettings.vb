@@ -190,15 +190,15 @@ Public Class ClsMySettings
 
         ' An explicit type wins over the value's own type. For example, Add("Port", "8000",
         ' stInteger) stores the setting as INT32 and not as STRING.
-        Dim Tipe As String = If(SettingType = ClsMySettings.SettingType.AUTOMATIC,
+        Dim StoredType As String = If(SettingType = ClsMySettings.SettingType.AUTOMATIC,
                               TypeNameFromValue(SettingValue),
                               TypeNameFromEnum(SettingType))
-        Dim DefValue As String = ValueToString(SettingValue, Tipe)
+        Dim DefValue As String = ValueToString(SettingValue, StoredType)
 
         SyncLock Locker
             Dim WasExisting As SettingItem = Nothing
             If Items.TryGetValue(SettingName, WasExisting) Then
-                WasExisting.TypeName = Tipe
+                WasExisting.TypeName = StoredType
                 WasExisting.DefaultValue = DefValue
                 ' Re-adding an existing name replaces its type and default but keeps a current
                 ' value that was already loaded or set.
@@ -208,7 +208,7 @@ Public Class ClsMySettings
             Else
                 Items(SettingName) = New SettingItem With {
                         .Name = SettingName,
-                        .TypeName = Tipe,
+                        .TypeName = StoredType,
                         .DefaultValue = DefValue,
                         .CurrentValue = DefValue}
             End If
@@ -346,11 +346,11 @@ Public Class ClsMySettings
         SyncLock Locker
             Dim Item As SettingItem = Nothing
             If Not Items.TryGetValue(SettingName, Item) Then
-                Dim Tipe As String = TypeNameFromValue(SettingValue)
+                Dim StoredType As String = TypeNameFromValue(SettingValue)
                 Item = New SettingItem With {
                         .Name = SettingName,
-                        .TypeName = Tipe,
-                        .DefaultValue = ValueToString(SettingValue, Tipe)}
+                        .TypeName = StoredType,
+                        .DefaultValue = ValueToString(SettingValue, StoredType)}
                 Items(SettingName) = Item
                 Removed.Remove(SettingName)
             End If

@@ -280,13 +280,13 @@ Public Class ClsPlaylist
         ' Entries follow their numeric index, not their order in the file, so File10 comes after
         ' File2. Gaps in the numbering are allowed.
         For Each Index As Integer In Files.Keys.OrderBy(Function(k) k)
-            Dim ArtistTitle As String = ""
+            Dim Artist As String = ""
             Dim SongTitle As String = ""
             Dim RawTitle As String = Nothing
-            If Titles.TryGetValue(Index, RawTitle) Then SplitTitle(RawTitle, ArtistTitle, SongTitle)
+            If Titles.TryGetValue(Index, RawTitle) Then SplitTitle(RawTitle, Artist, SongTitle)
             ' A missing Length leaves the time at -1, meaning unknown.
             Dim L As Integer = If(Lengths.ContainsKey(Index), Lengths(Index), -1)
-            AddEntry(Files(Index), BasePath, L, ArtistTitle, SongTitle)
+            AddEntry(Files(Index), BasePath, L, Artist, SongTitle)
         Next
     End Sub
 

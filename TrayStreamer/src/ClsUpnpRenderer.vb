@@ -278,7 +278,7 @@ Public Class ClsUpnpRenderer
         ' With no usable card, one socket on Any lets the operating system choose the route.
         If Interfaces.Count = 0 Then Interfaces.Add(IPAddress.Any)
         Dim Sockets As New List(Of Socket)
-        Dim SocketTag As New Dictionary(Of Socket, Integer)
+        Dim AnswersPerSocket As New Dictionary(Of Socket, Integer)
         Dim SocketInterface As New Dictionary(Of Socket, IPAddress)
         Try
             For Each LocalIP As IPAddress In Interfaces
@@ -298,7 +298,7 @@ Public Class ClsUpnpRenderer
                     ' Any, which leaves the choice to the system.
                     If Not LocalIP.Equals(IPAddress.Any) Then Sock.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.MulticastInterface, LocalIP.GetAddressBytes())
                     Sockets.Add(Sock)
-                    SocketTag(Sock) = 0
+                    AnswersPerSocket(Sock) = 0
                     SocketInterface(Sock) = LocalIP
                 Catch ex As Exception
                     Logging.WriteLine("ClsUpnpRenderer::Search: could not use " & LocalIP.ToString() & ": " & ex.Message)
@@ -355,7 +355,7 @@ Public Class ClsUpnpRenderer
                         ' Without a USN header the location serves as key, so the Found
                         ' dictionary always gets a non empty key.
                         If Usn.Length = 0 Then Usn = Location
-                        SocketTag(Sock) += 1
+                        AnswersPerSocket(Sock) += 1
                         Answers += 1
                         ' Seen is keyed by Location. A device answering both search targets in
                         ' all 3 rounds sends up to 6 answers per card and is listed once. The
@@ -677,10 +677,10 @@ Public Class ClsUpnpRenderer
                 If Proxy IsNot Nothing AndAlso Proxy <> DeviceUri Then Report.Append("   note: Windows would send this through proxy ").Append(Proxy.ToString()).Append(" - the stream device code bypasses it").Append(Nl)
             Catch
             End Try
-            Dim Descriptor As Stopwatch = Stopwatch.StartNew()
+            Dim DescriptionWatch As Stopwatch = Stopwatch.StartNew()
             Dim Status As String = ""
             Dim Body As String = DiagnosticGet(Group.Key, Status)
-            Report.Append("   description: ").Append(Status).Append(" in ").Append(Descriptor.ElapsedMilliseconds).Append(" ms").Append(Nl)
+            Report.Append("   description: ").Append(Status).Append(" in ").Append(DescriptionWatch.ElapsedMilliseconds).Append(" ms").Append(Nl)
             If Body.Length = 0 Then Continue For
             ' FirstOrDefault on a tuple list returns an empty tuple whose Usn is Nothing, and
             ' the two argument If then takes First.Usn. The MediaRenderer answer is preferred
@@ -706,19 +706,19 @@ Public Class ClsUpnpRenderer
                 Else
                     Players += 1
                     If Device.ZoneGroupTopologyUrl.Length > 0 Then
-                        Dim Group2 As ZoneGroup = FindZoneGroup(Device)
-                        If Group2 Is Nothing Then
+                        Dim SpeakerGroup As ZoneGroup = FindZoneGroup(Device)
+                        If SpeakerGroup Is Nothing Then
                             Report.Append("   group: could not read the Sonos groups (see the log for the SOAP error)").Append(Nl)
                         Else
                             ' The speaker leads when the group coordinator is its own bare
                             ' uuid.
-                            Dim Leads As Boolean = String.Equals(Group2.CoordinatorUuid, MainUuid(Device), StringComparison.OrdinalIgnoreCase)
-                            Report.Append("   group: ").Append(String.Join(" + ", Group2.RoomNames())).Append(If(Leads, " (this speaker leads it)", " (led by another speaker)")).Append(Nl)
+                            Dim Leads As Boolean = String.Equals(SpeakerGroup.CoordinatorUuid, MainUuid(Device), StringComparison.OrdinalIgnoreCase)
+                            Report.Append("   group: ").Append(String.Join(" + ", SpeakerGroup.RoomNames())).Append(If(Leads, " (this speaker leads it)", " (led by another speaker)")).Append(Nl)
                             If Leads Then
                                 Report.Append("   => listed in the menu").Append(Nl)
                             Else
-                                Dim Leader As ZoneMember = Group2.Coordinator()
-                                Report.Append("   => not listed itself, the group is listed under its leader ").Append(If(Leader Is Nothing, Group2.CoordinatorUuid, Leader.ZoneName)).Append(If(Leader IsNot Nothing AndAlso Leader.Location.Length > 0, " (" & Leader.Location & ")", "")).Append(Nl)
+                                Dim Leader As ZoneMember = SpeakerGroup.Coordinator()
+                                Report.Append("   => not listed itself, the group is listed under its leader ").Append(If(Leader Is Nothing, SpeakerGroup.CoordinatorUuid, Leader.ZoneName)).Append(If(Leader IsNot Nothing AndAlso Leader.Location.Length > 0, " (" & Leader.Location & ")", "")).Append(Nl)
                             End If
                         End If
                     Else
@@ -864,8 +864,8 @@ Public Class ClsUpnpRenderer
         ' E.g. "uuid:ABC_MR::urn:schemas-upnp-org:device:MediaRenderer:1" becomes "ABC". A
         ' "::" at position 0 is not cut.
         If Uuid.StartsWith("uuid:", StringComparison.OrdinalIgnoreCase) Then Uuid = Uuid.Substring(5)
-        Dim Zone As Integer = Uuid.IndexOf("::", StringComparison.Ordinal)
-        If Zone > 0 Then Uuid = Uuid.Substring(0, Zone)
+        Dim TypePart As Integer = Uuid.IndexOf("::", StringComparison.Ordinal)
+        If TypePart > 0 Then Uuid = Uuid.Substring(0, TypePart)
         For Each Suffix As String In {"_MR", "_MS"}
             If Uuid.EndsWith(Suffix, StringComparison.OrdinalIgnoreCase) Then Uuid = Uuid.Substring(0, Uuid.Length - Suffix.Length)
         Next
@@ -1159,8 +1159,8 @@ Public Class ClsUpnpRenderer
 
     ''' <summary>
     ''' SOAP post of the action to the control url of the service, builds the envelope itself.
-    ''' Returns the http answer as it came in, GetVolume and the other readers take their value
-    ''' from it, the other actions ignore it.
+    ''' Returns True when the renderer accepted the action. The overload with Answer hands back the
+    ''' http answer as it came in, GetVolume and the other readers take their value from it.
     ''' </summary>
     Private Function Soap(ControlUrl As String, ServiceType As String, Action As String, Arguments As String) As Boolean
         Dim Discarded As String = ""
