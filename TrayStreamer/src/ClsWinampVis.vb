@@ -23,8 +23,8 @@ Partial Public Class ClsWinampVis
     ''' Offsets are in bytes. The spectrum holds 576 bytes per channel for two channels, so the
     ''' waveform starts at 32 + 1152 = 1184 and the title length at 1184 + 1152 = 2336.
     ''' </summary>
-    Private Const OffWaveform As Integer = 32 + 576 * 2
-    Private Const OffTitleLength As Integer = 32 + 576 * 2 + 576 * 2
+    Private Const OffWaveform As Integer = OffSpectrum + 576 * 2
+    Private Const OffTitleLength As Integer = OffWaveform + 576 * 2
     Private Const OffTitle As Integer = OffTitleLength + 4
     Private Const MaxTitleChars As Integer = 256
     ''' <summary>

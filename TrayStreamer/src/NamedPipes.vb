@@ -63,7 +63,7 @@ Public Class NamedPipes
 
             If _IoStream.CanTimeout Then
                 Try
-                    _IoStream.ReadTimeout = -1
+                    _IoStream.ReadTimeout = Timeout.Infinite
                     _IoStream.WriteTimeout = 10000
                 Catch ex As Exception
                     'Do Nothing
@@ -312,10 +312,9 @@ Public Class NamedPipes
 
             Dim WaitChain As New List(Of Task)
             For Each Thd In ToJoin
-                Dim LocalThd = Thd
                 WaitChain.Add(Task.Run(Sub()
                                            Try
-                                               LocalThd.Join(1000)
+                                               Thd.Join(1000)
                                            Catch ex As Exception
                                                'Do Nothing
                                            End Try
