@@ -6,7 +6,7 @@ Imports Tray_Streamer.modTS
 
 ''' <summary>
 ''' Plays one station at a time through BASS. The stream is opened on a worker thread; every event
-''' except DownloadData is raised on the thread that created the player (the UI thread).
+''' except DownloadData is raised on the thread that calls Start (the UI thread).
 ''' </summary>
 Public Class ClsStreamPlayer
     Implements IDisposable
