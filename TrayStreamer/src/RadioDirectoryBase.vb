@@ -195,7 +195,7 @@ Public MustInherit Class RadioDirectoryBase
     ''' Opens a URL using the shared HttpClient, reads the full response body
     ''' as text, and returns an XmlReader wrapping the content.
     ''' DtdProcessing=Ignore strips DOCTYPE declarations before they reach the
-    ''' XmlResolver, preventing external DTD fetches. NullXmlResolver would cause
+    ''' XmlResolver, preventing external DTD fetches. XmlNullResolver would cause
     ''' "Access to the resource is denied" errors on directories that include a DOCTYPE.
     ''' </summary>
     Protected Shared Function OpenXmlUrl(Url As String, Optional TimeoutSeconds As Integer = 15) As XmlReader

@@ -11,7 +11,7 @@ Public Class RadioDirectoryManager
     Private ReadOnly Directories As New Dictionary(Of RadioSource, IRadioDirectory)
     Private ReadOnly Results As New List(Of RadioStation)
     Private ReadOnly Errors As New List(Of String)
-    Private ActiveDirectory As RadioSource = RadioSource.Unknown
+    Private ActiveSource As RadioSource = RadioSource.Unknown
 
     Public Sub Register(Directory As IRadioDirectory)
         If Directory Is Nothing Then Exit Sub
@@ -19,7 +19,7 @@ Public Class RadioDirectoryManager
         Directories(Directory.Source) = Directory
         ' The first directory registered becomes the active one, so ShoutCast is the default after
         ' RegisterDefaults.
-        If ActiveDirectory = RadioSource.Unknown Then ActiveDirectory = Directory.Source
+        If ActiveSource = RadioSource.Unknown Then ActiveSource = Directory.Source
     End Sub
 
     Public Sub RegisterDefaults(Optional ShoutCastDevId As String = "")
@@ -32,18 +32,18 @@ Public Class RadioDirectoryManager
 
     Public Property Source As RadioSource
         Get
-            Return ActiveDirectory
+            Return ActiveSource
         End Get
         Set(Value As RadioSource)
             ' No check is made here. A source with no registered directory makes Active return
             ' Nothing, and single-directory searches then report "No directory selected".
-            ActiveDirectory = Value
+            ActiveSource = Value
         End Set
     End Property
 
     Public ReadOnly Property Active As IRadioDirectory
         Get
-            If Directories.ContainsKey(ActiveDirectory) Then Return Directories(ActiveDirectory)
+            If Directories.ContainsKey(ActiveSource) Then Return Directories(ActiveSource)
             Return Nothing
         End Get
     End Property
@@ -148,7 +148,7 @@ Public Class RadioDirectoryManager
 
         ' Unknown means no single directory is chosen, so the query goes to every directory. That
         ' path also deduplicates and sorts, which the single-directory path does not.
-        If ActiveDirectory = RadioSource.Unknown Then Return RunAll(Needed, Call_)
+        If ActiveSource = RadioSource.Unknown Then Return RunAll(Needed, Call_)
 
         Dim d As IRadioDirectory = Active
         If d Is Nothing Then
