@@ -282,14 +282,14 @@ Partial Public Class TaskBarProgressWrapper
 
                 Dim NewInstance As New TaskbarInstance()
                 ' If the object lacks the interface, TryCast yields Nothing rather than throwing.
-                Dim Supports As ITaskbarList3 = TryCast(NewInstance, ITaskbarList3)
-                If Supports Is Nothing Then Return False
+                Dim TaskbarList As ITaskbarList3 = TryCast(NewInstance, ITaskbarList3)
+                If TaskbarList Is Nothing Then Return False
 
                 ' HrInit must succeed before any other method is used. A negative HRESULT marks
                 ' the taskbar as unsupported.
-                If Supports.HrInit() < 0 Then Return False
+                If TaskbarList.HrInit() < 0 Then Return False
 
-                _Instance = Supports
+                _Instance = TaskbarList
                 _Supported = True
             Catch ex As Exception
                 ' Any exception during setup leaves the wrapper permanently unsupported.

@@ -223,12 +223,12 @@ Module modTS
 
     Public Function StationListbyGroup(ByVal GroupId As Integer, Optional ByVal pbOut As ProgressBar = Nothing) As Boolean
 
-        Dim GroupsString As String = ""
+        Dim RawAnswer As String = ""
         Dim StationString As String = ""
 
         If GroupId = -1 Then Return False
 
-        Dim ApiAnswer As JObject = ApiRequest("SLG", "&id=" & GroupId, GroupsString)
+        Dim ApiAnswer As JObject = ApiRequest("SLG", "&id=" & GroupId, RawAnswer)
         If ApiAnswer Is Nothing Then Return False
 
         Try
@@ -298,7 +298,7 @@ Module modTS
             Return True
 
         Catch ex As Exception
-            Logging.DumpStringTofile(ex, GroupsString, StationString)
+            Logging.DumpStringTofile(ex, RawAnswer, StationString)
             Logging.WriteLine("StationListbyGroup: " & ex.Message)
             Return False
         End Try
@@ -1445,8 +1445,8 @@ Module modTS
         ' A missing setting (0) or any unknown value gives Light. Only a missing settings object
         ' gives System.
         Select Case UserSettings.GetInteger("DarkMode", 0)
-            Case 1 : Return DarkMode.Theme.DARK
-            Case 2 : Return DarkMode.Theme.SYSTEM
+            Case DarkMode.Theme.DARK : Return DarkMode.Theme.DARK
+            Case DarkMode.Theme.SYSTEM : Return DarkMode.Theme.SYSTEM
             Case Else : Return DarkMode.Theme.LIGHT
         End Select
 

@@ -81,7 +81,7 @@ Module modUpdate
 
         ' The body is read as a semicolon list of key=value parts even though it must start with
         ' "{". A key is found anywhere in a part, and its value is everything after the first "=".
-        Dim aMyargs() As String = cJson.Split(CChar(";"))
+        Dim aMyargs() As String = cJson.Split(";"c)
         Try
             For i = 0 To aMyargs.Length - 1
                 If aMyargs(i).IndexOf("program_name") > -1 Then program_name = aMyargs(i).Substring(aMyargs(i).IndexOf("=") + 1)
@@ -211,14 +211,14 @@ Module modUpdate
                         IO.Directory.CreateDirectory(OrigPath)
                     End If
 
-                    For Each strordner In System.IO.Directory.GetFiles(Application.StartupPath)
-                        Dim strfilename As String = strordner.Substring(strordner.LastIndexOf("\") + 1)
+                    For Each strfile In System.IO.Directory.GetFiles(Application.StartupPath)
+                        Dim strfilename As String = strfile.Substring(strfile.LastIndexOf("\") + 1)
 
                         ' Files ending in "zip" are skipped so the previous backup is not packed
                         ' into the new one. The comparison is case-sensitive.
                         If Not strfilename.Substring(strfilename.LastIndexOf(".") + 1) = "zip" Then
                             'if not zip
-                            IO.File.Copy(strordner, IO.Path.Combine(OrigPath, strfilename))
+                            IO.File.Copy(strfile, IO.Path.Combine(OrigPath, strfilename))
                         End If
                     Next
 
@@ -368,10 +368,10 @@ Module modUpdate
                                 ' or a part without "=" throws and returns "ERR". Text after a
                                 ' second "=" in a value is dropped, and repeated keys are joined
                                 ' by NameValueCollection.
-                                aNv = Parameters.Split(CChar("&"))
+                                aNv = Parameters.Split("&"c)
 
                                 For i = 0 To aNv.Length - 1
-                                    Dim aNv2 As String() = aNv(i).Split(CChar("="))
+                                    Dim aNv2 As String() = aNv(i).Split("="c)
                                     nvc.Add(aNv2(0), aNv2(1))
                                 Next
 
@@ -453,21 +453,21 @@ Module modUpdate
                 Catch authEx As AuthenticationException
                     ans = "ERR: SSL ERROR" & Environment.NewLine & authEx.Message
                     Exit Do
-                Catch htmlEx As System.Net.WebException
-                    If htmlEx.Status = System.Net.WebExceptionStatus.Timeout Then
-                        ans = htmlEx.Message
-                    ElseIf htmlEx.Status = Net.WebExceptionStatus.TrustFailure Then
-                        ans = "ERR: SSL ERROR " & Environment.NewLine & htmlEx.Message
+                Catch webEx As System.Net.WebException
+                    If webEx.Status = System.Net.WebExceptionStatus.Timeout Then
+                        ans = webEx.Message
+                    ElseIf webEx.Status = Net.WebExceptionStatus.TrustFailure Then
+                        ans = "ERR: SSL ERROR " & Environment.NewLine & webEx.Message
                         Exit Do
                     Else
-                        ans = "ERR: " & htmlEx.Message
+                        ans = "ERR: " & webEx.Message
                         Exit Do
                     End If
                 Catch Ex As Exception
                     ans = "ERR: " & Ex.Message
                     Exit Do
                 End Try
-                HttpLoopCounter = CShort(HttpLoopCounter + 1)
+                HttpLoopCounter += 1
 
             Loop While HttpLoopCounter <= 3
             Http_Request = ans
