@@ -7,7 +7,7 @@ Module modBass
     ''' <summary>
     ''' Code 0 is the "All is OK" value in BassErrorString.
     ''' </summary>
-    Private _LastErrorCode As Errors = CType(0, Errors)
+    Private _LastErrorCode As Errors = Errors.OK
     Private ReadOnly LoadedPlugins As New List(Of Integer)
 
     ''' <summary>Last error message set by any module function.</summary>
@@ -127,7 +127,7 @@ Module modBass
             Dim CurError = Bass.LastError
             ' Code 14 maps to "Already initialized" in BassErrorString. It counts as success, so
             ' the device switch, network settings and volume below still run.
-            If CurError = 14 Then
+            If CurError = Errors.Already Then
                 'Do Nothing its already initted, should never hit this...
             Else
                 SetError("Could not open the audio device: " & BassErrorString(CurError), CurError)
@@ -416,14 +416,14 @@ Module modBass
     ''' The default code -1 marks failures that did not come from BASS, and BassErrorString shows it
     ''' as "Unknown error".
     ''' </summary>
-    Private Sub SetError(Message As String, Optional Code As Errors = CType(-1, Errors))
+    Private Sub SetError(Message As String, Optional Code As Errors = Errors.Unknown)
         _LastError = Message
         _LastErrorCode = Code
     End Sub
 
     Private Sub ClearError()
         _LastError = ""
-        _LastErrorCode = CType(0, Errors)
+        _LastErrorCode = Errors.OK
     End Sub
 
     Private Function SafeText(Value As String) As String

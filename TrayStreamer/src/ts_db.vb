@@ -6,8 +6,6 @@ Public Module ts_db
     ''' </summary>
     ''' <returns>True when the databases are ready to use</returns>
     Public Function CheckDbOnStartup() As Boolean
-        ' This value never changes, because every failure path returns False directly.
-        Dim xReturn = True
         ' ====================================================================================
         '   Locals
         Dim dfile As String = IO.Path.Combine(Application.StartupPath, "ts_data.db")
@@ -166,7 +164,7 @@ Public Module ts_db
             LangBox.Show("There has been a problem with creating the user tables: " & Environment.NewLine & If(ex.Message <> "", ex.Message, ex.ToString), My.Application.Info.Title & ": Program startup", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
             Return False
         End Try
-        Return xReturn
+        Return True
     End Function
 
     Private Function UpdateProgTables() As Boolean
