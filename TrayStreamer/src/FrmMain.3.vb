@@ -209,7 +209,7 @@ Partial Public Class FrmMain
     Private Sub SyncLocalDeviceMenuChecked()
         Dim current As String = UserSettings.GetString("DeviceName", "")
         If current.Length = 0 Then current = "Default"
-        For Each mi As ToolStripMenuItem In mnuConfig.DropDownItems.OfType(Of ToolStripItem).OfType(Of ToolStripMenuItem)()
+        For Each mi As ToolStripMenuItem In mnuConfig.DropDownItems.OfType(Of ToolStripMenuItem)()
             ' Only local devices carry a String tag. Renderer entries carry a UpnpDevice and are
             ' skipped.
             If TypeOf mi.Tag Is String AndAlso String.Equals(CStr(mi.Tag), current, StringComparison.OrdinalIgnoreCase) Then

@@ -20,7 +20,7 @@ Partial Public Class FrmMain
                 Exit Sub
             End If
 
-            Width = Panel1.Width + CastPollIntervalSeconds + PbStationLogo.Width
+            Width = Panel1.Width + 30 + PbStationLogo.Width
             Panel1.Location = New Point(PbStationLogo.Width + 18, 12)
             PbStationLogo.Visible = True
 
@@ -99,7 +99,7 @@ Partial Public Class FrmMain
         VolumeSet = False
     End Sub
 
-    Private Sub PlayerPplayerError(Message As String, Ex As Exception) Handles Pplayer.PlayerError
+    Private Sub Player_PlayerError(Message As String, Ex As Exception) Handles Pplayer.PlayerError
         ' Logged before the modal box, so the message is recorded even while the box blocks.
         Logging.WriteLine("Player: " & Message)
         LangBox.Show(Message, "Stream", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)
@@ -351,7 +351,7 @@ Partial Public Class FrmMain
                 Case "2"
                     SetVolume(20)
                 Case "3"
-                    SetVolume(CastPollIntervalSeconds)
+                    SetVolume(30)
                 Case "4"
                     SetVolume(40)
                 Case "5"
@@ -404,7 +404,7 @@ Partial Public Class FrmMain
         ' While bWait is set, the ticker holds still for a run of ticks at the end of a ping-pong
         ' sweep. Override skips that pause.
         If bWait AndAlso Not Override Then
-            If iWait <= CastPollIntervalSeconds Then
+            If iWait <= 30 Then
                 iWait += 1
             Else
                 bWait = False
@@ -419,20 +419,20 @@ Partial Public Class FrmMain
             Select Case SongTickType
                 Case 1
                     'pacman right to left  < - 
-                    lblTitle.Left -= 2
+                    lblTitle.Left -= TickStep
                     ' Once fully past the left edge, the title re-enters from the right.
                     If lblTitle.Left <= 0 - lblTitle.Width Then lblTitle.Left = Panel1.Width
 
                 Case 2
                     'ping - pong
                     If (lblTitle.Width + lblTitle.Left) > Panel1.Width AndAlso bMoveLeft Then
-                        lblTitle.Left -= 2
+                        lblTitle.Left -= TickStep
                         If (lblTitle.Width + lblTitle.Left) <= Panel1.Width Then
                             bWait = True
                             bMoveLeft = False
                         End If
                     ElseIf Not bMoveLeft Then
-                        lblTitle.Left += 2
+                        lblTitle.Left += TickStep
                         If lblTitle.Left >= 0 Then
                             bWait = True
                             bMoveLeft = True
@@ -444,7 +444,7 @@ Partial Public Class FrmMain
                     End If
                 Case 3
                     'pacman left to right  - > 
-                    lblTitle.Left += 2
+                    lblTitle.Left += TickStep
                     If lblTitle.Left >= Panel1.Width Then lblTitle.Left = 0 - lblTitle.Width
             End Select
         ElseIf lblTitle.Width - 4 > Panel1.Width Then
@@ -506,15 +506,15 @@ Partial Public Class FrmMain
         End If
 
         ' just when playing cast, have to poll state once in a while
-        If CastDevice IsNot Nothing AndAlso Not CastPollInFlight AndAlso DateTime.UtcNow >= CastPollRetryUTC AndAlso DateTime.UtcNow.Subtract(CastLastBankedUTC).TotalSeconds >= 30 Then PollCastState()
+        If CastDevice IsNot Nothing AndAlso Not CastPollInFlight AndAlso DateTime.UtcNow >= CastPollRetryUTC AndAlso DateTime.UtcNow.Subtract(CastLastBankedUTC).TotalSeconds >= CastPollIntervalSeconds Then PollCastState()
 
 
         'once in 5 minutes check if the ssync must be restarted.
-        Dim DiffMin As Integer = Date.Now.Minute - LastMinut
+        Dim DiffMin As Integer = Date.Now.Minute - LastMinute
         ' A negative difference means the minute counter wrapped at the hour. For example, last 58
         ' and now 2 gives -56, so this runs then even though only four minutes passed.
         If DiffMin >= 5 OrElse DiffMin < 0 Then
-            LastMinut = Date.Now.Minute
+            LastMinute = Date.Now.Minute
             Logging.ReOpen()
             Ssync.Poll()
         End If

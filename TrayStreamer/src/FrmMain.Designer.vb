@@ -71,7 +71,7 @@ Partial Class FrmMain
 		Me.mnuStations.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuStationsAddRem, Me.ToolStripMenuItem3})
 		Me.mnuStations.Image = CType(resources.GetObject("mnuStations.Image"), System.Drawing.Image)
 		Me.mnuStations.Name = "mnuStations"
-		Me.mnuStations.Size = New System.Drawing.Size(218, CastPollIntervalSeconds)
+		Me.mnuStations.Size = New System.Drawing.Size(218, 30)
 		Me.mnuStations.Tag = "0"
 		Me.mnuStations.Text = "&Stations"
 		Me.mnuStations.ToolTipText = "Show all stations"
@@ -94,7 +94,7 @@ Partial Class FrmMain
 		'
 		Me.mnuLastPlayed.Image = CType(resources.GetObject("mnuLastPlayed.Image"), System.Drawing.Image)
 		Me.mnuLastPlayed.Name = "mnuLastPlayed"
-		Me.mnuLastPlayed.Size = New System.Drawing.Size(218, CastPollIntervalSeconds)
+		Me.mnuLastPlayed.Size = New System.Drawing.Size(218, 30)
 		Me.mnuLastPlayed.Text = "&Last played"
 		'
 		'ToolStripMenuItem2
@@ -106,7 +106,7 @@ Partial Class FrmMain
 		'
 		Me.mnuStreamInfo.Name = "mnuStreamInfo"
 		Me.mnuStreamInfo.ShortcutKeys = CType((System.Windows.Forms.Keys.Alt Or System.Windows.Forms.Keys.D3), System.Windows.Forms.Keys)
-		Me.mnuStreamInfo.Size = New System.Drawing.Size(218, CastPollIntervalSeconds)
+		Me.mnuStreamInfo.Size = New System.Drawing.Size(218, 30)
 		Me.mnuStreamInfo.Text = "Stream info..."
 		Me.mnuStreamInfo.ToolTipText = "Show current stream info"
 		'
@@ -115,7 +115,7 @@ Partial Class FrmMain
 		Me.mnuConfig.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.MnuConfigStreamtoRefresh, Me.ToolStripMenuItem4})
 		Me.mnuConfig.Image = CType(resources.GetObject("mnuConfig.Image"), System.Drawing.Image)
 		Me.mnuConfig.Name = "mnuConfig"
-		Me.mnuConfig.Size = New System.Drawing.Size(218, CastPollIntervalSeconds)
+		Me.mnuConfig.Size = New System.Drawing.Size(218, 30)
 		Me.mnuConfig.Text = "&Configuration"
 		Me.mnuConfig.ToolTipText = "Open configuration"
 		'
@@ -135,7 +135,7 @@ Partial Class FrmMain
 		Me.mnuHelp.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.mnuHelpBug, Me.mnuHelpUpdate, Me.mnuHelpHistory, Me.mnuHelpLogfiles, Me.ToolStripSeparator1, Me.mnuHelpAbout})
 		Me.mnuHelp.Image = CType(resources.GetObject("mnuHelp.Image"), System.Drawing.Image)
 		Me.mnuHelp.Name = "mnuHelp"
-		Me.mnuHelp.Size = New System.Drawing.Size(218, CastPollIntervalSeconds)
+		Me.mnuHelp.Size = New System.Drawing.Size(218, 30)
 		Me.mnuHelp.Text = "&Help"
 		'
 		'mnuHelpBug
@@ -186,7 +186,7 @@ Partial Class FrmMain
 		'mnuExit
 		'
 		Me.mnuExit.Name = "mnuExit"
-		Me.mnuExit.Size = New System.Drawing.Size(218, CastPollIntervalSeconds)
+		Me.mnuExit.Size = New System.Drawing.Size(218, 30)
 		Me.mnuExit.Text = "&Exit"
 		'
 		'ToolTip1

@@ -74,7 +74,7 @@ Partial Public Class FrmMain
     Private TickerWhere As Integer
     Private VolumeSet As Boolean = False
     Private LastHour As Integer = 0
-    Private LastMinut As Integer = 0
+    Private LastMinute As Integer = 0
     Private LastTenSecondCheck As Date = Date.MinValue
     Public VisualsShown As Boolean = False
 

@@ -228,10 +228,10 @@ Partial Public Class FrmMain
     Private Async Sub AddRendererMenuItem(Device As ClsUpnpRenderer.UpnpDevice)
         Try
             Dim ItemName As String = Nothing
-            Dim IsNewlyDiscovered = Await Task.Run(Function() LastDiscoveredRenderers.Any(Function(dev As ClsUpnpRenderer.UpnpDevice) ClsUpnpRenderer.MainUuid(dev) = ClsUpnpRenderer.MainUuid(Device)))
+            Dim IsAlreadyDiscovered = Await Task.Run(Function() LastDiscoveredRenderers.Any(Function(dev As ClsUpnpRenderer.UpnpDevice) ClsUpnpRenderer.MainUuid(dev) = ClsUpnpRenderer.MainUuid(Device)))
             ' This branch runs when the device's main UUID is already in LastDiscoveredRenderers,
             ' or when it is the device currently being cast to.
-            If IsNewlyDiscovered OrElse CastDevice Is Device Then
+            If IsAlreadyDiscovered OrElse CastDevice Is Device Then
                 ItemName = "mnuConfigStreamTo_" & Device.Usn
                 ' Keyed on the main UUID, so several announcements from one device produce a
                 ' single menu item.
