@@ -6,8 +6,7 @@ Public Class FrmStations
 
     ''' <summary>
     ''' These indexes follow the order LoadLists adds the root nodes: Favorites first, then Last
-    ''' Played. CmsFavoRem_Click and CmsRemoveStation_Click use the literals 0 and 1 for the same
-    ''' nodes.
+    ''' Played.
     ''' </summary>
     Private Const NodeFavorites = 0, NodeLastPlayed = 1
     Private ReadOnly FormTheme As DarkMode.Theme = GetUserTheme()
@@ -22,7 +21,7 @@ Public Class FrmStations
     ''' always loads its data.
     ''' </summary>
     Private LastNodeTag As Integer = Integer.MinValue
-    Private iFinder As Integer = 0
+    Private FindMatchCount As Integer = 0
     ''' <summary>
     ''' Stops LoadLists from running again while a load is already in progress, for example from an
     ''' icon size change.
@@ -117,15 +116,15 @@ Public Class FrmStations
             tvStations.Nodes.Add(New TreeNode(T("Favorites")))
             ' The Favorites and Last Played roots are added and filled before the groups, so their
             ' indexes stay 0 and 1.
-            SetNodeIcon(tvStations.Nodes(0), StationStreamType.playlist, 1)
+            SetNodeIcon(tvStations.Nodes(NodeFavorites), StationStreamType.playlist, 1)
             RefreshFavorites()
             tvStations.Nodes.Add(New TreeNode(T("Last Played")))
-            SetNodeIcon(tvStations.Nodes(1), StationStreamType.playlist, 1)
+            SetNodeIcon(tvStations.Nodes(NodeLastPlayed), StationStreamType.playlist, 1)
             LoadLastPlayed()
 
             ' 1. Fist get a list of groups from the database
             Using dtgroups As DataTable = dbdata.GetData("select GroupName, GroupId FROM tblGroups ORDER BY GroupName ASC")
-                ' With no groups, this exits before Nodes(0).Expand(), so Favorites stays
+                ' With no groups, this exits before Nodes(NodeFavorites).Expand(), so Favorites stays
                 ' collapsed. EndUpdate still runs in Finally.
                 If dtgroups Is Nothing OrElse dtgroups.Rows.Count = 0 Then Exit Sub
                 For x As Integer = 0 To dtgroups.Rows.Count - 1
@@ -152,7 +151,7 @@ Public Class FrmStations
                 Next
             End Using
 
-            tvStations.Nodes(0).Expand()
+            tvStations.Nodes(NodeFavorites).Expand()
         Catch ex As Exception
             Dim StrError As String = "Loading the stations and groups gave me an error" & Environment.NewLine & ex.Message
             LangBox.Show(StrError, "Stations loading Error", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Warning, System.Windows.Forms.MessageBoxDefaultButton.Button1)
@@ -184,16 +183,16 @@ Public Class FrmStations
                             ' Use the named column to get the code it works a lot faster then using
                             ' the colum number. Also added the expression check to make the code work in case 
                             ' the tabel is not in the right order or missing items. Also check for null.
-                            Dim rows = SafeStr(dvt(jb)("StationName"))
+                            Dim StationName = SafeStr(dvt(jb)("StationName"))
                             ' Rows with an empty name or an id of 0 are skipped. A Tag of 0 would
                             ' read as "no station" in SelectedStationId.
-                            If rows.Length = 0 Then Continue For
+                            If StationName.Length = 0 Then Continue For
                             Dim id As Integer = ColumnInt(dvt(jb).Row, "id")
                             If id = 0 Then Continue For
                             ' The negative Tag marks a favourite: link id 7 becomes Tag -7.
                             ' CmsFavoRem_Click and CmsRestartStation_Click negate it back to find
                             ' the tblFavoritesLink row.
-                            Dim node As New TreeNode(rows) With {.Tag = id * -1}
+                            Dim node As New TreeNode(StationName) With {.Tag = id * -1}
                             tvStations.Nodes(NodeFavorites).Nodes.Add(node)
                             SetNodeIcon(node, ColumnInt(dvt(jb).Row, "StationType"), ColumnInt(dvt(jb).Row, "StationState"))
                         Next
@@ -223,10 +222,10 @@ Public Class FrmStations
                         Try
                             dtStation = GetAllStationData(lastStationId, Nothing)
                             If dtStation Is Nothing OrElse dtStation.Rows.Count = 0 Then Continue For
-                            Dim rows = SafeStr(dtStation.Rows(0)("StationName"))
-                            If rows.Length = 0 Then Continue For
+                            Dim StationName = SafeStr(dtStation.Rows(0)("StationName"))
+                            If StationName.Length = 0 Then Continue For
                             ' Make sure we add the right color to the node.
-                            Dim node As New TreeNode(rows) With {.Tag = ColumnInt(dtStation.Rows(0), "StationId")}
+                            Dim node As New TreeNode(StationName) With {.Tag = ColumnInt(dtStation.Rows(0), "StationId")}
                             tvStations.Nodes(NodeLastPlayed).Nodes.Add(node)
                             SetNodeIcon(node, ColumnInt(dtStation.Rows(0), "StationType"), ColumnInt(dtStation.Rows(0), "StationState"))
                         Catch ex As Exception
@@ -451,15 +450,15 @@ Public Class FrmStations
         Dim selectedNode As TreeNode = tvStations.SelectedNode
         ' Acts only on direct children of the Favorites root, and only after the user confirms.
         If selectedNode Is Nothing OrElse Not IsNumeric(selectedNode.Tag) _
-           OrElse selectedNode.Parent Is Nothing OrElse selectedNode.Parent IsNot tvStations.Nodes(0) _
+           OrElse selectedNode.Parent Is Nothing OrElse selectedNode.Parent IsNot tvStations.Nodes(NodeFavorites) _
            OrElse LangBox.Show(TF("Remove station '{0}' from your favorites?", selectedNode.Text), "", System.Windows.Forms.MessageBoxButtons.YesNo, System.Windows.Forms.MessageBoxIcon.Question, System.Windows.Forms.MessageBoxDefaultButton.Button1) = System.Windows.Forms.DialogResult.No Then
             Exit Sub
         End If
         Try
             ' The node Tag is the negated link id, so negating it again gives the tblFavoritesLink
             ' id.
-            Dim FavId = CInt(selectedNode.Tag) * -1
-            Using dbt As DataTable = dbuser.GetData("SELECT * FROM tblFavoritesLink WHERE id=" & FavId & " LIMIT 1")
+            Dim LinkId = CInt(selectedNode.Tag) * -1
+            Using dbt As DataTable = dbuser.GetData("SELECT * FROM tblFavoritesLink WHERE id=" & LinkId & " LIMIT 1")
                 ' First check if there is one
                 If dbt Is Nothing OrElse dbt.Rows.Count = 0 Then Exit Sub
                 Dim ShoutId As Integer = ColumnInt(dbt.Rows(0), "ShoutId")
@@ -480,10 +479,10 @@ Public Class FrmStations
                 End If
 
                 ' Then remove  it
-                dbuser.Execute("DELETE FROM tblFavoritesLink WHERE id=" & FavId)
+                dbuser.Execute("DELETE FROM tblFavoritesLink WHERE id=" & LinkId)
                 ' Last Played stores favourites under the negative id, which is the node Tag
                 ' again.
-                dbuser.Execute("DELETE FROM tblLastPlayed WHERE StationId=" & (FavId * -1))
+                dbuser.Execute("DELETE FROM tblLastPlayed WHERE StationId=" & (LinkId * -1))
             End Using
             NeedsUpdate = True
             ' Only this node is removed, instead of rebuilding the whole Favorites list.
@@ -498,7 +497,7 @@ Public Class FrmStations
         Try
             Dim selectedNode As TreeNode = tvStations.SelectedNode
             If selectedNode Is Nothing OrElse Not IsNumeric(selectedNode.Tag) _
-               OrElse selectedNode.Parent Is Nothing OrElse selectedNode.Parent IsNot tvStations.Nodes(1) _
+               OrElse selectedNode.Parent Is Nothing OrElse selectedNode.Parent IsNot tvStations.Nodes(NodeLastPlayed) _
                OrElse LangBox.Show(TF("Would you like to remove '{0}' from the last played list?", selectedNode.Text), "Remove station from last played list", System.Windows.Forms.MessageBoxButtons.YesNo, System.Windows.Forms.MessageBoxIcon.Question, System.Windows.Forms.MessageBoxDefaultButton.Button1) = System.Windows.Forms.DialogResult.No Then
                 Exit Sub
             End If
@@ -615,11 +614,11 @@ Public Class FrmStations
             For Each Treen As TreeNode In tvStations.Nodes
                 ClearRecursive(Treen)
             Next
-            iFinder = 0
+            FindMatchCount = 0
             For Each Treen As TreeNode In tvStations.Nodes
                 FindRecursive(Treen, WantedTerm)
             Next
-            lblResults.Text = If(iFinder > 0, If(iFinder = 1, T("Found 1 result"), TF("Found {0} results", iFinder)), T("No results"))
+            lblResults.Text = If(FindMatchCount > 0, If(FindMatchCount = 1, T("Found 1 result"), TF("Found {0} results", FindMatchCount)), T("No results"))
         Finally
             tvStations.EndUpdate()
         End Try
@@ -630,7 +629,7 @@ Public Class FrmStations
         ' listed under several roots is counted once per node.
         For Each t As TreeNode In tNode.Nodes
             If t.Text.Contains(Wanted, StringComparison.OrdinalIgnoreCase) Then
-                iFinder += 1
+                FindMatchCount += 1
                 t.BackColor = Color.RosyBrown
                 ' EnsureVisible expands the parent of each match.
                 t.EnsureVisible()
@@ -719,9 +718,9 @@ Public Class FrmStations
         Dim oldFont As Font = tvStations.Font
         ' A font shared with the parent form belongs to the form and must not be disposed. Any
         ' other previous font is owned here and is disposed after the swap.
-        Dim displayed As Boolean = tvStations.Parent IsNot Nothing AndAlso oldFont Is tvStations.Parent.Font
+        Dim OldFontIsShared As Boolean = tvStations.Parent IsNot Nothing AndAlso oldFont Is tvStations.Parent.Font
         tvStations.Font = New Font(oldFont.Name, Size)
-        If oldFont IsNot Nothing AndAlso Not displayed Then oldFont.Dispose()
+        If oldFont IsNot Nothing AndAlso Not OldFontIsShared Then oldFont.Dispose()
         mnuSettingsFontSize8.Checked = (Size = 8)
         mnuSettingsFontSize10.Checked = (Size = 10)
         mnuSettingsFontSize12.Checked = (Size = 12)
