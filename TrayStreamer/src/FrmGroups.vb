@@ -174,7 +174,7 @@ Public Class FrmGroups
 
         ' The remote list is kept for one hour. Within that hour it is rebuilt from RemoteGroups
         ' without a new request. MinValue means it has never been loaded.
-        If LastUpdateDate <> #12:00:00 AM# AndAlso (DateTime.Now.Subtract(LastUpdateDate).TotalHours < 1) Then
+        If LastUpdateDate <> DateTime.MinValue AndAlso (DateTime.Now.Subtract(LastUpdateDate).TotalHours < 1) Then
             LoadRemoteList()
             Exit Sub
         End If
@@ -277,7 +277,7 @@ Public Class FrmGroups
         End Try
     End Sub
 
-    Private Sub LRemote_SelectedIndexChanged(sender As Object, e As EventArgs) Handles lbRemote.SelectedIndexChanged
+    Private Sub LbRemote_SelectedIndexChanged(sender As Object, e As EventArgs) Handles lbRemote.SelectedIndexChanged
         Dim index As Integer = lbRemote.SelectedIndex
         btnDownload.Enabled = False
         If index < 0 OrElse index >= RemoteRowIndex.Count Then Exit Sub
@@ -298,7 +298,7 @@ Public Class FrmGroups
     Private Sub InsertGroups()
         If lbRemote.SelectedIndices.Count = 0 Then Exit Sub
 
-        Dim tblColumns As New Dictionary(Of Integer, List(Of String))
+        Dim NewRows As New Dictionary(Of Integer, List(Of String))
         Try
             For Each selectedIndex As Integer In lbRemote.SelectedIndices
                 If selectedIndex < 0 OrElse selectedIndex >= RemoteRowIndex.Count Then Continue For
@@ -306,8 +306,8 @@ Public Class FrmGroups
                 Dim row = RemoteGroups.Rows(RemoteRowIndex(selectedIndex))
                 ' Keys run 0, 1, 2 … in selection order, and invalid indices are skipped without
                 ' taking a key.
-                tblColumns.Add(
-                    tblColumns.Count,
+                NewRows.Add(
+                    NewRows.Count,
                     New List(Of String) From {
                         ColumnInt(row, "Id").ToString(),
                         SafeStr(row("Name")),
@@ -321,9 +321,9 @@ Public Class FrmGroups
             Next
 
             ' Nothing is written when no valid row was selected.
-            If tblColumns.Count = 0 Then Exit Sub
+            If NewRows.Count = 0 Then Exit Sub
 
-            dbdata.Replace("tblGroups", "'GroupId','GroupName','GroupDesc','GroupLastUpdate'", tblColumns, Nothing)
+            dbdata.Replace("tblGroups", "'GroupId','GroupName','GroupDesc','GroupLastUpdate'", NewRows, Nothing)
         Catch ex As Exception
             LangBox.Show("There has been a problem with inserting the group: " & Environment.NewLine & ex.Message,
                          "Groups: insert", MessageBoxButtons.OK, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1)

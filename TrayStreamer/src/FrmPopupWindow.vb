@@ -57,7 +57,7 @@ Public Class FrmPopupWindow
         End Set
     End Property
 
-    <System.ComponentModel.DefaultValue(GetType(Color), "Grey")>
+    <System.ComponentModel.DefaultValue(GetType(Color), "Gray")>
     Public WriteOnly Property SetShadowColor As Color
         Set(value As Color)
             ' The new brush is stored before the old one is disposed, so Paint never picks up a
@@ -189,16 +189,16 @@ Public Class FrmPopupWindow
         iShowTimer += 1
         If iShowTimer < TicksBeforeFade Then Exit Sub  'not time for fade-out yet...
         'start fade-out
-        Dim transparency = Opacity - FadeStep
+        Dim newOpacity = Opacity - FadeStep
         ' Opacity starts at 1 and drops 0.02 per tick, so the fade ends after about 49 ticks
         ' beyond TicksBeforeFade. The form hides before it reaches zero.
-        If transparency <= FadeStep Then 'fade-out complete, reset for next use
+        If newOpacity <= FadeStep Then 'fade-out complete, reset for next use
             ResetFadeout()
             ' Reset first so the next Show starts fully opaque. Hiding raises VisibleChanged,
             ' which stops the timer.
             Hide() 'hide form - timer will be paused in Visible.Changed()
         Else
-            Opacity = transparency
+            Opacity = newOpacity
         End If
     End Sub
 

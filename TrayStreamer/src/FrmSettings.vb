@@ -1,5 +1,4 @@
 Public Class FrmSettings
-    ' ── Toegevoegd: basis-thema ──────────────────────────────────────
     Private FormTheme As DarkMode.Theme = GetUserTheme()
 
     ''' <summary>
@@ -10,7 +9,6 @@ Public Class FrmSettings
         DarkMode.WndProc(Me, m, FormTheme)
         MyBase.WndProc(m)
     End Sub
-    ' ── Einde toegevoegd ────────────────────────────────────────────
 
     Private Sub FrmSettings_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         ' The order matters here. PanelEntries must exist before FillNavigation walks it, or that
@@ -23,7 +21,6 @@ Public Class FrmSettings
         LoadSettings()
         ProfileRefresh()
         TranslateFixedLists()
-        ' ── Toegevoegd: donker thema toepassen ──────────────────────
         DarkMode.ApplyFormColors(Me, DarkMode.IsDarkFor(FormTheme))
     End Sub
 
@@ -189,7 +186,7 @@ Public Class FrmSettings
         ' The incoming value is kept, so this works both at load (False) and from Cancel (True).
         ' Setting controls fires their change events, and with bLoaded off those calls skip
         ' comparing a half-filled form. Finally restores the value even after an exception.
-        Dim bTemp As Boolean = bLoaded
+        Dim PreviousLoaded As Boolean = bLoaded
         bLoaded = False
 
         Try
@@ -248,7 +245,7 @@ Public Class FrmSettings
         Catch ex As Exception
             Logging.WriteLine("Settings::LoadSettings: " & ex.ToString)
         Finally
-            bLoaded = bTemp
+            bLoaded = PreviousLoaded
         End Try
 
         'Update the panel titels

@@ -418,11 +418,11 @@ Public Class FrmStationAdd
             ' For ShoutId they are always lower than 0 in this app
             ' I use this here to tel them apart
             ' --------------------------------------------------------------------
-            Dim VId As Integer = ColumnInt(Row, "StationId") * -1
+            Dim LinkId As Integer = ColumnInt(Row, "StationId") * -1
             ' The grid's StationId is negated to get the tblFavoritesLink id, so a row with
             ' StationId -12 reads link row 12. Favourites and Shoutcast stations are told apart by
             ' which id that link row holds.
-            Using Dt As DataTable = dbuser.GetData("SELECT ShoutId,FavId FROM tblFavoritesLink WHERE id=" & VId)
+            Using Dt As DataTable = dbuser.GetData("SELECT ShoutId,FavId FROM tblFavoritesLink WHERE id=" & LinkId)
                 If Dt Is Nothing OrElse Dt.Rows.Count = 0 Then
                     LangBox.Show("Something went wrong when loading the favorite station", "StationAdd::GetFavorite Error", MessageBoxButtons.OK, MessageBoxIcon.Warning, MessageBoxDefaultButton.Button1)
                     Close()
