@@ -162,12 +162,8 @@ Partial Public Class FrmMain
         End Try
 
         Try
-            'do the database update in a background thread, finished before the menu reads it.
-            Dim t As New Threading.Thread(AddressOf UpdLastPlay) With {
-                .IsBackground = True
-            }
-            t.Start(StationID)
-            t.Join()
+            'do the database update, finished before the menu reads it.
+            UpdLastPlay(StationID)
             'display the update in the contextmenu.
             LoadMenuLastPlayed()
             DarkMode.ThemeMenuText(ContextMenuStrip1, DarkMode.IsDarkFor(FormTheme))
