@@ -306,11 +306,7 @@ Partial Public Class FrmMain
                 Exit Sub
             End If
 
-            ' UseShellExecute must be True to open a document or folder with its associated
-            ' program; on .NET it defaults to False. Mono's shell open never reaches the desktop
-            ' opener, so on Unix xdg-open is started itself.
-            Dim psi = If(Environment.OSVersion.Platform = PlatformID.Unix, New ProcessStartInfo("xdg-open", """" & FilePath & """"), New ProcessStartInfo(FilePath) With {.UseShellExecute = True})
-            Process.Start(psi)
+            ShellOpen(FilePath)
 
         Catch ex As Exception
             Logging.WriteLine("ERR::MNUHELPHISTORY: " & ex.ToString)
@@ -320,8 +316,7 @@ Partial Public Class FrmMain
 
     Private Sub MnuHelpLogfiles_Click(sender As Object, e As EventArgs) Handles mnuHelpLogfiles.Click
         Try
-            Dim psi = If(Environment.OSVersion.Platform = PlatformID.Unix, New ProcessStartInfo("xdg-open", """" & Application.StartupPath & """"), New ProcessStartInfo(Application.StartupPath) With {.UseShellExecute = True})
-            Process.Start(psi)
+            ShellOpen(Application.StartupPath)
         Catch ex As Exception
             Logging.WriteLine("ERR::MNUHELPLOGFILES: " & ex.Message)
         End Try

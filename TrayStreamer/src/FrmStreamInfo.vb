@@ -98,12 +98,7 @@ Public Class FrmStreamInfo
             Return
         End If
         Try
-            ' UseShellExecute must be True so the URL opens in the default browser instead of
-            ' being started as an executable. Mono's shell open never reaches the desktop opener,
-            ' so on Unix xdg-open is started itself.
-            Process.Start(If(Environment.OSVersion.Platform = PlatformID.Unix, New ProcessStartInfo("xdg-open", """" & Website & """"), New ProcessStartInfo(Website) With {
-            .UseShellExecute = True
-            }))
+            ShellOpen(Website)
         Catch ex As Exception
             Logging.WriteLine("FrmStreamInfo::BtnWebsite: " & ex.Message)
             BtnWebsite.Enabled = False

@@ -545,10 +545,7 @@ Public Class FrmVisuals
             Dim Folder As String = ClsWinampVis.PreferredPluginFolder
             ' Does nothing if the folder already exists.
             IO.Directory.CreateDirectory(Folder)
-            ' UseShellExecute is needed to open a folder; Process.Start does not use the shell by
-            ' default on .NET. Mono's shell open never reaches the desktop opener, so on Unix
-            ' xdg-open is started itself.
-            Process.Start(If(Environment.OSVersion.Platform = PlatformID.Unix, New ProcessStartInfo("xdg-open", """" & Folder & """"), New ProcessStartInfo(Folder) With {.UseShellExecute = True}))
+            ShellOpen(Folder)
         Catch Ex As Exception
             Logging.WriteLine("FrmVisuals::OpenPluginFolder: " & Ex.Message)
         End Try

@@ -1502,6 +1502,15 @@ Module modTS
 
     End Sub
 
+    ''' <summary>
+    ''' Opens a file, folder or URL with its associated program. UseShellExecute must be True for
+    ''' that; on .NET it defaults to False. Mono's shell open never reaches the desktop opener, so
+    ''' on Unix xdg-open is started itself.
+    ''' </summary>
+    Public Sub ShellOpen(ByVal Target As String)
+        Process.Start(If(Environment.OSVersion.Platform = PlatformID.Unix, New ProcessStartInfo("xdg-open", """" & Target & """"), New ProcessStartInfo(Target) With {.UseShellExecute = True}))
+    End Sub
+
 #Region "Type-safe DB access"
 
     ''' <summary>
