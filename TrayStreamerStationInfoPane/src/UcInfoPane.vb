@@ -110,11 +110,20 @@ Public Class UcInfoPane
 
 	End Function
 
+	Private _webUrlFont As Font
+
+	Private Sub SetWebUrlStyle(style As FontStyle)
+		Dim created As Font = New Font(LblWebUrl.Font, style)
+		LblWebUrl.Font = created
+		If _webUrlFont IsNot Nothing Then _webUrlFont.Dispose()
+		_webUrlFont = created
+	End Sub
+
 	Private Sub LblWebUrl_MouseEnter(sender As Object, e As EventArgs) Handles LblWebUrl.MouseEnter
-		LblWebUrl.Font = New Font(LblWebUrl.Font, FontStyle.Bold)
+		SetWebUrlStyle(FontStyle.Bold)
 	End Sub
 
 	Private Sub LblWebUrl_MouseLeave(sender As Object, e As EventArgs) Handles LblWebUrl.MouseLeave
-		LblWebUrl.Font = New Font(LblWebUrl.Font, FontStyle.Regular)
+		SetWebUrlStyle(FontStyle.Regular)
 	End Sub
 End Class
