@@ -51,6 +51,7 @@ Public Class ClsCueSheet
             FileWriter.WriteLine("    INDEX 01 " & Clock(CLng((System.DateTime.UtcNow - _Timestart).TotalSeconds), False, False, False, False))
             TrackCounter += 1
         Catch ex As Exception
+            MessageBox.Show("Error when writing the CUE-sheet" & Environment.NewLine & ex.ToString, "CUE-sheet Error: CueNewLine", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 
