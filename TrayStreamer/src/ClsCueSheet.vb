@@ -306,7 +306,9 @@ Public Class ClsCueSheet
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not DisposedValue Then
             If disposing Then
-                CloseWriter()
+                SyncLock Locker
+                    CloseWriter()
+                End SyncLock
             End If
 
             DisposedValue = True
