@@ -48,7 +48,7 @@ Public Class ClsMySettings
 
 		' If the file is missing, LoadedCorrectly stays False and every public method returns
 		' without doing anything.
-		If IO.File.Exists(DB_Name) = False Then
+		If DB_Name.IndexOf("Data Source=") = -1 AndAlso IO.File.Exists(DB_Name) = False Then
 			MessageBox.Show($"File: '{DB_Name}' isn't a valid file")
 			_LoadedCorrectly = False
 			Exit Sub
@@ -66,9 +66,9 @@ Public Class ClsMySettings
 		Try
 			' The unique index on SettingName lets Save's REPLACE overwrite a stored row instead
 			' of adding a second one with the same name.
-			Using Cmd As New SQLiteCommand($"CREATE TABLE If Not EXISTS {nTablename} (SettingName VARCHAR(128), SettingValue VARCHAR(256),SettingType VARCHAR(10));
+			Using Conn As New SQLiteConnection(dbConnection), Cmd As New SQLiteCommand($"CREATE TABLE If Not EXISTS {nTablename} (SettingName VARCHAR(128), SettingValue VARCHAR(256),SettingType VARCHAR(10));
 											CREATE UNIQUE INDEX If Not EXISTS idx_settings On {nTablename} (SettingName)",
-										   New SQLiteConnection(dbConnection))
+										   Conn)
 
 				Cmd.Connection.OpenAsync()
 				Using Trans As SQLiteTransaction = Cmd.Connection.BeginTransaction()
@@ -107,7 +107,7 @@ Public Class ClsMySettings
 		' With AUTOMATIC the stored type is the runtime type name, upper-cased and without the
 		' namespace. An Integer gives "INT32" and a Date gives "DATETIME", and GetValue matches on
 		' these names.
-		Dim ThisSettingType As String = If(SettingType = SettingType.AUTOMATIC, SettingValue.GetType().ToString().ToUpper.Replace("SYSTEM.", ""), SettingType)
+		Dim ThisSettingType As String = If(SettingType = SettingType.AUTOMATIC, SettingValue.GetType().ToString().ToUpper.Replace("SYSTEM.", ""), SettingTypeName(SettingType))
 
 		If ThisSettingType = "DATETIME" Then
 			Try
@@ -120,8 +120,10 @@ Public Class ClsMySettings
 			End Try
 		End If
 
-		If SettingValue.ToString.Length > 128 Then
-			SettingValue = SettingValue.ToString.Substring(0, 127)
+		If TypeOf SettingValue Is Color Then SettingValue = DirectCast(SettingValue, Color).ToArgb()
+
+		If SettingValue.ToString.Length > 256 Then
+			SettingValue = SettingValue.ToString.Substring(0, 256)
 		End If
 
 		Dim fnd() As DataRow = DefaultData.Select($"SettingName='{SettingName?.Replace("'", "''")}'")
@@ -181,22 +183,22 @@ Public Class ClsMySettings
 					Return CDbl(fnd(0).Item("SettingValue"))
 				Case "INT32"
 					Return CInt(fnd(0).Item("SettingValue"))
-				Case "LONG"
+				Case "LONG", "INT64"
 					Return CLng(fnd(0).Item("SettingValue"))
 				Case "SBYTE"
 					Return CSByte(fnd(0).Item("SettingValue"))
-				Case "SHORT"
+				Case "SHORT", "INT16"
 					Return CShort(fnd(0).Item("SettingValue"))
 				Case "SINGLE"
 					Return CSng(fnd(0).Item("SettingValue"))
-				Case "COLOR"
+				Case "COLOR", "DRAWING.COLOR"
 					' COLOR rows hold one ARGB integer; for example -16777216 gives opaque black.
 					Return Color.FromArgb(CInt(fnd(0).Item("SettingValue")))
-				Case "UINT"
+				Case "UINT", "UINT32"
 					Return CUInt(fnd(0).Item("SettingValue"))
-				Case "ULONG"
+				Case "ULONG", "UINT64"
 					Return CULng(fnd(0).Item("SettingValue"))
-				Case "USHORT"
+				Case "USHORT", "UINT16"
 					Return CUShort(fnd(0).Item("SettingValue"))
 				Case Else
 					Return fnd(0).Item("SettingValue").ToString
@@ -205,6 +207,21 @@ Public Class ClsMySettings
 			MessageBox.Show(ex.Message, $"MySettings::GetValue({SettingName})::ERROR", MessageBoxButtons.OK, MessageBoxIcon.Error)
 			Return -1
 		End Try
+	End Function
+	''' <summary>
+	''' Name stored for an explicit setting type, as matched in GetValue.
+	''' </summary>
+	Private Shared Function SettingTypeName(st As SettingType) As String
+		Select Case st
+			Case SettingType.stBool
+				Return "BOOLEAN"
+			Case SettingType.stDate
+				Return "DATETIME"
+			Case SettingType.stInteger
+				Return "INT32"
+			Case Else
+				Return st.ToString().Substring(2).ToUpper()
+		End Select
 	End Function
 	''' <summary>
 	''' Spaces are removed before splitting. Three parts are read as R,G,B and four as A,R,G,B, so
@@ -273,8 +290,8 @@ Public Class ClsMySettings
 		'Get the information from the SQLite
 		Dim GetCurrentData As New DataTable
 		Try
-			Using Cmd As New SQLiteCommand("SELECT * FROM " & nTablename & " ORDER BY SettingName",
-										   New SQLiteConnection(dbConnection))
+			Using Conn As New SQLiteConnection(dbConnection), Cmd As New SQLiteCommand("SELECT * FROM " & nTablename & " ORDER BY SettingName",
+										   Conn)
 				Cmd.Connection.Open()
 				Using Reader As SQLiteDataReader = Cmd.ExecuteReader()
 					GetCurrentData.Load(Reader)
@@ -324,8 +341,8 @@ Public Class ClsMySettings
 		If _LoadedCorrectly = False OrElse GetData.Rows.Count = 0 Then Exit Sub
 
 		Try
-			Using Cmd As New SQLiteCommand($"REPLACE INTO {nTablename} ('SettingName','SettingValue','SettingType') VALUES @vars;",
-										   New SQLiteConnection(dbConnection))
+			Using Conn As New SQLiteConnection(dbConnection), Cmd As New SQLiteCommand($"REPLACE INTO {nTablename} ('SettingName','SettingValue','SettingType') VALUES @vars;",
+										   Conn)
 				Dim nVals As String = ""
 				For I = 0 To GetData.Rows.Count - 1
 					nVals &= "(@" & I & "0,@" & I & "1,@" & I & "2),"
