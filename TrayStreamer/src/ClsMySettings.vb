@@ -37,7 +37,7 @@ Public Class ClsMySettings
     ''' Names removed since the last successful Save. Save deletes their rows, so a name must leave
     ''' this list again if it is re-added.
     ''' </summary>
-    Private ReadOnly Removed As New List(Of String)
+    Private ReadOnly Removed As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
     Private NeedsReload As Boolean = False
 
     Private _LastError As String = ""
@@ -476,7 +476,7 @@ Public Class ClsMySettings
                     If SnapshotRemoves.Count > 0 Then
                         Using cmd As New SQLiteCommand(MyConnection)
                             cmd.Transaction = tr
-                            cmd.CommandText = "DELETE FROM " & QuotedTableName & " WHERE SettingName = @name;"
+                            cmd.CommandText = "DELETE FROM " & QuotedTableName & " WHERE SettingName = @name COLLATE NOCASE;"
                             Dim pName As SQLiteParameter = cmd.Parameters.Add("@name", DbType.String)
                             For Each nm In SnapshotRemoves
                                 pName.Value = nm
