@@ -58,9 +58,9 @@ Public Class ClsPlaylist
                         Select Case pft
                             Case PlaylistFileType.m3u
                                 If line.StartsWith("#EXTINF:", StringComparison.Ordinal) Then
-                                    line = line.Substring(line.IndexOf(",") + 1)
-                                    Dim ar() = line.Split(New Char() {"-"c}, 2)
-                                    If ar.Count > 2 Then
+                                    Dim info As String = line.Substring(line.IndexOf(",") + 1)
+                                    Dim ar() = info.Split(New Char() {"-"c}, 2)
+                                    If ar.Count > 1 Then
                                         playlist.Add(New PlaylistClass With {.Time = CInt(line.Substring(8, line.IndexOf(",") - 8)), .Artist = ar(0).Trim, .Title = ar(1).Trim})
                                     End If
                                     ar = Nothing
@@ -73,10 +73,12 @@ Public Class ClsPlaylist
                                     ' fails.
                                     NoOfEntries = line.Substring(line.IndexOf("=") + 1).Trim
                                 End If
-                                If line.ToLower.IndexOf("file") > -1 Then
+                                If line.StartsWith("file", StringComparison.OrdinalIgnoreCase) Then
                                     ' Plsindex only moves forward, so FileN lines must come in
-                                    ' rising order. Until NumberOfEntries is read the limit is 1,
-                                    ' so if that line comes last, File2 onward is skipped.
+                                    ' rising order. The limit is NumberOfEntries or the number in
+                                    ' the FileN key, whichever is larger.
+                                    Dim fileNo As Integer
+                                    If Integer.TryParse(line.Substring(4, Math.Max(line.IndexOf("=") - 4, 0)), fileNo) AndAlso fileNo > NoOfEntries Then NoOfEntries = fileNo
                                     Do Until Plsindex > NoOfEntries
                                         If line.ToLower.IndexOf("file" & Plsindex) > -1 Then
                                             ' Artist is the file name without ".pls", e.g.
@@ -96,7 +98,7 @@ Public Class ClsPlaylist
                                 If line.ToLower.IndexOf("length" & Plsindex) > -1 Then
                                     playlist(playlist.Count - 1).Time = line.Substring(line.IndexOf("=") + 1).Trim
                                 End If
-                                If line.ToLower.IndexOf("version") > -1 Then
+                                If line.StartsWith("version", StringComparison.OrdinalIgnoreCase) Then
                                     playlist(playlist.Count - 1).Version = line.Substring(line.IndexOf("=") + 1).Trim
                                 End If
                             Case Else
@@ -121,7 +123,7 @@ Public Class ClsPlaylist
     Private Sub CheckFile(sFile As String, Playlisttype As PlaylistFileType)
         If playlist.Count > 1 AndAlso ((Playlisttype = PlaylistFileType.pls Or Playlisttype = PlaylistFileType.m3u) And sFile = playlist(playlist.Count - 2).Filepath) Then Exit Sub
         If playlist.Count > 0 AndAlso sFile = playlist(playlist.Count - 1).Filepath Then Exit Sub
-        If System.IO.File.Exists(sFile) OrElse IsRealUrl(sFile) = sFile Then
+        If System.IO.File.Exists(sFile) OrElse IsRealUrl(sFile) <> "" Then
             playlist.Add(New PlaylistClass With {.Filepath = sFile})
         End If
     End Sub
