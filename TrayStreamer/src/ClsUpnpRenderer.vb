@@ -575,8 +575,9 @@ Public Class ClsUpnpRenderer
         Try
             Dim Binds As List(Of IPAddress) = If(SearchInterfaces.Count <> 0, SearchInterfaces, New List(Of IPAddress) From {IPAddress.Any})
             For Each LocalIP As IPAddress In Binds
+                Dim Sock As Socket = Nothing
                 Try
-                    Dim Sock As New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
+                    Sock = New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
                     Sock.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.ReuseAddress, True)
                     Sock.Bind(New IPEndPoint(LocalIP, 0))
                     Sock.SetSocketOption(SocketOptionLevel.IP, SocketOptionName.MulticastTimeToLive, 4)
@@ -587,6 +588,7 @@ Public Class ClsUpnpRenderer
                     SocketCard(Sock) = LocalIP.ToString() & ":" & DirectCast(Sock.LocalEndPoint, IPEndPoint).Port
                 Catch ex As Exception
                     Report.Append("!! Socket on ").Append(LocalIP.ToString()).Append(" failed: ").Append(ex.Message).Append(Nl)
+                    If Sock IsNot Nothing Then Sock.Dispose()
                 End Try
             Next
             Dim Target As New IPEndPoint(IPAddress.Parse(SsdpAddress), SsdpPort)
@@ -994,7 +996,7 @@ Public Class ClsUpnpRenderer
 
     'content of the attribute Name of a node, or "" when not there
     Private Shared Function AttributeText(Node As XmlNode, Name As String) As String
-        Dim Attribute As XmlAttribute = Node.Attributes?.Item(Name)
+        Dim Attribute As XmlAttribute = Node.Attributes?.ItemOf(Name)
         If Attribute IsNot Nothing Then Return Attribute.Value
         Return ""
     End Function
