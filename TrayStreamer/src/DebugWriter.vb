@@ -49,6 +49,7 @@ Public Class DebugWriter
         ' Removes the listener and closes the stream first, so the listener is not added to Trace
         ' twice.
         Close()
+        AutoWriteTimer.Start()
         Try
             Dim FileInf As New FileInfo(Path.Combine(LogPath, BasicLogName & "_" & LastDateNow & ".log"))
             If FileInf.Exists AndAlso FileInf.Length = 0 Then FileInf.Delete()
