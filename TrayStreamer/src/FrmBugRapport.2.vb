@@ -21,7 +21,7 @@ Public Class FrmBugRapport
         txtProblem.Enabled = False
 
         ' Posted fields: p program id, v version, e email, b description.
-        Dim PostString = "p=" & Program_id & "&v=" & VersionX(True).ToString & "&e=" & txtEmail.Text & "&b=" & txtProblem.Text
+        Dim PostString = "p=" & Program_id & "&v=" & VersionX(True).ToString & "&e=" & Uri.EscapeDataString(txtEmail.Text) & "&b=" & Uri.EscapeDataString(txtProblem.Text)
         Dim Response As String = Http_Request("https://www.bugreports.example/bug_report.php", PostString, True, "")
 
         Dim Msg As String
@@ -32,14 +32,14 @@ Public Class FrmBugRapport
             ' prompt.
             Info = 0 : If Response.LastIndexOf("File:") > -1 Then Msg = "Your file has arrived" Else Msg = "Your feedback is saved and will be looked at in the near future." : txtProblem.Text = ""
         ElseIf Response.LastIndexOf("::") > 0 Then
-            If Response.LastIndexOf("File") = 0 Then
+            If Response.StartsWith("File") Then
                 Msg = "File Error: " & Response.Replace("File::", "")
             ElseIf Response.LastIndexOf("SQL") = 0 Then
                 Msg = "SQL Error: " & Response.Replace("SQL::", "")
             Else
                 Msg = "Other Error: " & Response.Replace("Err::", "")
             End If
-        ElseIf Response.LastIndexOf("NoUid") > 0 Then : Msg = "Error: No user id given" : Else : Msg = "Return: " & Response : End If
+        ElseIf Response.LastIndexOf("NoUid") > -1 Then : Msg = "Error: No user id given" : Else : Msg = "Return: " & Response : End If
 
         MessageBox.Show(Msg, "Bug Rapport", MessageBoxButtons.OK, (If(Info, MessageBoxIcon.Warning, MessageBoxIcon.Information)))
 
