@@ -106,7 +106,7 @@ Public Class FrmGroups
                 MessageBox.Show("There has been an timeout, please try again later", "GetDbInfo Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                 Exit Sub
             End If
-            If Result.ToLower.IndexOf("err") >= 0 Then
+            If Not Result.TrimStart.StartsWith("{") AndAlso Result.ToLower.IndexOf("err") >= 0 Then
                 MessageBox.Show("There has been an error, please try again later", "GetDbInfo Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                 Exit Sub
             End If
@@ -122,11 +122,13 @@ Public Class FrmGroups
 
                         Dim LocalRows As DataRow()
 
+                        RemoteGroups.Rows.Clear()
+
                         'Load list
                         For counter As Integer = 0 To Parser("groups").Count - 1
 
                             'Bug fix: Inserted groupname earlier is renamed in the remote db
-                            LocalRows = LocalGroups.Select("GroupName='" & Parser("groups")(counter)("name").ToString & "'")
+                            LocalRows = LocalGroups.Select("GroupName='" & Parser("groups")(counter)("name").ToString.Replace("'", "''") & "'")
 
                             RemoteGroups.Rows.Add(
                                 Parser("groups")(counter)("id"),
@@ -259,10 +261,10 @@ Public Class FrmGroups
 
             ToolTip1.ToolTipTitle = lbLocale.SelectedItem.ToString
 
-            Dim row As DataRow = LocalGroups.Select("GroupName='" & lbLocale.SelectedItem.ToString & "'")(0)
+            Dim row As DataRow = LocalGroups.Select("GroupName='" & lbLocale.SelectedItem.ToString.Replace("'", "''") & "'")(0)
 
             ToolTip1.ToolTipTitle = row("GroupName")
-            gbGroupInfo.Text = ToolTip1.ToolTipTitle & " (Last update on " & FromUnix(CInt(row("GroupLastUpdate")), False).ToString("hh:mm:ss dd/MM/yyyy") & ")"
+            gbGroupInfo.Text = ToolTip1.ToolTipTitle & " (Last update on " & FromUnix(CInt(row("GroupLastUpdate")), False).ToString("HH:mm:ss dd/MM/yyyy") & ")"
             lblRemoteDescription.Text = row("GroupDesc")
             row = Nothing
             btnDelete.Enabled = True
