@@ -177,6 +177,8 @@ Public Class PlayerTests
         CallPrivate(Main, "UpdateSoundDevicesMenu")
         Dim Item = Main.mnuConfig.DropDownItems.OfType(Of ToolStripMenuItem).First(Function(M) CStr(M.Tag) = "default")
         Assert.Equal("Default", Item.Text)
+        ' An empty setting is the default device, so its entry is the checked one.
+        Assert.True(Item.Checked)
         Item.PerformClick()
 
         Assert.Equal("default", modTS.UserSettings.GetString("DeviceName", ""))

@@ -27,6 +27,7 @@ Partial Public Class FrmMain
         Try
             ' Add all the audio devices
             Dim currentDevice As String = UserSettings.GetString("DeviceName", "")
+            If currentDevice.Length = 0 Then currentDevice = "Default"
             Dim devices As List(Of BassDevice) = GetDevices(False, True)
 
             ' Add a "Default" entry only when BASS lists none, so there is always an entry whose
@@ -39,7 +40,7 @@ Partial Public Class FrmMain
                         .Name = "mnuConfigAudio_Default",
                         .Tag = "Default",
                         .Text = T("Default"),
-                        .Checked = (CastDevice Is Nothing) AndAlso (currentDevice.Length = 0 OrElse currentDevice = "Default")
+                        .Checked = (CastDevice Is Nothing) AndAlso currentDevice = "Default"
                     }
                 mnuConfig.DropDownItems.Add(defaultItem)
                 AddHandler defaultItem.Click, AddressOf MnuConfigAudio_Click
