@@ -566,7 +566,8 @@ Partial Public Class FrmMain
 
     Private Sub CheckForUpdates(Optional ProgramIsLoading As Boolean = False)
         ' Both workers start on every call, including at startup, when they are not already busy.
-        If Not BgwGroupUpdate.IsBusy Then BgwGroupUpdate.RunWorkerAsync()
+        Dim GroupWasBusy As Boolean = BgwGroupUpdate.IsBusy
+        If Not GroupWasBusy Then BgwGroupUpdate.RunWorkerAsync()
         If Not BgwCacheCleaner.IsBusy Then BgwCacheCleaner.RunWorkerAsync()
 
         If ProgramIsLoading Then
@@ -580,7 +581,7 @@ Partial Public Class FrmMain
         ' check periodically for a program update
         Dim UpdateInterval As Integer = ProgSettings.GetInteger("UpdProg", 0)
         If UpdateInterval = 0 Then Exit Sub
-        If bUpdating OrElse BgwGroupUpdate.IsBusy Then Exit Sub
+        If bUpdating OrElse GroupWasBusy Then Exit Sub
 
         ' A missing UpdProgTime defaults to DateTime.MinValue, which makes the span huge, so the
         ' first check is always due.
