@@ -89,13 +89,16 @@ Partial Public Class FrmMain
         SongTicker(True)
         If Not IsInitialized Then Return
         If CastDevice IsNot Nothing Then
-            ' While a set is running, further slider changes are not sent to the receiver.
+            ' While a set is running, further slider changes wait; the latest value is sent once it ends.
             If SyncingVolumeFromCast OrElse CastVolumeInFlight Then Return
             CastVolumeInFlight = True
             Dim VolDevice = CastDevice
             Dim VolumeValue = tbVolume.Value
             Try
-                Await Task.Run(Sub() Upnp.SetDeviceOrGroupVolume(VolDevice, VolumeValue))
+                Do
+                    VolumeValue = tbVolume.Value
+                    Await Task.Run(Sub() Upnp.SetDeviceOrGroupVolume(VolDevice, VolumeValue))
+                Loop While CastDevice Is VolDevice AndAlso tbVolume.Value <> VolumeValue
             Catch ex As Exception
                 Logging.WriteLine("TbVolume_ValueChanged (cast): " & ex.Message)
             Finally
