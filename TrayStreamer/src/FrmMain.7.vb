@@ -327,7 +327,7 @@ Public Class FrmMain
         oUserSetting = Nothing
 
         With ProgSettings 'Save Used setting
-            .SetValue("Use", .GetValue("Use") + 1)
+            .SetValue("Use", Use)
             'Done with Used setting
             .Save()
         End With
@@ -613,9 +613,8 @@ Public Class FrmMain
             'Error, so ignore this
         End Try
         Try
-            'To make the program more responsible, update DB in an out thread
-            Dim thUpdLp As New timers.Thread(AddressOf UpdLastPlay) With {.IsBackground = True}
-            thUpdLp.Start(StationID)
+            'Update the DB on the UI thread, as it may ask a question and rebuild the favourites menu
+            UpdLastPlay(StationID)
             LoadMenuLastPlayed()
             UserSettings.Save()
 
@@ -634,7 +633,7 @@ Public Class FrmMain
         Try
             'Update/insert into lastplayed for stations not loaded from library but from shoutcast directory
             If StationId < 0 Then
-                dt = dbuser.GetData("SELECT * FROM tblFavoritesLink WHERE id=" & (Station.StationId * -1) & " LIMIT 1")
+                dt = dbuser.GetData("SELECT * FROM tblFavoritesLink WHERE id=" & (StationId * -1) & " LIMIT 1")
                 If dt.Rows.Count > 0 Then
                     If IsNumeric(dt.Rows(0)("ShoutId")) Then
                         'Shoutcast list update
@@ -644,7 +643,7 @@ Public Class FrmMain
                         dbuser.Execute("UPDATE tblFavoritesStations SET LastPlayTime=" & ToUnix(DateTime.UtcNow) & " WHERE FavId=" & dt.Rows(0)("FavId"))
                     End If
                     'update info storage
-                    UserSettings.SetValue("LastFavo", Station.StationId)
+                    UserSettings.SetValue("LastFavo", StationId)
 
                 End If
             Else
@@ -765,9 +764,8 @@ Public Class FrmMain
     ''' per stream, because StreamStopped guards it.
     ''' </summary>
     Public Sub StreamStop()
-        ' BASSActive converts to Boolean here, so any state other than stopped (playing, stalled
-        ' or paused) counts as active and gets the full teardown.
-        If Bass.BASS_ChannelIsActive(iBbStream) Then
+        ' Any stream handle, in any state including stopped, gets the full teardown.
+        If iBbStream <> 0 Then
             ' Play time is saved first, while dtPlayStart still belongs to this stream.
             SavePlayTime()
             ' Recording stops before the stream is freed, so the encoder or the download file is
@@ -805,8 +803,6 @@ Public Class FrmMain
         ElseIf Station.Name = lblTitle.Text Then
             'Name is the same, no changes again because 20 sec has still to pass
             tmrTick = 0
-            StreamStopped = True
-            Exit Sub
         End If
 
         PipeServer.SendMessage(PipeServerId, "UpdateDeskBand=" & Station.Name & "=Stopped")
@@ -1358,7 +1354,7 @@ StreamPlaying:
     Private Sub MetaSync(ByVal handle As Integer, ByVal channel As Integer, ByVal data As Integer, ByVal user As IntPtr)
         'Meta sync sub
         Try
-            tagInfo.UpdateFromMETA(Bass.BASS_ChannelGetTags(channel, BASSTag.BASS_TAG_MP4), True, False)
+            tagInfo.UpdateFromMETA(Bass.BASS_ChannelGetTags(channel, BASSTag.BASS_TAG_META), True, False)
         Catch ex As Exception
             Logging.WriteLine("MetaSync: " & ex.Message)
         End Try
@@ -1515,6 +1511,7 @@ StreamPlaying:
         Catch ex As Exception
             MessageBox.Show("Start recording failed" & Environment.NewLine & ex.Message, "Record starting", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             btnRecord.Checked = False
+            Exit Sub
         End Try
 
         btnRecord.BackgroundImage = My.Resources.record_red_symbol
@@ -1578,7 +1575,9 @@ StreamPlaying:
             Exit Sub
         End If
 
+        Dim bTableFavorites As Boolean = TableFavorites
         StreamStart(CInt(LastPlayedStation.Tag))
+        TableFavorites = bTableFavorites
 
 
     End Sub
@@ -1781,7 +1780,7 @@ StreamPlaying:
         tmrTick += 1
         If IsStalled Then IsStalledTick += 1
 
-        ' As at StreamStop, any state other than stopped counts here: playing, stalled or paused.
+        ' Any state other than stopped counts here: playing, stalled or paused.
         If Bass.BASS_ChannelIsActive(iBbStream) Then
             'Check steam and change title when needed
             If Bass.BASS_ChannelIsActive(iBbStream) = BASSActive.BASS_ACTIVE_PLAYING Then
@@ -2086,18 +2085,22 @@ StreamPlaying:
             .Clear(BackColor)
             LabelSize = .MeasureString(lblTime.Text, lblTime.Font)
             If UserSettings.GetValue("IbShadow") Then
-                .DrawString(lblTime.Text,
-                            lblTime.Font,
-                            New SolidBrush(Color.FromArgb(UserSettings.GetValue("IbShCol"))),
-                            CShort(iCenter - (LabelSize.Width / 2) + 2),
-                            2)
+                Using brShadow As New SolidBrush(Color.FromArgb(UserSettings.GetValue("IbShCol")))
+                    .DrawString(lblTime.Text,
+                                lblTime.Font,
+                                brShadow,
+                                CShort(iCenter - (LabelSize.Width / 2) + 2),
+                                2)
+                End Using
             End If
 
-            .DrawString(lblTime.Text,
-                        lblTime.Font,
-                        New SolidBrush(Color.FromArgb(UserSettings.GetValue("IbTxtCol"))),
-                        CShort(iCenter - (LabelSize.Width / 2)),
-                        0)
+            Using brText As New SolidBrush(Color.FromArgb(UserSettings.GetValue("IbTxtCol")))
+                .DrawString(lblTime.Text,
+                            lblTime.Font,
+                            brText,
+                            CShort(iCenter - (LabelSize.Width / 2)),
+                            0)
+            End Using
         End With
 
     End Sub
