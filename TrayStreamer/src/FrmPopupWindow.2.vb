@@ -157,7 +157,7 @@ Public Class FrmPopupWindow
 					   My.Computer.Screen.WorkingArea.Height - Me.Height - If(FrmMain.Visible, FrmMain.Height + 2 * ixoff, 0))
 				Case TaskBar.GtLocation.Top
 					Me.Location = New Point(My.Computer.Screen.WorkingArea.Width - Me.Width - ixoff,
-				   (-1 * rect.Height) + If(FrmMain.Visible, FrmMain.Height + 2 * ixoff, 0))
+				   rect.Height + If(FrmMain.Visible, FrmMain.Height + 2 * ixoff, 0))
 				Case TaskBar.GtLocation.Left
 					Me.Location = New Point(rect.Width + If(FrmMain.Visible, FrmMain.Width + 2 * ixoff, 0),
 					   My.Computer.Screen.WorkingArea.Height - Me.Height - ixoff)
