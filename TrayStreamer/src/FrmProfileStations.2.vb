@@ -156,7 +156,7 @@ Public Class FrmProfileStations
     ''' </summary>
     Private Sub CmsFavoAdd_Click(sender As Object, e As EventArgs) Handles cmsFavoAdd.Click
         Try
-            If Not IsNumeric(LastTreeView.SelectedNode.Tag) AndAlso IsFavorite(CInt(LastTreeView.SelectedNode.Tag)) Then Exit Sub
+            If Not IsNumeric(LastTreeView.SelectedNode.Tag) OrElse IsFavorite(CInt(LastTreeView.SelectedNode.Tag)) Then Exit Sub
             dbuser.Execute("INSERT INTO tblFavoritesLink ('StationId','InsertTime') VALUES(" & CInt(LastTreeView.SelectedNode.Tag) & "," & ToUnix(Date.UtcNow) & ");")
             RefreshFavorites()
         Catch ex As Exception
@@ -299,6 +299,7 @@ Public Class FrmProfileStations
     ''' reloaded here.
     ''' </summary>
     Private Sub BgwGetStations_RunWorkerCompleted(sender As Object, e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BgwGetStations.RunWorkerCompleted
+        If e.Error IsNot Nothing Then Logging.WriteLine("ProfileStations::BgwGetStations: " & e.Error.ToString)
         RefreshFavorites()
     End Sub
 
