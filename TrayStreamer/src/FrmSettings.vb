@@ -479,8 +479,8 @@ Public Class FrmSettings
                        UserSettings.GetBoolean("Infobar", False) <> chkInfobar.Checked OrElse
                        UserSettings.GetBoolean("IbFilter", False) <> chkIbFilter.Checked OrElse
                        UserSettings.GetBoolean("IbShadow", False) <> chkIbShadow.Checked OrElse
-                       UserSettings.GetInteger("IbShCol", 0) <> ColorShadow.ToArgb OrElse
-                       UserSettings.GetInteger("IbTxtCol", 0) <> ColorLabel.ToArgb OrElse
+                       UserSettings.GetInteger("IbShCol", System.Drawing.Color.Black.ToArgb) <> ColorShadow.ToArgb OrElse
+                       UserSettings.GetInteger("IbTxtCol", System.Drawing.Color.Orange.ToArgb) <> ColorLabel.ToArgb OrElse
                        UserSettings.GetBoolean("NotOnTop", False) <> CbIbNotOnTop.Checked OrElse
                        UserSettings.GetInteger("SongTicker", 2) <> cbGenSongTicker.SelectedIndex OrElse
                        UserSettings.GetInteger("LastPlayedList", 50) <> tbLPMI.Value OrElse
@@ -777,7 +777,10 @@ Public Class FrmSettings
     Private Sub LoadServerStats()
         ' The stats are fetched once per form. Any value left at -1, after a failed request or a
         ' missing field, makes the next click try again.
-        If group_total >= 0 AndAlso station_total >= 0 AndAlso station_offline >= 0 Then Exit Sub
+        If group_total >= 0 AndAlso station_total >= 0 AndAlso station_offline >= 0 Then
+            BtnServerStats.Enabled = True
+            Exit Sub
+        End If
         Dim Result As String = ""
         Try
             'Post data
