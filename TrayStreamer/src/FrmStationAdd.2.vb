@@ -168,8 +168,7 @@ Public Class FrmStationAdd
     End Sub
 
     Private Sub CheckTxt()
-        ' The stream check runs last, so its result alone decides whether btnAdd ends up enabled.
-        ' The name only changes colour.
+        ' The stream check runs last and enables btnAdd only when the name is also long enough.
         If txtName.TextLength < 5 Then
             btnAdd.Enabled = False
             txtName.BackColor = Color.Pink
@@ -181,7 +180,7 @@ Public Class FrmStationAdd
             btnAdd.Enabled = False
             txtStream.BackColor = Color.Pink
         Else
-            btnAdd.Enabled = True
+            btnAdd.Enabled = txtName.TextLength >= 5
             txtStream.BackColor = Color.LightGreen
         End If
     End Sub
@@ -232,9 +231,9 @@ Public Class FrmStationAdd
             MessageBox.Show("This email adres isn't a valid email format, please check and try again", "Add a station: email check", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             Exit Sub
         End If
-        Dim strParam As String = "p=" & Program_id & "&ty=NS&v=" & VersionX(True) & "&v2=v2&StationTitle=" & txtName.Text &
-            "&StreamUrl=" & txtStream.Text & "&Description=" & txtDescription.Text & "&email=" & "" & "&WebUrl=" & txtWebsite.Text & "&Type=" & ConvertStreamType(cbTypes.SelectedItem.ToString()) &
-            "&Location=" & txtLocation.Text
+        Dim strParam As String = "p=" & Program_id & "&ty=NS&v=" & VersionX(True) & "&v2=v2&StationTitle=" & Uri.EscapeDataString(txtName.Text) &
+            "&StreamUrl=" & Uri.EscapeDataString(txtStream.Text) & "&Description=" & Uri.EscapeDataString(txtDescription.Text) & "&email=" & Uri.EscapeDataString(TbEmail.Text) & "&WebUrl=" & Uri.EscapeDataString(txtWebsite.Text) & "&Type=" & ConvertStreamType(cbTypes.SelectedItem.ToString()) &
+            "&Location=" & Uri.EscapeDataString(txtLocation.Text)
         Dim strResult As String = Http_Request("https://www.streams.example/ts.php", strParam.Replace(" ", "%20"), False, "")
         ' Only "timed out" found after the first character counts as a timeout.
         If strResult.ToLower().IndexOf("timed out") > 0 Then
