@@ -78,14 +78,14 @@ Public Class FrmStationSearch
         Dim line As String = ""
 
         Dim s_Record As String = Http_Request("https://www.station-lookup.example/ts.php", s_data.Replace(" ", "%20"), False, "")
-        ' The body is screened as text before any JSON parsing; an occurrence of err anywhere, in
-        ' any case, counts as a failure.
+        ' The body is screened as text before any JSON parsing; in a body that is not a JSON
+        ' object, an occurrence of err anywhere, in any case, counts as a failure.
         If s_Record.ToLower.IndexOf("timed out") > 0 Then
             Logging.WriteLine("Time out: " & s_Record)
             BtnSearch.Enabled = True
             MessageBox.Show("There has been an timeout, please try again later", "Find Station", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             Return
-        ElseIf s_Record.ToLower.IndexOf("err") >= 0 Then
+        ElseIf Not s_Record.TrimStart.StartsWith("{") AndAlso s_Record.ToLower.IndexOf("err") >= 0 Then
             MessageBox.Show("There has been an error, please try again later", "Find Station", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
             BtnSearch.Enabled = True
             Return
@@ -259,6 +259,7 @@ Public Class FrmStationSearch
             End If
             If RbSearchShoutCast.Checked AndAlso ScStations.Count > 0 Then
                 Dim bAddRecord As Boolean
+                Dim dBitrate As Double
                 For i As Integer = 0 To ScStations.Count - 1
 
                     bAddRecord = True
@@ -273,7 +274,7 @@ Public Class FrmStationSearch
                         bAddRecord = False
                     End If
                     'Search criteria bitrate
-                    If bAddRecord AndAlso CbUseBitrate.Checked AndAlso CDbl(TbBitrate.Text) > ScStations(i).BitRate Then
+                    If bAddRecord AndAlso CbUseBitrate.Checked AndAlso Double.TryParse(TbBitrate.Text, dBitrate) AndAlso dBitrate > ScStations(i).BitRate Then
                         bAddRecord = False
                     End If
                     'Search criteria genre
@@ -413,7 +414,7 @@ Public Class FrmStationSearch
                                             {"location", Sd.Location},
                                             {"StationType", CInt(Sd.Type)},
                                             {"StationDes", Sd.Description},
-                                            {"StationState", Sd.Lastupdate}
+                                            {"StationLastUpdate", Sd.Lastupdate}
                                             },
                                        "StationId=" & CStr(Sd.Id),
                                        Nothing
@@ -703,9 +704,9 @@ Public Class FrmStationSearch
         CbGenreSec.Enabled = False
         CbGenreSec.Items.Clear()
 
-        ' Matches by substring, so the first primary genre whose name contains the selected text
-        ' is used, which need not be the exact one.
-        Dim ScGenre As ShoutCastDirectory.Genre = ScGenrePrim.Find(Function(x) x.Name.Contains(CbGenrePrim.SelectedItem.ToString))
+        ' Matches by exact name, so the primary genre whose name equals the selected text is
+        ' used.
+        Dim ScGenre As ShoutCastDirectory.Genre = ScGenrePrim.Find(Function(x) x.Name = CbGenrePrim.SelectedItem.ToString)
 
         If ScGenre.HasChildren Then
             For i As Integer = 0 To ScGenreSec.Count - 1
