@@ -124,6 +124,9 @@ skiploop:
             LoadLists()
         Catch ex As Exception
             Logging.WriteLine("Load new groups error: " & Environment.NewLine & ex.Message)
+            MessageBox.Show("Getting the update from the server gave me an error" & Environment.NewLine & ex.Message,
+                            "Update stations and groups", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            LoadLists()
         End Try
         gbUpdateInfo.Visible = False
     End Sub
@@ -324,9 +327,11 @@ skiploop:
         Next
         iFinder = 0
         FindByText()
-        ' With no hits the label keeps its previous text.
+        ' With no hits the label shows zero results.
         If iFinder > 0 Then
             lblResults.Text = "Found " & iFinder & " result" & If(iFinder = 1, "", "s")
+        Else
+            lblResults.Text = "Results: 0"
         End If
         tvStations.EndUpdate()
         tvStations.Refresh()
@@ -430,7 +435,9 @@ skiploop:
     Private Sub CmsDeathStation_Click(sender As Object, e As EventArgs) Handles cmsDeathStation.Click
         If Not (IsNumeric(tvStations.SelectedNode.Tag)) Then Exit Sub                       'Safety
         ' Only live stations, with a non-negative id, can be reported. CurrentSelectedStation
-        ' comes from the last AfterSelect.
+        ' comes from the last AfterSelect, or is read again if it was cleared.
+        If CurrentSelectedStation Is Nothing Then CurrentSelectedStation = GetAllStationData(tvStations.SelectedNode.Tag)
+        If CurrentSelectedStation Is Nothing Then Exit Sub
         If CurrentSelectedStation.Rows(0)("StationId") >= 0 Then RapportStation(CInt(CurrentSelectedStation.Rows(0)("StationId")))
     End Sub
 
@@ -453,7 +460,7 @@ skiploop:
     Private Sub CmsFavoRem_Click(sender As Object, e As EventArgs) Handles cmsFavoRem.Click
         If Not (IsNumeric(tvStations.SelectedNode.Tag)) Then Exit Sub
         ' Only nodes under the Favorites root can be removed here.
-        If (tvStations.SelectedNode.FullPath.IndexOf("Favorites") < 0 Or MessageBox.Show("Remove station'" & tvStations.SelectedNode.Text & "' from your favorites?", "",
+        If (tvStations.SelectedNode.FullPath.IndexOf("Favorites") < 0 OrElse MessageBox.Show("Remove station'" & tvStations.SelectedNode.Text & "' from your favorites?", "",
                            MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.No) Then Exit Sub
         Try
             ' The Tag is negated back to the link id, so Tag -7 reads row id 7. The node is only
@@ -575,7 +582,8 @@ skiploop:
     Private Sub CmsEditStation_Click(sender As Object, e As EventArgs) Handles cmsEditStation.Click
         ' Only favorites, with a negative StationId, can be edited. On any other node the item is
         ' disabled instead.
-        If Not IsNumeric(tvStations.SelectedNode.Tag) OrElse CurrentSelectedStation.Rows(0)("StationId") >= 0 Then
+        If CurrentSelectedStation Is Nothing AndAlso IsNumeric(tvStations.SelectedNode.Tag) Then CurrentSelectedStation = GetAllStationData(tvStations.SelectedNode.Tag)
+        If Not IsNumeric(tvStations.SelectedNode.Tag) OrElse CurrentSelectedStation Is Nothing OrElse CurrentSelectedStation.Rows(0)("StationId") >= 0 Then
             cmsEditStation.Enabled = False
         Else
             FrmStationAdd.GetFavorite(CurrentSelectedStation.Rows(0))
@@ -706,8 +714,8 @@ skiploop:
 
 
     Private Sub TvStations_KeyPress(sender As Object, e As KeyPressEventArgs) Handles tvStations.KeyPress
-        ' Any key pressed in the tree tries to play the selected node.
-        CmsPlayStation_Click(Me, e)
+        ' Enter pressed in the tree tries to play the selected node.
+        If e.KeyChar = ControlChars.Cr Then CmsPlayStation_Click(Me, e)
     End Sub
 
     Private Sub TvStations_NodeMouseClick(sender As Object, e As TreeNodeMouseClickEventArgs) Handles tvStations.NodeMouseClick
@@ -717,6 +725,8 @@ skiploop:
     End Sub
 
     Private Sub CmsRestartStation_Click(sender As Object, e As EventArgs) Handles CmsRestartStation.Click
+        If CurrentSelectedStation Is Nothing Then CurrentSelectedStation = GetAllStationData(tvStations.SelectedNode.Tag)
+        If CurrentSelectedStation Is Nothing Then Exit Sub
         If IsFavorite(CurrentSelectedStation.Rows(0).Item("StationId")) Then
             ' CheckOnClick has already toggled the item, so Checked holds the new value. It is
             ' stored as 0 or 1 on the link row found from the negated Tag.
