@@ -179,6 +179,11 @@ Public Class StationManagerTests
             Assert.True(Frm.CmsRestartStation.Checked)
             Frm.CmsRestartStation.PerformClick()
             Assert.Equal(0L, CLng(modTS.dbuser.GetValue("SELECT AutoRestart FROM tblFavoritesLink WHERE StationId=12", Nothing)))
+            ' Under its group the node carries the station id, and the flag still reaches its link.
+            Frm.tvStations.SelectedNode = Frm.tvStations.Nodes(2).Nodes(1)
+            Frm.CmsRestartStation.PerformClick()
+            Assert.Equal(1L, CLng(modTS.dbuser.GetValue("SELECT AutoRestart FROM tblFavoritesLink WHERE StationId=12", Nothing)))
+            Frm.tvStations.SelectedNode = Frm.tvStations.Nodes(0).Nodes(0)
 
             Frm.cmsFavoRem.PerformClick()
             Assert.Empty(Frm.tvStations.Nodes(0).Nodes)

@@ -273,6 +273,9 @@ Public Class FrmStations
 
         Catch ex As Exception
             Logging.WriteLine("Load new groups error: " & Environment.NewLine & ex.ToString)
+            mnuStationsReload.Enabled = True
+            mnuStationsUpdate.Enabled = True
+            LangBox.Show("Updating the stations and groups gave me an error" & Environment.NewLine & ex.Message, "Update stations and groups", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Warning, System.Windows.Forms.MessageBoxDefaultButton.Button1)
         Finally
             gbUpdateInfo.Visible = False
         End Try
@@ -517,7 +520,7 @@ Public Class FrmStations
         Try
             dbuser.Update("tblFavoritesLink", New Dictionary(Of String, Object) From {
                                            {"AutoRestart", If(CmsRestartStation.Checked, 1, 0)}
-                                           }, "id=" & (StationId * -1), Nothing)
+                                           }, If(StationId < 0, "id=" & (StationId * -1), "StationId=" & StationId), Nothing)
             NeedsUpdate = True
         Catch ex As Exception
             Logging.WriteLine("CmsRestartStation: " & ex.ToString)
