@@ -44,7 +44,7 @@ Public Class FrmStreamInfo
 
     Private Sub CbRawInfo_CheckedChanged(sender As Object, e As EventArgs) Handles cbRawInfo.CheckedChanged
         If cbRawInfo.Checked Then
-            Width = 600
+            ClientSize = New System.Drawing.Size(PointToClient(lbRawInfo.Parent.PointToScreen(New System.Drawing.Point(lbRawInfo.Right + lbRawInfo.Margin.Right, 0))).X, ClientSize.Height)
         Else
             Width = 300
         End If
