@@ -74,6 +74,8 @@ Public Class FrmVisuals
                 Dim PeakDecay As Integer = 4
                 ' Each style is tested on its own. If no item is checked, no new frame is set and
                 ' the last image stays on screen.
+                Invoke(New MethodInvoker(Sub()
+                Dim OldImage As Image = BackgroundImage
                 If VisBars.Checked = True Then
 
                     BackgroundImage = Vis.CreateSpectrumLinePeak(Stream, ClientSize.Width, ClientSize.Height, Color.LightBlue, Color.OrangeRed, Color.White, BackColor, PeakDecay, 2, PeakDecay, 250, False, False, True)
@@ -99,6 +101,8 @@ Public Class FrmVisuals
                     BackgroundImage = Vis.CreateSpectrumDot(Stream, ClientSize.Width, ClientSize.Height, Color.LightBlue, Color.OrangeRed, BackColor, 2, PeakDecay, True, False, True)
 
                 End If
+                If OldImage IsNot Nothing AndAlso OldImage IsNot BackgroundImage Then OldImage.Dispose()
+                                         End Sub))
             End If
 
         End While
