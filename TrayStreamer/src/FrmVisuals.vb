@@ -317,6 +317,14 @@ Public Class FrmVisuals
         RebuildAnalyzer()
     End Sub
 
+    ' Maximize and restore do not raise ResizeEnd, so a change of window state rebuilds here.
+    Private LastWindowState As FormWindowState = FormWindowState.Normal
+    Private Sub FrmVisuals_Resize(sender As Object, e As EventArgs) Handles Me.Resize
+        If Canvas Is Nothing OrElse Me.WindowState = LastWindowState Then Exit Sub
+        LastWindowState = Me.WindowState
+        RebuildAnalyzer()
+    End Sub
+
     Private Sub MnuMirror_Click(sender As Object, e As EventArgs) Handles MnuMirror.Click
         ' CheckOnClick has already flipped Checked, so it holds the new state here.
         Renderer.Mirror = MnuMirror.Checked
@@ -623,7 +631,7 @@ Public Class FrmVisuals
 
             If Stats.Length <> 0 Then
                 Sz = e.Graphics.MeasureString(Stats, OverlayFont)
-                e.Graphics.FillRectangle(OverlayBack, Width - Sz.Width - 4.0F, 4.0F, Sz.Width + 8.0F, Sz.Height + 4.0F)
+                e.Graphics.FillRectangle(OverlayBack, Width - Sz.Width - 12.0F, 4.0F, Sz.Width + 8.0F, Sz.Height + 4.0F)
                 e.Graphics.DrawString(Stats, OverlayFont, OverlayText, Width - Sz.Width - 8.0F, 6.0F)
             End If
 
