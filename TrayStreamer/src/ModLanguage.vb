@@ -201,10 +201,12 @@ Public Module ModLanguage
         ' longer matches, they are rebuilt from the current items.
         Dim Key As Object = If(Owner, Items)
         Dim Originals As List(Of String) = Nothing
+        Dim Applied() As String = Nothing
         Dim State As TextState = Nothing
         If States.TryGetValue(Key, State) Then
             Originals = State.Original.Split(ControlChars.Lf).ToList
-            If Originals.Count <> Items.Count Then Originals = Nothing
+            Applied = State.Applied.Split(ControlChars.Lf)
+            If Originals.Count <> Items.Count OrElse Applied.Length <> Items.Count Then Originals = Nothing
         End If
 
         If Originals Is Nothing Then
@@ -212,18 +214,29 @@ Public Module ModLanguage
             For Each Item In Items
                 Originals.Add(If(Item Is Nothing, "", Item.ToString))
             Next
-            States.AddOrUpdate(Key, New TextState With {.Original = Join(Originals.ToArray, vbLf)})
+            State = New TextState With {.Original = Join(Originals.ToArray, vbLf)}
+            States.AddOrUpdate(Key, State)
+            Applied = Originals.ToArray
         End If
 
         For i As Integer = 0 To Math.Min(Items.Count, Originals.Count) - 1
             ' Only string items are replaced; other item objects keep their own text.
             If TypeOf Items(i) Is String Then
+                ' An item whose text differs from what was last shown was replaced by the caller.
+                If String.Equals(CStr(Items(i)), Applied(i), StringComparison.Ordinal) = False Then Originals(i) = CStr(Items(i))
                 Dim Wanted As String = If(IsEnglish, Originals(i), T(Originals(i)))
                 If String.Equals(CStr(Items(i)), Wanted, StringComparison.Ordinal) = False Then
                     Items(i) = Wanted
                 End If
             End If
         Next
+
+        Dim Shown As New List(Of String)
+        For Each Item In Items
+            Shown.Add(If(Item Is Nothing, "", Item.ToString))
+        Next
+        State.Original = Join(Originals.ToArray, vbLf)
+        State.Applied = Join(Shown.ToArray, vbLf)
     End Sub
 
     Public Sub ApplyToForm(Frm As Form)
