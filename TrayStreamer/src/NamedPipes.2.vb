@@ -38,7 +38,10 @@ Public Class NamedPipes
                 Return NumThreads
             End Get
             Set(value As Int32)
-                If value > 0 Then NumThreads = value
+                If value > 0 Then
+                    NumThreads = value
+                    ReDim Preserve _SendMessage(NumThreads)
+                End If
             End Set
         End Property
 
@@ -149,6 +152,8 @@ Public Class NamedPipes
                 End Using
             Catch ex As IOException
                 StopClientServer = True
+                _LastStatusMessage = "ServerThread ERROR: " & ex.Message
+                RaiseEvent GotError()
             Catch ex As Exception
                 _LastStatusMessage = "ServerThread ERROR: " & ex.Message
                 RaiseEvent GotError()
@@ -223,6 +228,7 @@ Public Class NamedPipes
             Try
                 While Not StopClientServer
                     If PipeClient Is Nothing OrElse Not PipeClient.IsConnected Then
+                        If PipeClient IsNot Nothing Then PipeClient.Dispose()
                         PipeClient = New NamedPipeClientStream(".", _PipeName, PipeDirection.InOut, PipeOptions.None, TokenImpersonationLevel.Impersonation)
                         _LastStatusMessage = "Connecting to server..."
                         PipeClient.ConnectAsync()
@@ -243,6 +249,7 @@ Public Class NamedPipes
                         While Result = _SecurityToken
                             Threading.Thread.Sleep(100)
                             Result = ss.ReadString()
+                            If Result = _SecurityToken Then ss.WriteString("ACK")
                         End While
                         If Not Result = String.Empty Then
                             RaiseEvent ReceivedData(Result)
@@ -256,6 +263,7 @@ Public Class NamedPipes
                 PipeClient.Close()
                 PipeClient.Dispose()
             Catch ex As Exception
+                If PipeClient IsNot Nothing Then PipeClient.Dispose()
                 _LastStatusMessage = "ClientLoop Error: " & ex.Message
                 RaiseEvent GotError()
             End Try
@@ -308,7 +316,12 @@ Public Class NamedPipes
                 Dim len As Int32 = CType(_IoStream.ReadByte() * 256, Int32)
                 len += CType(_IoStream.ReadByte(), Integer)
                 Dim inBuffer = Array.CreateInstance(GetType(Byte), len)
-                _IoStream.Read(CType(inBuffer, Byte()), 0, len)
+                Dim offset As Int32 = 0
+                While offset < len
+                    Dim count As Int32 = _IoStream.Read(CType(inBuffer, Byte()), offset, len - offset)
+                    If count <= 0 Then Return ""
+                    offset += count
+                End While
                 Return StreamEncoding.GetString(CType(inBuffer, Byte()))
             Catch
                 Return ""
@@ -323,9 +336,9 @@ Public Class NamedPipes
             With _IoStream
                 .WriteByte(CType(len \ 256, Byte))
                 .WriteByte(CType(len And 255, Byte))
-                .Write(outBuffer, 0, outBuffer.Length)
+                .Write(outBuffer, 0, len)
                 .Flush()
-                Return outBuffer.Length + 2
+                Return len + 2
             End With
         End Function
 
