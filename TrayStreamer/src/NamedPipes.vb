@@ -128,6 +128,7 @@ Public Class NamedPipes
         Public ReadOnly Stream As PipeStream
         Public ReadOnly Strings As StreamString
         Public ReadOnly WriteLock As New Object()
+        Public Verified As Boolean = False
 
         Sub New(Id As Integer, Stream As PipeStream)
             Me.Id = Id
@@ -242,9 +243,11 @@ Public Class NamedPipes
 
                 'Try to create a temporary test server to see if successful
                 Try
-                    Using TestInstance As NamedPipeServerStream = CreateServerStream()
+                    ' A limit of one instance makes the test fail while another server holds the pipe,
+                    ' even one with free instance slots.
+                    Using TestInstance As NamedPipeServerStream = CreateServerStream(1)
                     End Using
-                Catch iox As IO.IOException
+                Catch iox As Exception When TypeOf iox Is IO.IOException OrElse TypeOf iox Is UnauthorizedAccessException
                     _LastStatusMessage = "Pipe '" & PipeName & "' is already in use, is the program already running?"
                     Raise(Sub() RaiseEvent GotError(_LastStatusMessage))
                     Return False
@@ -341,7 +344,7 @@ Public Class NamedPipes
         Public Function SendMessage(ClientId As Integer, Message As String) As Boolean
             Dim Conn As PipeConnection = Nothing
             SyncLock Locker
-                If Not Connections.TryGetValue(ClientId, Conn) Then
+                If Not Connections.TryGetValue(ClientId, Conn) OrElse Not Conn.Verified Then
                     _LastStatusMessage = "SendMessage: client " & ClientId & " is not connected"
                     Return False
                 End If
@@ -359,7 +362,7 @@ Public Class NamedPipes
         Public Function Broadcast(Message As String) As Integer
             Dim Snapshot As List(Of PipeConnection)
             SyncLock Locker
-                Snapshot = Connections.Values.ToList
+                Snapshot = Connections.Values.Where(Function(x) x.Verified).ToList
             End SyncLock
             Dim Sent As Integer = 0
             For Each C In Snapshot
@@ -377,7 +380,7 @@ Public Class NamedPipes
                 Dim Conn As PipeConnection = Nothing
 
                 Try
-                    Stream = CreateServerStream()
+                    Stream = CreateServerStream(_MaxClients)
 
                     SyncLock Locker
                         If Not Running Then
@@ -407,6 +410,10 @@ Public Class NamedPipes
                         Continue Do
                     End If
 
+                    SyncLock Locker
+                        Conn.Verified = True
+                    End SyncLock
+
                     Dim NewClient As Integer = Conn.Id
                     Raise(Sub() RaiseEvent ClientConnected(NewClient))
 
@@ -423,13 +430,14 @@ Public Class NamedPipes
 
                 Catch IOEx As IOException
                     'Client aborted connection
-                    If Conn IsNot Nothing Then CloseConnection(Conn, True)
+                    If Conn IsNot Nothing Then CloseConnection(Conn, True) Else Stream?.Dispose()
                     If IsRunning Then Thread.Sleep(250)
                     Continue Do
 
                 Catch ex As Exception
-                    _LastStatusMessage = "ListenerLoop: " & ex.Message
-                    Raise(Sub() RaiseEvent GotError(_LastStatusMessage))
+                    Dim ErrMsg As String = "ListenerLoop: " & ex.Message
+                    _LastStatusMessage = ErrMsg
+                    Raise(Sub() RaiseEvent GotError(ErrMsg))
                     If Conn IsNot Nothing Then CloseConnection(Conn, True)
                     If IsRunning Then Thread.Sleep(250)
                     Continue Do
@@ -494,14 +502,14 @@ Public Class NamedPipes
 
         End Sub
 
-        Private Function CreateServerStream() As NamedPipeServerStream
+        Private Function CreateServerStream(MaxInstances As Integer) As NamedPipeServerStream
             If RestrictToCurrentUser AndAlso Environment.OSVersion.Platform = PlatformID.Win32NT Then
-                Return New NamedPipeServerStream(PipeName, PipeDirection.InOut, _MaxClients,
+                Return New NamedPipeServerStream(PipeName, PipeDirection.InOut, MaxInstances,
                                                        PipeTransmissionMode.Byte, PipeOptions.None, 0,
                                                        0, BuildSecurity(), HandleInheritability.None, 0)
             Else
                 Return New NamedPipeServerStream(PipeName, PipeDirection.InOut,
-                                                _MaxClients, PipeTransmissionMode.Byte, PipeOptions.None)
+                                                MaxInstances, PipeTransmissionMode.Byte, PipeOptions.None)
             End If
 
         End Function
@@ -706,6 +714,7 @@ Public Class NamedPipes
                 Catch eTimeout As TimeoutException
                     _LastStatusMessage = "No server on pipe '" & PipeName & "'"
                     Disconnect(False)
+                    Stream?.Dispose()
                     If Not AutoReconnect Then
                         Raise(Sub() RaiseEvent GotError(_LastStatusMessage))
                         Exit Do
@@ -719,6 +728,7 @@ Public Class NamedPipes
                     _LastStatusMessage = "ClientLoop: " & ex.Message
                     Raise(Sub() RaiseEvent GotError(_LastStatusMessage))
                     Disconnect(False)
+                    Stream?.Dispose()
                     If Not AutoReconnect Then Exit Do
                     If Running Then Thread.Sleep(ReconnectDelayMs)
 
