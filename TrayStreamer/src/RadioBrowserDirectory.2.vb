@@ -59,9 +59,8 @@ Public Class RadioBrowserDirectory
             Case "audio/mpeg"
                 Return RadioBrowserMediaType.MP3
             Case Else
-                ' A match at the first character does not count, so a name starting with "aac"
-                ' gives None.
-                If StationName.ToLower.IndexOf("aac") > 0 Then
+                ' A match anywhere in the name, including the first character, gives AAC.
+                If StationName.ToLower.IndexOf("aac") > -1 Then
                     Return RadioBrowserMediaType.AAC
                 Else
                     Return RadioBrowserMediaType.None
@@ -77,7 +76,7 @@ Public Class RadioBrowserDirectory
         ' "StationsSearchKeyword_0jazz".
         Dim Cachename As String = "StationsSearchKeyword_" & BitRate.ToString & Keyword
         Try
-            If Not ParseStationsXML("http://nl1." & RadioBrowserBase & "/xml/stations/byname/" & Keyword.Replace(" ", "+"), Cachename) Then Return RadioStations
+            If Not ParseStationsXML("http://nl1." & RadioBrowserBase & "/xml/stations/byname/" & Uri.EscapeDataString(Keyword).Replace("%20", "+"), Cachename) Then Return RadioStations
         Catch ex As Exception
 
         End Try
@@ -86,9 +85,10 @@ Public Class RadioBrowserDirectory
     End Function
 
     Private Function ParseStationsXML(XMLuri As String, Cachename As String) As Boolean
+        Dim reader As System.Xml.XmlReader = Nothing
         Try
             Dim ResultOK As Boolean = False
-            Dim reader As System.Xml.XmlReader = System.Xml.XmlReader.Create(XMLuri)
+            reader = System.Xml.XmlReader.Create(XMLuri)
             While reader.Read()
                 ' Nodes are ignored until one named "result"; after that only station start
                 ' elements count.
@@ -148,6 +148,8 @@ Public Class RadioBrowserDirectory
             Response.StatusTextExt = ex.Message
             Response.StatusCode = ex.HResult
             Return False
+        Finally
+            If reader IsNot Nothing Then reader.Close()
         End Try
 
 
