@@ -318,13 +318,13 @@ Public Class RadioBrowserDirectory
     Public Sub ReportClick(StationUuid As String)
         If String.IsNullOrEmpty(StationUuid) Then Return
         Try
-            ' Fire and forget: all exceptions are swallowed. Fetch also updates Response from the
-            ' pool thread.
+            ' Fire and forget: all exceptions are swallowed. Fetch leaves Response alone here, as
+            ' the caller thread may be reading it.
             ThreadPool.QueueUserWorkItem(Sub()
                                              Try
                                                  ' Calling this path counts a click on the service;
                                                  ' the body is ignored.
-                                                 Me.Fetch("/xml/url/" & Uri.EscapeDataString(StationUuid))
+                                                 Me.Fetch("/xml/url/" & Uri.EscapeDataString(StationUuid), False)
                                              Catch ex As Exception
                                              End Try
                                          End Sub)
@@ -462,7 +462,7 @@ Public Class RadioBrowserDirectory
     ''' Fetches the given path+query on one of the nodes; if a node does not
     ''' answer, tries the next one. Returns the body on success, "" on error.
     ''' </summary>
-    Private Function Fetch(PathAndQuery As String) As String
+    Private Function Fetch(PathAndQuery As String, Optional SetsResponse As Boolean = True) As String
         ' Fetch walks a copy, so DemoteServer changing Servers inside the loop cannot break this
         ' For Each. A demotion only affects later calls and CurrentServer.
         Dim serverList As List(Of String) = Me.ResolveServers(False)
@@ -507,7 +507,7 @@ Public Class RadioBrowserDirectory
 
                             ' Ok is set before the caller parses the body. Parse errors overwrite
                             ' it afterwards.
-                            Response.SetOk("")
+                            If SetsResponse Then Response.SetOk("")
                             Return body
                         End Using
                     End Using
@@ -525,7 +525,7 @@ Public Class RadioBrowserDirectory
         Next
 
         ' Reached only when every node failed. lastError describes the last node tried.
-        Response.SetError("No Radio-Browser mirror answered", lastError, -1)
+        If SetsResponse Then Response.SetError("No Radio-Browser mirror answered", lastError, -1)
         Return ""
     End Function
 
