@@ -315,7 +315,8 @@ Public MustInherit Class RadioDirectoryBase
         ' ── Fallback substring scan ───────────────────────────────────────────
         ' Catches ICY info.audiocontent descriptions, genre tags, unusual MIME
         Dim lowerRaw = (If(Raw, "")).ToLowerInvariant()
-        ' Playlist comes only from the exact matches above; this scan yields only AAC or MP3.
+        ' This scan yields Playlist for mpegurl variants, otherwise only AAC or MP3.
+        If lowerRaw.Contains("mpegurl") Then Return RadioMediaType.Playlist
         If lowerRaw.Contains("aac") Then Return RadioMediaType.AAC
         If lowerRaw.Contains("mpeg") OrElse lowerRaw.Contains("mp3") Then Return RadioMediaType.MP3
 
