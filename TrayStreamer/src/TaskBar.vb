@@ -29,9 +29,10 @@ Public Class TaskBar
     Public Shared Sub GetPosition(ByRef CoordinateRectangle As Rectangle, hwnd As IntPtr)
         Try
             Dim pData = New APPBARDATA()
+            pData.cbSize = System.Runtime.InteropServices.Marshal.SizeOf(pData)
             pData.hwnd = hwnd
             SHAppBarMessage(ABM_GETTASKBARPOS, pData)
-            CoordinateRectangle = New Rectangle(pData.rc.Left, pData.rc.Top, pData.rc.Right - pData.rc.Left, pData.rc.Top - pData.rc.Bottom)
+            CoordinateRectangle = New Rectangle(pData.rc.Left, pData.rc.Top, pData.rc.Right - pData.rc.Left, pData.rc.Bottom - pData.rc.Top)
         Catch ex As Exception
         End Try
     End Sub
