@@ -71,8 +71,9 @@ Public Class TuneInDirectory
     ''' Returns True only when at least one station was read; that list is then cached for one day.
     ''' </summary>
     Private Function ParseStationsOPML(XMLuri As String, Cachename As String) As Boolean
+        Dim reader As XmlReader = Nothing
         Try
-            Dim B As Boolean = False, reader As XmlReader = XmlReader.Create(XMLuri)
+            Dim B As Boolean = False : reader = XmlReader.Create(XMLuri)
             While reader.Read
                 If Not B Then
                     ' Reaching body clears earlier results; outline elements before it are
@@ -108,6 +109,8 @@ Public Class TuneInDirectory
             Response.StatusText = "Error in function: ParseStationsOPML"
             Response.StatusTextExt = ex.Message
             Response.StatusCode = -1
+        Finally
+            If reader IsNot Nothing Then reader.Close()
         End Try
         Return False
     End Function
@@ -144,7 +147,7 @@ Public Class TuneInDirectory
             Select Case MediaType.ToLower
                 Case "audio/aacp" : Return TuneInMediaType.AAC
                 Case "audio/mpeg" : Return TuneInMediaType.MP3
-                Case Else : If StationName.ToLower.IndexOf("aac") > 0 Then Return TuneInMediaType.AAC Else Return TuneInMediaType.All
+                Case Else : If StationName.ToLower.IndexOf("aac") >= 0 Then Return TuneInMediaType.AAC Else Return TuneInMediaType.All
             End Select
         End If
     End Function
@@ -158,7 +161,7 @@ Public Class TuneInDirectory
         Try
             ' Spaces become +, e.g. "smooth jazz" becomes query=smooth+jazz; BitRate goes only
             ' into the cache key.
-            If Not ParseStationsOPML(TuneInBase & "Search.ashx?query=" & Keyword.Replace(" ", "+"), KeyCash) Then Return RadioStations
+            If Not ParseStationsOPML(TuneInBase & "Search.ashx?query=" & WebUtility.UrlEncode(Keyword), KeyCash) Then Return RadioStations
         Catch : End Try
         ' This is the shared list, so the next search clears the list a caller holds.
         Return RadioStations
