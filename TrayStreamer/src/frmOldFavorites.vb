@@ -9,7 +9,7 @@ Public Class frmOldFavorites
         ' The report list fills the whole form; the Recheck button is hidden here, so only its
         ' Enabled state changes afterwards.
         lbReport.Location = New Drawing.Point(0, 0)
-        lbReport.Size = New Drawing.Size(Me.Width, Me.Height)
+        lbReport.Size = New Drawing.Size(Me.ClientSize.Width, Me.ClientSize.Height)
     End Sub
     ''' <summary>
     ''' Does nothing if the file is missing, and the previous report is then left in the list.
@@ -87,18 +87,20 @@ Public Class frmOldFavorites
                                             Else
                                                 ' StationId 0 marks a station that is not in
                                                 ' tblStations. The id returned here becomes FavId in
-                                                ' the link row, and only the link insert decides
-                                                ' success.
+                                                ' the link row, which is only written when this
+                                                ' insert succeeds.
                                                 Dim iInsert As Integer = dbdata.Insert("tblFavoritesStations",
                                                                                     "'StationId','StationName','wurl','surl','location','StationType','StationDes','PlayTime'",
                                                                                     New Dictionary(Of Integer, List(Of String)) From {
                                                                                         {0, New List(Of String) From {0, reader.Item("name"), reader.Item("website_url"), reader.Item("stream_url"),
                                                                                              reader.Item("location"), CInt(ConvertStreamType(reader.Item("type"))), reader.Item("description"), 0}}
                                                                                     }, Nothing)
-                                                iInsert = dbdata.Insert("tblFavoritesLink", "'FavId','InsertTime'",
+                                                If iInsert > 0 Then
+                                                    iInsert = dbdata.Insert("tblFavoritesLink", "'FavId','InsertTime'",
                                                                            New Dictionary(Of Integer, List(Of String)) From {
                                                                                {0, New List(Of String) From {iInsert, ToUnix(Date.UtcNow)}}
                                                                            }, Nothing)
+                                                End If
                                                 If iInsert <= 0 Then
                                                     lbReport.Items(lbReport.Items.Count - 1) &= " >> ERROR: Something went wrong when inserting your station into favorites Id#" & iInsert
                                                 Else
