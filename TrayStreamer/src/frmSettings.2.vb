@@ -91,6 +91,7 @@ Public Class FrmSettings
             chkIbShadow.Checked = .GetValue("IbShadow")
             ColorShadow = Color.FromArgb(.GetValue("IbShCol"))
             ColorLabel = Color.FromArgb(.GetValue("IbTxtCol"))
+            pbIbExample.Refresh()
             CbIbNotOnTop.Checked = .GetValue("NotOnTop")
             cbGenSongTicker.SelectedIndex = If(.GetValue("SongTicker") < cbGenSongTicker.Items.Count, .GetValue("SongTicker"), 2)
             chkGenPopup.Checked = .GetValue("Popup")
@@ -171,9 +172,13 @@ Public Class FrmSettings
             LabelSize = .MeasureString(sExampleText, TextFontLarge)
 
             If chkIbShadow.Checked Then
-                .DrawString(sExampleText, TextFontLarge, New SolidBrush(ColorShadow), CShort(xpos - (LabelSize.Width / 2) + 2), 2)
+                Using brShadow As New SolidBrush(ColorShadow)
+                    .DrawString(sExampleText, TextFontLarge, brShadow, CShort(xpos - (LabelSize.Width / 2) + 2), 2)
+                End Using
             End If
-            .DrawString(sExampleText, TextFontLarge, New SolidBrush(ColorLabel), CShort(xpos - (LabelSize.Width / 2)), 0)
+            Using brLabel As New SolidBrush(ColorLabel)
+                .DrawString(sExampleText, TextFontLarge, brLabel, CShort(xpos - (LabelSize.Width / 2)), 0)
+            End Using
         End With
     End Sub
 
@@ -422,7 +427,7 @@ Public Class FrmSettings
 
                     sData = Http_Request("https://stats.example/ts.php", sData.Replace(" ", "%20"), False, "")
 
-                    If sData.ToLower.IndexOf("timed out") > 0 Then
+                    If sData.ToLower.IndexOf("timed out") >= 0 Then
                         Logging.WriteLine("Time out: " & sData)
                         MessageBox.Show("There has been an timeout, please try again later", "GetDbInfo Error", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
                         ' The stats button is re-enabled only on failure paths. After a successful
@@ -531,7 +536,7 @@ Public Class FrmSettings
                         ElseIf favs.Rows(i)("StationId") > 0 Then
                             'sql
                             Using table1 As DataTable = dbdata.GetData("SELECT StationName,sUrl FROM tblStations WHERE StationId=" & favs.Rows(i)("StationId") & " LIMIT 1")
-                                If table1.Rows(0)("StationName") = "" Or table1.Rows(0)("sUrl") = "" Then
+                                If table1.Rows.Count = 0 OrElse table1.Rows(0)("StationName") = "" OrElse table1.Rows(0)("sUrl") = "" Then
                                     If dbuser.Delete("tblFavoritesLink", "Id=" & favs.Rows(i)("Id")) Then
                                         iFav += 1
                                     End If
@@ -598,7 +603,7 @@ Public Class FrmSettings
                         Else
                             'SQL/BR
                             Using table As DataTable = dbdata.GetData("SELECT StationName,sUrl FROM tblStations WHERE StationId=" & favs.Rows(i)("StationId") & " LIMIT 1")
-                                If table.Rows(0)("StationName") = "" Or table.Rows(0)("sUrl") = "" Then
+                                If table.Rows.Count = 0 OrElse table.Rows(0)("StationName") = "" OrElse table.Rows(0)("sUrl") = "" Then
                                     If dbuser.Delete("tblLastPlayed", "StationId=" & favs.Rows(i)("StationId")) Then iLastPlayed += 1
                                 End If
                             End Using
@@ -630,7 +635,7 @@ Public Class FrmSettings
                         End If
                     End Using
                     If tableGS.Rows.Count > 0 Then
-                        Using table3 As DataTable = dbdata.GetData("SELECT StationId FROM tblStations WHERE StationId  IN (Select StationId FROM tblLastplayed)")
+                        Using table3 As DataTable = dbuser.GetData("SELECT StationId FROM tblLastPlayed WHERE StationId>0")
                             If table3.Rows.Count > 0 Then
                                 For i As Integer = 0 To table3.Rows.Count - 1
                                     drow1 = tableGS.Select("StationId=" & table3.Rows(i)("StationId"))
