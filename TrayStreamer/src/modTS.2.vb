@@ -518,7 +518,7 @@ Module modTS
             If StreamTitle(0).LastIndexOf("'") = StreamTitle(0).Length - 1 Then
                 sWork = StreamTitle(0)
             Else
-                sWork = Text.RegularExpressions.Regex.Replace(String.Join(" ", StreamTitle), "\t\n\r", "")
+                sWork = Text.RegularExpressions.Regex.Replace(String.Join(" ", StreamTitle), "[\t\n\r]", "")
             End If
         Catch ex As Exception
             Logging.WriteLine("GiveStreamTitle::Regex: " & ex.ToString)
@@ -537,9 +537,9 @@ Module modTS
             If sWork.Contains("StreamTitle='") Then
                 ' 13 is the length of "StreamTitle='", so StartPos is the first title character.
                 Dim StartPos As Integer = sWork.IndexOf("StreamTitle='") + 13
-                sReturn = sWork.Substring(StartPos, sWork.IndexOf("'", StartPos)).Trim
+                sReturn = sWork.Substring(StartPos, sWork.IndexOf("'", StartPos) - StartPos).Trim
             Else
-                sReturn = " "
+                sReturn = ""
             End If
         Catch ex As Exception
             Logging.WriteLine("GiveStreamTitle::GetStreamTitle: " & ex.ToString)
@@ -689,8 +689,8 @@ Module modTS
             Return False
         End If
 
-        ' Any reply containing "err", in any case, counts as failure before parsing.
-        If dPOST.ToLower.IndexOf("err") >= 0 Then
+        ' A plain-text reply containing "err", in any case, counts as failure before parsing.
+        If Not dPOST.TrimStart.StartsWith("{") AndAlso dPOST.ToLower.IndexOf("err") >= 0 Then
             Return False
         End If
         Try
@@ -701,7 +701,7 @@ Module modTS
             End If
             If Jdoc("response").ToString.ToLower = "succesfull" Then
                 If Jdoc.Item("stations").Count <= 0 Then
-                    StationListbyGroup = False
+                    Return False
                 End If
             End If
 
@@ -1032,7 +1032,13 @@ Module modTS
                 With dbdata.GetData("SELECT * FROM tblFavorites")
                     Dim bMis As Boolean = False
                     Dim favid As String = ""
-                    If .Rows.Count = 0 Then Exit Try
+                    If .Rows.Count = 0 Then
+                        ProgSettings.SetValue("LastDbVersion", 4)
+                        DBversion = 4
+                        ProgSettings.Save()
+                        dbdata.Execute("DROP TABLE IF EXISTS tblFavorites;")
+                        Exit Try
+                    End If
                     For i As Integer = 0 To .Rows.Count - 1
                         dr = .Rows(i)
                         ' Missing numbers are filled before copying: InsertTime with the current
@@ -1065,7 +1071,7 @@ Module modTS
                             ProgSettings.Save()
                             dbdata.Execute("DROP TABLE IF EXISTS tblFavorites;")
                         Else
-                            dbdata.Execute("DELETE FROM tblFavorites WHERE favId=(" & favid & ");")
+                            dbdata.Execute("DELETE FROM tblFavorites WHERE favId IN (" & favid & ");")
                             MessageBox.Show($"There has been a problem with updating the tables to V4 Step 2: {Environment.NewLine}Only the stations that are succesfully are set over to the new structure{Environment.NewLine}Please contact me thru the right channels ;) Thanks in advantage", $"{My.Application.Info.Title}: Program startup :: DB update", MessageBoxButtons.OK, MessageBoxIcon.Error)
                         End If
                     Catch ex As Exception
@@ -1204,6 +1210,7 @@ Module modTS
             CREATE TABLE IF NOT EXISTS tblFavoritesStations(FavId	INTEGER PRIMARY KEY AUTOINCREMENT UNIQUE,LastPlayTime	INTEGER DEFAULT 0, StationName VARCHAR(128), location VARCHAR(128), wUrl VARCHAR(255), sUrl VARCHAR(255), StationType INTEGER, StationDes TEXT, PlayTime INTEGER DEFAULT 0);
             CREATE TABLE IF NOT EXISTS tblShoutCast(ShoutId	INTEGER PRIMARY KEY AUTOINCREMENT UNIQUE,	InsertTime	INTEGER DEFAULT CURRENT_TIMESTAMP,	LastPlayTime	INTEGER DEFAULT 0, StationName VARCHAR(128), genre VARCHAR(128), wUrl VARCHAR(255), sUrl VARCHAR(255), StationType INTEGER, StationDes TEXT, PlayTime INTEGER DEFAULT 0);
 		    CREATE UNIQUE INDEX IF NOT EXISTS idx_lastplay_id ON tblLastPlayed (StationId);")
+                    If DbUserNew Then UserSettings.SetValue("LastDbVersion", 1)
                 Catch ex As Exception
                     MessageBox.Show($"There has been a problem with creating the user tables: {Environment.NewLine}{If(ex.Message <> "", ex.Message, ex.ToString)}", $"{My.Application.Info.Title}: Program startup", MessageBoxButtons.OK, MessageBoxIcon.Error)
                     Return False
@@ -1331,7 +1338,7 @@ Module modTS
             Dim StationName As String = GetStationData(StationId)
             If MessageBox.Show($"You want to report {StationName} as problematic?", "Report station", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.No Then Exit Sub
 
-            Dim tmp As String = $"p={Program_id}&ty=SC&v2=v&v={VersionX(True)}&id={StationId}&surl={GetStationData(StationId, StationDataWhat.StreamUrl)}"
+            Dim tmp As String = $"p={Program_id}&ty=SC&v2=v&v={VersionX(True)}&id={StationId}&surl={Uri.EscapeDataString(GetStationData(StationId, StationDataWhat.StreamUrl))}"
             tmp = Http_Request("https://www.radiolist.example/ts.php", tmp.Replace(" ", "%20"), False, "")
             ' Success is any reply containing "succesfull". Anything else is shown to the user.
             If tmp.ToLower.IndexOf("succesfull") > -1 Then
@@ -1371,7 +1378,7 @@ Module modTS
             Return False
         End If
 
-        If dPOST.ToLower.IndexOf("err") >= 0 Then
+        If Not dPOST.TrimStart.StartsWith("{") AndAlso dPOST.ToLower.IndexOf("err") >= 0 Then
             Return False
         End If
         Try
