@@ -37,6 +37,7 @@ Module modUpdate
             Dim ping = New System.Net.NetworkInformation.Ping
             Dim result = ping.Send("updates.example")
             If result.Status <> Net.NetworkInformation.IPStatus.Success Then
+                ping.Dispose()
                 bUpdating = False
                 Exit Sub
             End If
