@@ -205,6 +205,7 @@ Public Class FrmSettings
             ColorShadow = Color.FromArgb(UserSettings.GetInteger("IbShCol", System.Drawing.Color.Black.ToArgb))
             ColorLabel = Color.FromArgb(UserSettings.GetInteger("IbTxtCol", System.Drawing.Color.Orange.ToArgb))
             UpdateBrushes()
+            pbIbExample.Refresh()
             CbIbNotOnTop.Checked = UserSettings.GetBoolean("NotOnTop", False)
             SelectIndex(cbGenSongTicker, UserSettings.GetInteger("SongTicker", 2))
             chkGenPopup.Checked = UserSettings.GetBoolean("Popup", False)
