@@ -6,7 +6,7 @@ Imports ManagedBass.Enc
 Public Class ClsStreamRecorder
     Implements IDisposable
 
-    Private ReadOnly CueSheet As New ClsCueSheet
+    Private WithEvents CueSheet As New ClsCueSheet
     Private ReadOnly Locker As New Object()
 
     Private EncoderHandle As Integer = 0
@@ -269,6 +269,10 @@ Public Class ClsStreamRecorder
         Catch ex As Exception
             Logging.WriteLine("ClsStreamRecorder::AddTrack: " & ex.Message)
         End Try
+    End Sub
+
+    Private Sub CueSheet_CueError(Message As String, Ex As Exception) Handles CueSheet.CueError
+        Logging.WriteLine("ClsStreamRecorder::CueSheet: " & Message & If(Ex Is Nothing, "", ": " & Ex.Message))
     End Sub
 
     Private Shared Function StripStationPrefix(ByVal Title As String) As String
