@@ -514,13 +514,13 @@ Public Class FrmStations
 
     Private Sub CmsRestartStation_Click(sender As Object, e As EventArgs) Handles CmsRestartStation.Click
         Dim StationId As Integer = SelectedStationId()
-        ' The restart flag lives on tblFavoritesLink, so only favourites can have it. id =
-        ' -StationId turns the negative Tag back into the link id.
+        ' The restart flag lives on tblFavoritesLink, so only favourites can have it. The link is
+        ' found the way IsFavorite finds it.
         If StationId = 0 OrElse Not IsFavorite(StationId) Then Exit Sub
         Try
             dbuser.Update("tblFavoritesLink", New Dictionary(Of String, Object) From {
                                            {"AutoRestart", If(CmsRestartStation.Checked, 1, 0)}
-                                           }, If(StationId < 0, "id=" & (StationId * -1), "StationId=" & StationId), Nothing)
+                                           }, FavoriteLinkWhere(StationId), Nothing)
             NeedsUpdate = True
         Catch ex As Exception
             Logging.WriteLine("CmsRestartStation: " & ex.ToString)

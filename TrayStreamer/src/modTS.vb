@@ -557,6 +557,14 @@ Module modTS
 
     End Sub
 
+    ''' <summary>
+    ''' The tblFavoritesLink condition for a station id. A negative id is negated to find the link,
+    ''' so -12 becomes "id=12"; a positive id finds the link of that catalogue station.
+    ''' </summary>
+    Public Function FavoriteLinkWhere(ByVal StationId As Integer) As String
+        Return If(StationId < 0, "id=" & StationId * -1, "StationId=" & StationId)
+    End Function
+
     Public Function IsFavorite(ByVal StationId As Integer) As Boolean
 
         '0 = no id                               (in tblFavoritesLink.id)
@@ -565,8 +573,7 @@ Module modTS
 
         Try
 
-            ' A negative id is negated to find the link: -12 becomes "id=12".
-            Dim Fld As String = If(StationId < 0, "id=" & StationId * -1, "StationId=" & StationId)
+            Dim Fld As String = FavoriteLinkWhere(StationId)
 
             'The link is a good check to know if it's in our favorites
             Return CInt(dbuser.GetValue("SELECT id FROM tblFavoritesLink WHERE " & Fld & " LIMIT 1", Nothing)) > 0
