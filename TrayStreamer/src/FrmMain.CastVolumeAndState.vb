@@ -93,7 +93,7 @@ Partial Public Class FrmMain
             If SyncingVolumeFromCast OrElse CastVolumeInFlight Then Return
             CastVolumeInFlight = True
             Dim VolDevice = CastDevice
-            Dim VolumeValue = tbVolume.Value
+            Dim VolumeValue As Integer
             Try
                 Do
                     VolumeValue = tbVolume.Value
