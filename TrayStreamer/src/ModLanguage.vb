@@ -210,11 +210,8 @@ Public Module ModLanguage
         End If
 
         If Originals Is Nothing Then
-            Originals = New List(Of String)
-            For Each Item In Items
-                Originals.Add(If(Item Is Nothing, "", Item.ToString))
-            Next
-            State = New TextState With {.Original = Join(Originals.ToArray, vbLf)}
+            Originals = ItemTexts(Items)
+            State = New TextState
             States.AddOrUpdate(Key, State)
             Applied = Originals.ToArray
         End If
@@ -231,13 +228,18 @@ Public Module ModLanguage
             End If
         Next
 
-        Dim Shown As New List(Of String)
-        For Each Item In Items
-            Shown.Add(If(Item Is Nothing, "", Item.ToString))
-        Next
         State.Original = Join(Originals.ToArray, vbLf)
-        State.Applied = Join(Shown.ToArray, vbLf)
+        State.Applied = Join(ItemTexts(Items).ToArray, vbLf)
     End Sub
+
+    ' The text of each list item, "" for an empty one.
+    Private Function ItemTexts(Items As IList) As List(Of String)
+        Dim Texts As New List(Of String)
+        For Each Item In Items
+            Texts.Add(If(Item Is Nothing, "", Item.ToString))
+        Next
+        Return Texts
+    End Function
 
     Public Sub ApplyToForm(Frm As Form)
         If Frm Is Nothing OrElse Frm.IsDisposed Then Exit Sub
