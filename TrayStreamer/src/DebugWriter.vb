@@ -28,7 +28,7 @@ Public Class DebugWriter
     Public Sub New(Optional ByVal LogFileName As String = "")
         If LogFileName <> "" Then BasicLogName = LogFileName
         AddHandler AutoWriteTimer.Elapsed, AddressOf TimerElapsed
-        AutoWriteTimer.Start()
+        ' The timer starts in ReOpen, which NewLogFile runs on this first call.
         NewLogFile()
     End Sub
     Public Sub TimerElapsed(sender As Object, e As Timers.ElapsedEventArgs)
