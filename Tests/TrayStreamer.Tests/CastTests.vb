@@ -44,10 +44,16 @@ Public Class CastTests
             Assert.True(Ready.Wait(15000), "the stand-in renderer did not start")
         End Sub
 
+        ''' <summary>The stand-in prints a line before it answers, but the line is read on another thread, so it is waited for.</summary>
         Public Function Logged(Action As String) As String
-            SyncLock Lines
-                Return Lines.LastOrDefault(Function(l) l.StartsWith(Action & " "))
-            End SyncLock
+            Dim Line As String = Nothing
+            WaitFor(Function()
+                        SyncLock Lines
+                            Line = Lines.LastOrDefault(Function(l) l.StartsWith(Action & " "))
+                        End SyncLock
+                        Return Line IsNot Nothing
+                    End Function, 2000)
+            Return Line
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
