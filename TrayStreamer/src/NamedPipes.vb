@@ -50,6 +50,16 @@ Public Class NamedPipes
 
     End Function
 
+    ''' <summary>
+    ''' The handshake answer to the server's random challenge: an HMAC of it keyed with the token,
+    ''' so neither side sends the token itself.
+    ''' </summary>
+    Private Shared Function Proof(Token As String, Challenge As String, Side As String) As String
+        Using Hmac As New System.Security.Cryptography.HMACSHA256(System.Text.Encoding.UTF8.GetBytes(Token))
+            Return Convert.ToBase64String(Hmac.ComputeHash(System.Text.Encoding.UTF8.GetBytes(Side & ":" & Challenge)))
+        End Using
+    End Function
+
 
     Public Class StreamString
 
@@ -452,11 +462,12 @@ Public Class NamedPipes
 
         Private Function Handshake(Conn As PipeConnection) As Boolean
             Try
-                If Not Conn.Send(SecurityToken) Then Return False
+                Dim Challenge As String = Guid.NewGuid.ToString("N")
+                If Not Conn.Send(Challenge) Then Return False
 
                 Dim Response As String = Conn.Strings.ReadString
                 If Response Is Nothing Then Return False
-                If Response = SecurityToken Then Return True
+                If Response = Proof(SecurityToken, Challenge, "client") Then Return Conn.Send(Proof(SecurityToken, Challenge, "server"))
 
                 _LastStatusMessage = "Client could not be verified"
                 Raise(Sub() RaiseEvent GotError(_LastStatusMessage))
@@ -740,13 +751,14 @@ Public Class NamedPipes
             Try
                 Dim Challenge As String = C.Strings.ReadString()
                 If Challenge Is Nothing Then Return False
-                If Challenge <> SecurityToken Then
+                If Not C.Send(Proof(SecurityToken, Challenge, "client")) Then Return False
+                If C.Strings.ReadString() <> Proof(SecurityToken, Challenge, "server") Then
                     _LastStatusMessage = "Server could not be verified"
                     Raise(Sub() RaiseEvent GotError(_LastStatusMessage))
                     Return False
                 End If
 
-                Return C.Send(SecurityToken)
+                Return True
 
             Catch ex As Exception
                 Return False
