@@ -147,6 +147,10 @@ Public Class DatabaseTests
         Assert.Equal(Program.Folder, modTS.UserSettings.GetString("SyncFolder"))
         Assert.True(modTS.UserSettings.GetBoolean("SyncEnabled") AndAlso modTS.UserSettings.GetBoolean("MediaControls"))
         Assert.Equal(2L, modTS.ProgSettings.GetLong("Use"))
+        ' Adding a setting later keeps a changed value that is not saved yet
+        modTS.UserSettings.SetValue("Volume", 12)
+        modTS.UserSettings.Add("Extra", 0)
+        Assert.Equal(12, modTS.UserSettings.GetInteger("Volume"))
     End Sub
 
     <Fact>

@@ -39,6 +39,11 @@ Public Class ClsMySettings
     ''' </summary>
     Private ReadOnly Removed As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
     Private NeedsReload As Boolean = False
+    ''' <summary>
+    ''' Names new since the last reload and not set since. The reload that AutoReload asks for
+    ''' loads only these, so values set and not yet saved are kept.
+    ''' </summary>
+    Private ReadOnly Added As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
 
     Private _LastError As String = ""
 
@@ -211,6 +216,7 @@ Public Class ClsMySettings
                         .TypeName = StoredType,
                         .DefaultValue = DefValue,
                         .CurrentValue = DefValue}
+                Added.Add(SettingName)
             End If
             ' This cancels a pending delete. Without it, Save would write the row and then delete
             ' it in the same transaction.
@@ -355,18 +361,22 @@ Public Class ClsMySettings
                 Removed.Remove(SettingName)
             End If
             Item.CurrentValue = ValueToString(SettingValue, Item.TypeName)
+            Added.Remove(SettingName)
         End SyncLock
     End Sub
 
-    Public Sub Reload(Optional ResetToDefaultsFirst As Boolean = False)
+    Public Sub Reload(Optional ResetToDefaultsFirst As Boolean = False, Optional AddedOnly As Boolean = False)
         If Not _LoadedCorrectly Then
             Return
         End If
 
+        Dim Names As HashSet(Of String)
         SyncLock Locker
             ' The flag is cleared before the database read, so a failed read is not retried on
             ' every later access.
             NeedsReload = False
+            Names = New HashSet(Of String)(Added, StringComparer.OrdinalIgnoreCase)
+            Added.Clear()
             If Items.Count = 0 Then
                 Return
             End If
@@ -409,7 +419,7 @@ Public Class ClsMySettings
                 Dim Value As String = Nothing
                 ' Only names already added are updated. Rows in the table for unknown names are
                 ' ignored.
-                If Values.TryGetValue(I.Name, Value) Then
+                If (Not AddedOnly OrElse Names.Contains(I.Name)) AndAlso Values.TryGetValue(I.Name, Value) Then
                     I.CurrentValue = Value
                 End If
             Next
@@ -528,7 +538,7 @@ Public Class ClsMySettings
             reload_needed = NeedsReload
         End SyncLock
         If reload_needed Then
-            Reload(False)
+            Reload(False, True)
         End If
 
         SyncLock Locker
