@@ -154,6 +154,25 @@ Public Class DatabaseTests
     End Sub
 
     <Fact>
+    Public Sub APartlyCopiedVersion4UpgradeIsRetriedOnTheNextStart()
+        ' Version 2: tblFavorites without ShoutId, and a favourite whose empty description cannot be copied
+        Dim Old As New Sqlite_in(DataFile, False)
+        Old.Execute("CREATE TABLE tblFavorites(favId INTEGER PRIMARY KEY AUTOINCREMENT, StationId INTEGER, StationName VARCHAR(128), location VARCHAR(128), wUrl VARCHAR(255), sUrl VARCHAR(255), StationType INTEGER, StationDes TEXT, InsertTime INTEGER, LastPlayTime INTEGER, PlayTime INTEGER DEFAULT 0);
+            INSERT INTO tblFavorites (StationId, StationName, location, wUrl, sUrl, StationType, InsertTime, LastPlayTime) VALUES (0, 'Own', '', '', 'http://127.0.0.1/own', 1, 100, 0);")
+        Dim OldSettings As New ClsMySettings(DataFile)
+        OldSettings.SetValue("LastDbVersion", 2)
+        Assert.True(OldSettings.Save())
+
+        For Each Start In {1, 2}
+            ProgramFolder.Restart()
+            Dim Started As Boolean = False
+            Dim Texts = AnsweringMessageBoxes(DialogResult.OK, Sub() Started = ts_db.CheckDbOnStartup())
+            Assert.True(Started, String.Join(" | ", Texts))
+            Assert.Contains(Texts, Function(t) t.Contains("V4 Step 2"))
+        Next
+    End Sub
+
+    <Fact>
     Public Sub AFavouriteAndAPlayedStationShowInTheTrayMenus()
         Assert.True(ts_db.CheckDbOnStartup())
         AddCatalogStation("12", "Catalog")

@@ -198,6 +198,7 @@ Public Module ts_db
                 DBData.Execute("ALTER TABLE tblFavorites ADD COLUMN ShoutId INTEGER DEFAULT 0;")
                 ProgSettings.SetValue("LastDbVersion", 3)
                 currVersion = 3
+                ProgSettings.Save()
             Catch ex As Exception
                 Logging.DumpStringTofile(ex, "Problem with updating the Prog tables to V3", "")
                 LangBox.Show("There has been a problem with updating the Prog tables to V3: " & Environment.NewLine & If(ex.Message <> "", ex.Message, ex.ToString), My.Application.Info.Title & ": Program startup", MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1)
