@@ -174,6 +174,18 @@ Public Class StationSearchTests
     End Sub
 
     <Fact>
+    Public Sub RadioBrowserPickedDuringTheShoutCastCheckGetsItsOwnTags()
+        Using Search As New FrmStationSearch()
+            Search.Show()
+            ' the ShoutCast check that Load starts is still running
+            Search.RbSearchRadioBrowser.Checked = True
+
+            Assert.True(WaitFor(Function() Search.CbGenrePrim.Items.Count > 0 AndAlso Not Search.BgwScGenre.IsBusy))
+            Assert.Equal({"electronic", "jazz", "rock"}, Search.CbGenrePrim.Items.Cast(Of String))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub DoubleClickOnAResultPlaysItAndAddsItToTheFavourites()
         Assert.True(ts_db.CheckDbOnStartup())
         Dim StartedId As Integer = 0

@@ -738,6 +738,7 @@ Public Class FrmStationSearch
             If e.Cancelled OrElse Not e.Error Is Nothing Then
                 RbSearchRadioBrowser.Enabled = False
                 If Not e.Cancelled AndAlso e.Error Is Nothing AndAlso TypeOf e.Result Is String Then TsLblCaching.Text = e.Result.ToString()
+                FetchPickedSourceGenres(e)
                 Return
             End If
         Else
@@ -747,6 +748,7 @@ Public Class FrmStationSearch
                 MnuStationShoutCastEnable.Enabled = True
                 RbSearchShoutCast.Enabled = False
                 If Not e.Cancelled AndAlso e.Error Is Nothing AndAlso TypeOf e.Result Is String Then TsLblCaching.Text = e.Result.ToString()
+                FetchPickedSourceGenres(e)
                 Return
             End If
         End If
@@ -755,7 +757,8 @@ Public Class FrmStationSearch
             ' alphabetically.
             ScGenrePrim.Sort(Function(GenreA, GenreB) String.Compare(GenreA.Name, GenreB.Name, StringComparison.OrdinalIgnoreCase))
             ScGenreSec.Sort(Function(GenreA, GenreB) String.Compare(GenreA.Name, GenreB.Name, StringComparison.OrdinalIgnoreCase))
-            If Not RbSearchTuneIn.Checked Then FillGenresFromFetched() ' TuneIn repopulates genres from its results
+            ' TuneIn repopulates genres from its results, and a source picked during this fetch gets its own
+            If Not RbSearchTuneIn.Checked AndAlso Not If(GenreFetchSource = LastSearchServerEnum.RadioBrowser, RbSearchShoutCast, RbSearchRadioBrowser).Checked Then FillGenresFromFetched()
             If GenreFetchSource = LastSearchServerEnum.RadioBrowser Then
                 RbSearchRadioBrowser.Enabled = True
             Else
@@ -768,6 +771,13 @@ Public Class FrmStationSearch
         End If
         ' Search stays disabled from Load until this point, or until the user types.
         EnableSearch()
+        FetchPickedSourceGenres(e)
+    End Sub
+    Private Sub FetchPickedSourceGenres(e As System.ComponentModel.RunWorkerCompletedEventArgs)
+        ' A source picked while the other source's genres were fetched gets its own fetch now.
+        If e.Cancelled Then Return
+        If RbSearchRadioBrowser.Checked AndAlso GenreFetchSource <> LastSearchServerEnum.RadioBrowser Then RbSearch_CheckedChanged(RbSearchRadioBrowser, e)
+        If RbSearchShoutCast.Checked AndAlso GenreFetchSource <> LastSearchServerEnum.Shoutcast Then RbSearch_CheckedChanged(RbSearchShoutCast, e)
     End Sub
 
 
