@@ -140,6 +140,11 @@ Public Class FrmVisuals
 
     Private Sub BgwVisuals_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs) Handles BgwVisuals.RunWorkerCompleted
         Dim debug = e.Cancelled
+        ' A frame that threw ends the worker. Clearing the handle lets the next tick start it again.
+        If e.Error IsNot Nothing Then
+            Logging.WriteLine("FrmVisuals: " & e.Error.Message)
+            Stream = 0
+        End If
 
     End Sub
 
