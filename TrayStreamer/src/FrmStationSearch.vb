@@ -758,7 +758,7 @@ Public Class FrmStationSearch
             ScGenrePrim.Sort(Function(GenreA, GenreB) String.Compare(GenreA.Name, GenreB.Name, StringComparison.OrdinalIgnoreCase))
             ScGenreSec.Sort(Function(GenreA, GenreB) String.Compare(GenreA.Name, GenreB.Name, StringComparison.OrdinalIgnoreCase))
             ' TuneIn repopulates genres from its results, and a source picked during this fetch gets its own
-            If Not RbSearchTuneIn.Checked AndAlso Not If(GenreFetchSource = LastSearchServerEnum.RadioBrowser, RbSearchShoutCast, RbSearchRadioBrowser).Checked Then FillGenresFromFetched()
+            If Not RbSearchTuneIn.Checked AndAlso Not OtherFetchSource().Checked Then FillGenresFromFetched()
             If GenreFetchSource = LastSearchServerEnum.RadioBrowser Then
                 RbSearchRadioBrowser.Enabled = True
             Else
@@ -775,10 +775,12 @@ Public Class FrmStationSearch
     End Sub
     Private Sub FetchPickedSourceGenres(e As System.ComponentModel.RunWorkerCompletedEventArgs)
         ' A source picked while the other source's genres were fetched gets its own fetch now.
-        If e.Cancelled Then Return
-        If RbSearchRadioBrowser.Checked AndAlso GenreFetchSource <> LastSearchServerEnum.RadioBrowser Then RbSearch_CheckedChanged(RbSearchRadioBrowser, e)
-        If RbSearchShoutCast.Checked AndAlso GenreFetchSource <> LastSearchServerEnum.Shoutcast Then RbSearch_CheckedChanged(RbSearchShoutCast, e)
+        If Not e.Cancelled AndAlso OtherFetchSource().Checked Then RbSearch_CheckedChanged(OtherFetchSource(), e)
     End Sub
+    Private Function OtherFetchSource() As RadioButton
+        ' The source with fetched genres that this fetch is not for.
+        Return If(GenreFetchSource = LastSearchServerEnum.RadioBrowser, RbSearchShoutCast, RbSearchRadioBrowser)
+    End Function
 
 
     Private Sub CbGenrePrim_SelectedIndexChanged(sender As Object, e As EventArgs) Handles CbGenrePrim.SelectedIndexChanged
